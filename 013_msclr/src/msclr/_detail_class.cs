@@ -1,0 +1,17 @@
+namespace msclr
+{
+    internal struct _detail_class
+    {
+        /// <summary>
+        /// Only nullness tells these apart: _safe_true is a non-null reference and _safe_false is
+        /// null.
+        /// </summary>
+        public static string _safe_true = dummy_struct.dummy_string;
+        public static string _safe_false = null;
+
+        public struct dummy_struct
+        {
+            public static readonly string dummy_string = "";
+        }
+    }
+}
