@@ -87,7 +87,7 @@ namespace libDeviceSetupUI
 
             // Camera tampering has no tab page, so UpdateROIParameters never refreshes it. Its
             // slider is pushed here instead.
-            if (ivsType == IVSTypes.CameraTampering)
+            if (ivsType == IVSTypes.Tampering)
             {
                 hsbCameraTamperingSensitivity.Value = _IVSInfo[ivsType].ivsSet.cameraTamperingSensitivity;
             }
@@ -242,7 +242,7 @@ namespace libDeviceSetupUI
             _pageMap.Add(tpDetectionZone, IVSTypes.DetectionZone);
             _pageMap.Add(tpAbandon, IVSTypes.Abandon);
             _pageMap.Add(tpRemoval, IVSTypes.Removal);
-            _pageMap.Add(tpPeopleCounting, IVSTypes.People_Counting);
+            _pageMap.Add(tpPeopleCounting, IVSTypes.PeopleCounting);
             _pageMap.Add(tpFighting, IVSTypes.Fighting);
             _pageMap.Add(tpFall, IVSTypes.Fall);
             _pageMap.Add(tpLoitering, IVSTypes.Loitering);
@@ -281,7 +281,7 @@ namespace libDeviceSetupUI
                 switch (t)
                 {
                     // Camera tampering has its own group box and is never a selectable detection.
-                    case IVSTypes.CameraTampering:
+                    case IVSTypes.Tampering:
                         continue;
                     case IVSTypes.LPR:
                         _enableLPRSettings = true;
@@ -304,7 +304,7 @@ namespace libDeviceSetupUI
             rbAbandon.Visible = false;
             rbRemoval.Visible = false;
 
-            if (definations.ContainsKey(IVSTypes.CameraTampering))
+            if (definations.ContainsKey(IVSTypes.Tampering))
             {
                 gbCameraTampering.Visible = true;
                 // Row 5 of tlpMain holds the tampering group box. A height of 64 shows it and 0
@@ -325,14 +325,14 @@ namespace libDeviceSetupUI
             if (definations.ContainsKey(IVSTypes.DetectionZone)) _IVSInfo.Add(IVSTypes.DetectionZone, new CIVSInfo(IVSTypes.DetectionZone, rbDetectionZone, tpDetectionZone, definations[IVSTypes.DetectionZone]));
             if (definations.ContainsKey(IVSTypes.Abandon)) _IVSInfo.Add(IVSTypes.Abandon, new CIVSInfo(IVSTypes.Abandon, rbAbandon, tpAbandon, definations[IVSTypes.Abandon]));
             if (definations.ContainsKey(IVSTypes.Removal)) _IVSInfo.Add(IVSTypes.Removal, new CIVSInfo(IVSTypes.Removal, rbRemoval, tpRemoval, definations[IVSTypes.Removal]));
-            if (definations.ContainsKey(IVSTypes.People_Counting)) _IVSInfo.Add(IVSTypes.People_Counting, new CIVSInfo(IVSTypes.People_Counting, rbPeopleCounting, tpPeopleCounting, definations[IVSTypes.People_Counting]));
+            if (definations.ContainsKey(IVSTypes.PeopleCounting)) _IVSInfo.Add(IVSTypes.PeopleCounting, new CIVSInfo(IVSTypes.PeopleCounting, rbPeopleCounting, tpPeopleCounting, definations[IVSTypes.PeopleCounting]));
             if (definations.ContainsKey(IVSTypes.Fighting)) _IVSInfo.Add(IVSTypes.Fighting, new CIVSInfo(IVSTypes.Fighting, rbFighting, tpFighting, definations[IVSTypes.Fighting]));
             if (definations.ContainsKey(IVSTypes.Fall)) _IVSInfo.Add(IVSTypes.Fall, new CIVSInfo(IVSTypes.Fall, rbFall, tpFall, definations[IVSTypes.Fall]));
             if (definations.ContainsKey(IVSTypes.Loitering)) _IVSInfo.Add(IVSTypes.Loitering, new CIVSInfo(IVSTypes.Loitering, rbLoitering, tpLoitering, definations[IVSTypes.Loitering]));
             if (definations.ContainsKey(IVSTypes.Occupied)) _IVSInfo.Add(IVSTypes.Occupied, new CIVSInfo(IVSTypes.Occupied, rbOccupied, tpOccupied, definations[IVSTypes.Occupied]));
             // The tampering entry has no button or page. Its settings are driven only by the group
             // box controls.
-            if (definations.ContainsKey(IVSTypes.CameraTampering)) _IVSInfo.Add(IVSTypes.CameraTampering, new CIVSInfo(IVSTypes.CameraTampering, null, null, definations[IVSTypes.CameraTampering]));
+            if (definations.ContainsKey(IVSTypes.Tampering)) _IVSInfo.Add(IVSTypes.Tampering, new CIVSInfo(IVSTypes.Tampering, null, null, definations[IVSTypes.Tampering]));
             if (definations.ContainsKey(IVSTypes.Flame)) _IVSInfo.Add(IVSTypes.Flame, new CIVSInfo(IVSTypes.Flame, rbFlame, tpFlame, definations[IVSTypes.Flame]));
 
             RadioButton firstItem = null;
@@ -358,7 +358,7 @@ namespace libDeviceSetupUI
             if (!rb.Checked) return;
             foreach (var c in _IVSInfo.Values)
             {
-                if (!c.button.Equals(rb)) continue;
+                if (!rb.Equals(c.button)) continue;
                 tabMainItems.SelectedTab = c.page;
                 break;
             }
@@ -433,7 +433,7 @@ namespace libDeviceSetupUI
                 // polygons. CheckActivatePolygon uses the same split, and the two switches must
                 // stay in step.
                 case IVSTypes.Removal:
-                case IVSTypes.People_Counting:
+                case IVSTypes.PeopleCounting:
                     _curIVSInfo.CreateRectMgr(picView, delegate(object sender, EventArgs e)
                     {
                         CRectMgr mgr = sender as CRectMgr;
@@ -477,7 +477,7 @@ namespace libDeviceSetupUI
             switch (ivsInfo.IVSType)
             {
                 case IVSTypes.Removal:
-                case IVSTypes.People_Counting:
+                case IVSTypes.PeopleCounting:
                     if (ivsInfo.rectMgr == null) return;
                     ivsInfo.rectMgr.SelectedIndex = lst.SelectedIndex;
                     break;
@@ -535,7 +535,7 @@ namespace libDeviceSetupUI
                     SetControlVisible(region.hasNameSettings, new Control[] { lblLPRROIName, txtLPRROIName });
                     txtLPRROIName.Text = region.name;
                     break;
-                case IVSTypes.People_Counting:
+                case IVSTypes.PeopleCounting:
                     // parallel_num belongs to the whole settings object and is shared by all
                     // People_Counting regions.
                     hsbParallNum.Value = _curIVSInfo.ivsSet.parallel_num;
@@ -837,16 +837,16 @@ namespace libDeviceSetupUI
                 _curDetections.cameraTamperingEnabled = chkTamperingEnabled.Checked;
                 _curDetectionsChanged = true;
             }
-            if (!_IVSInfo.ContainsKey(IVSTypes.CameraTampering)) return;
-            if (_IVSInfo[IVSTypes.CameraTampering].ivsSet.enabled == chkTamperingEnabled.Checked) return;
-            _IVSInfo[IVSTypes.CameraTampering].ivsSet.enabled = chkTamperingEnabled.Checked;
-            _IVSInfo[IVSTypes.CameraTampering].changed = true;
+            if (!_IVSInfo.ContainsKey(IVSTypes.Tampering)) return;
+            if (_IVSInfo[IVSTypes.Tampering].ivsSet.enabled == chkTamperingEnabled.Checked) return;
+            _IVSInfo[IVSTypes.Tampering].ivsSet.enabled = chkTamperingEnabled.Checked;
+            _IVSInfo[IVSTypes.Tampering].changed = true;
         }
         private void hsbCameraTamperingSensitivity_Scroll(object sender, ScrollEventArgs e)
         {
-            if (!_IVSInfo.ContainsKey(IVSTypes.CameraTampering)) return;
-            _IVSInfo[IVSTypes.CameraTampering].ivsSet.cameraTamperingSensitivity = (byte)e.NewValue;
-            _IVSInfo[IVSTypes.CameraTampering].changed = true;
+            if (!_IVSInfo.ContainsKey(IVSTypes.Tampering)) return;
+            _IVSInfo[IVSTypes.Tampering].ivsSet.cameraTamperingSensitivity = (byte)e.NewValue;
+            _IVSInfo[IVSTypes.Tampering].changed = true;
         }
         private void hsbCameraTamperingSensitivity_ValueChanged(object sender, EventArgs e)
         {
@@ -857,7 +857,7 @@ namespace libDeviceSetupUI
         private void hsbParallNum_Scroll(object sender, ScrollEventArgs e)
         {
             if (_curIVSInfo == null) return;
-            if (_curIVSInfo.IVSType != IVSTypes.People_Counting) return;
+            if (_curIVSInfo.IVSType != IVSTypes.PeopleCounting) return;
 
             _curIVSInfo.ivsSet.parallel_num = (byte)e.NewValue;
             _curIVSInfo.changed = true;
@@ -868,7 +868,7 @@ namespace libDeviceSetupUI
         }
         private void chkPeopleCountingEnabled_CheckedChanged(object sender, EventArgs e)
         {
-            SetROIEnabled(IVSTypes.People_Counting, chkPeopleCountingEnabled.Checked);
+            SetROIEnabled(IVSTypes.PeopleCounting, chkPeopleCountingEnabled.Checked);
         }
         #endregion
         #region Fighting
@@ -1033,9 +1033,9 @@ namespace libDeviceSetupUI
             cbo.Items.Clear();
             foreach (FlameRules r in Enum.GetValues(typeof(FlameRules))) cbo.Items.Add(r);
 
-            // New or unmatched regions show moreThan until UpdateROIParameters loads the region's
-            // own rule.
-            cbo.SelectedItem = FlameRules.moreThan;
+            // New or unmatched regions show AND, a new region's rule, until UpdateROIParameters
+            // loads the region's own rule.
+            cbo.SelectedItem = FlameRules.AND;
         }
         private CIVSRegion GetSelectedROI(IVSTypes ivsType)
         {
