@@ -25,7 +25,7 @@ Implements IDisposable
 
 	Private _dicTables As Dictionary(Of String, String)
 	Private _Conn As SQLiteConnection = Nothing
-	Private _dbName As String = Application.StartupPath & "\app.db"
+	Private _dbName As String = IO.Path.Combine(Application.StartupPath, "app.db")
 	Private _syncObj As New Object
 
 	''' <summary>

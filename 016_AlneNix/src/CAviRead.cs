@@ -31,17 +31,14 @@ namespace AlneNix
             fileNo = -1;
             string _Redundant;
             _Redundant = "";
-            // szName is copied as raw bytes, 2 per element, and each nonzero byte becomes one
-            // character until the first zero byte.
-            byte[] _RedundantByte = new byte[_StreamInfo.szName.Length * 2];
-            Buffer.BlockCopy(_StreamInfo.szName, 0, _RedundantByte, 0, _RedundantByte.Length);
-            for (int Index = 0; Index < _RedundantByte.Length; Index++)
+            // Each szName element is one character (as CAviWrite stores it) until the first zero.
+            for (int Index = 0; Index < _StreamInfo.szName.Length; Index++)
             {
-                if (_RedundantByte[Index] == 0)
+                if (_StreamInfo.szName[Index] == 0)
                 {
                     break;
                 }
-                _Redundant += Convert.ToChar(_RedundantByte[Index]);
+                _Redundant += Convert.ToChar(_StreamInfo.szName[Index]);
             }
             // Expected layout is "1" followed by 12 characters of MAC and then a decimal file
             // number. For example, "1" + 12 chars + "42" gives fileNo 42. At least 14 characters
@@ -128,13 +125,13 @@ namespace AlneNix
                     {
                         _AVIStreamLength = CAvi.AVIStreamLength(_pVideoStream);
                         // Scan back from the end to the last index whose read is not rejected. The
-                        // stream length is then set to that index, so the search methods never
-                        // read past it.
+                        // stream length is then set to just past that index, so the search methods
+                        // never read past it.
                         for (int Index = _AVIStreamLength - 1; Index >= 0; Index--)
                         {
                             if (GetData(Index, _ptrFrameData) != -1)
                             {
-                                _AVIStreamLength = Index;
+                                _AVIStreamLength = Index + 1;
                                 break;
                             }
                         }

@@ -3,7 +3,7 @@ using System.Collections.Generic;
 using System.Threading;
 using System.IO;
 using System.Runtime.InteropServices;
-using TxStruct;
+using static AlneNix.TxStruct;
 
 namespace AlneNix
 {

@@ -1,6 +1,5 @@
 using System;
 using System.Collections.Generic;
-using AlneNix.ProtocolLib;
 
 namespace AlneNix
 {

@@ -1,8 +1,8 @@
 using System;
 using System.Collections.Generic;
 using System.IO;
-using AlneNix.TxStruct;
-using AlneNix.TxEnum;
+using static AlneNix.TxStruct;
+using static AlneNix.TxEnum;
 
 namespace AlneNix
 {
@@ -483,7 +483,7 @@ namespace AlneNix
             bool reopen = false;
             bool backdirect = (sm == PlaySeekMode.Backward) ? true : false;
             // FindFile returns 0 when a file is found. Backward searches in the earlier direction.
-            if (CNVRDB.FindFile(_RecNo, seektime, backdirect, out _fiCurr) == 0)
+            if (CNVRDB.FindFile(_RecNo, seektime, backdirect, ref _fiCurr) == 0)
             {
                 lock (_AviReadLock)
                 {
@@ -533,7 +533,7 @@ namespace AlneNix
                             _FrameIndex.Last = _AviRead.AVIStreamLength - 1;
                             // TimeToFrameIndex may move _TimeIndex to the time of the frame it
                             // picked. A nonzero result means the sought time is not in this file.
-                            if (_AviRead.TimeToFrameIndex(sm, ref _TimeIndex, out _FrameIndex.Curr) != 0)//档案已追过头或追不到，需要较差档案
+                            if (_AviRead.TimeToFrameIndex(sm, ref _TimeIndex, ref _FrameIndex.Curr) != 0)//档案已追过头或追不到，需要较差档案
                                 result = CNVRClientRead.SearchResult.NoData;
 
                         }
@@ -614,7 +614,7 @@ namespace AlneNix
                 }
 
                 if (_AviRead != null)
-                    rc = _AviRead.GetFrame(_FrameIndex.Curr, out tail, out buf);
+                    rc = _AviRead.GetFrame(_FrameIndex.Curr, ref tail, ref buf);
                 if (rc != -1)
                 {
                     // Frames that fail the stream check are skipped by stepping further in the
@@ -647,7 +647,7 @@ namespace AlneNix
                     {
 
                         if (_AviRead != null)
-                            rc = _AviRead.GetFrame(_FrameIndex.Curr, out tail, out buf);
+                            rc = _AviRead.GetFrame(_FrameIndex.Curr, ref tail, ref buf);
                         if (rc != -1 && IsValidVideoStream(tail.PackType, tail.NumStream))//忽略瑕疵帧
                         {
                             p = new Package();
@@ -743,7 +743,7 @@ namespace AlneNix
 
 
                         if (_AviRead != null)
-                            rc = _AviRead.GetFrame(_FrameIndex.Curr, out tail, out buf);
+                            rc = _AviRead.GetFrame(_FrameIndex.Curr, ref tail, ref buf);
                         if (rc != -1)
                         {
                             if (!IsValidVideoStream(tail.PackType, tail.NumStream))
@@ -838,7 +838,7 @@ namespace AlneNix
                         FrameTail tail = new FrameTail();
                         Byte[] buf = null;
 
-                        rc = _AviRead.GetFrame(_FrameIndex.Curr, out tail, out buf);
+                        rc = _AviRead.GetFrame(_FrameIndex.Curr, ref tail, ref buf);
                         if (rc != -1)
                         {
                             CNVRRecChannel.enumFrameType m_Frame = (CNVRRecChannel.enumFrameType)tail.PackType;
@@ -1150,7 +1150,7 @@ namespace AlneNix
                         FrameTail tail = new FrameTail();
                         Byte[] buf = null;
 
-                        rc = _AviRead.GetFrame(_FrameIndex.Curr, out tail, out buf);
+                        rc = _AviRead.GetFrame(_FrameIndex.Curr, ref tail, ref buf);
                         if (rc != -1)
                         {
                             // With iframe_only set, only key frames are kept. Audio frames are

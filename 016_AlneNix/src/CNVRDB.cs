@@ -4545,7 +4545,7 @@ namespace AlneNix
             }
 
             StringBuilder sbOrderby = new StringBuilder();
-            if(conditions.orderBy != TxStruct.CardReaderLogConditions.OrderBy.Disable)
+            if(conditions.orderBy != TxStruct.CardReaderLogConditions.Columns.None)
             {
                 // The column name comes from the enum value's name, so enum names must match
                 // column names exactly.

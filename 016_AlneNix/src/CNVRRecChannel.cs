@@ -5,7 +5,7 @@ using System.Diagnostics;
 using System.Runtime.InteropServices;
 using System;
 using System.Collections.Generic;
-using TxEnum;
+using static AlneNix.TxEnum;
 using libIVSDataStruct;
 
 namespace AlneNix {
@@ -411,7 +411,7 @@ namespace AlneNix {
         /// </summary>
         public void AddFrame(RecFrame frame, bool from_rtsp) {
             try {
-                if (this._SelectType == VideoSelectType.NONE) {
+                if (this._SelectType == VideoSelectType.Disable) {
                     return;
                 }
                 _VideolossAlarm.IsRTSP = from_rtsp;
@@ -865,7 +865,7 @@ namespace AlneNix {
             // 32 = 36 bytes.
             using (var ms = new System.IO.MemoryStream()) {
                 //儲存是否有IVS移動物體偵測警報
-                ms.WriteByte((byte)(ivsAlarm.ContainsKey(IVSTypes.MotionDetection) && ivsAlarm[IVSTypes.MotionDetection].isAlarm ? 1 : 0));
+                ms.WriteByte((byte)(ivsAlarm.ContainsKey(IVSTypes.Motion) && ivsAlarm[IVSTypes.Motion].isAlarm ? 1 : 0));
 
                 //儲存IVS非移動物體偵測的警報座標
                 var ivsAlarmRects = new Dictionary<IVSTypes, List<Point[]>>();
@@ -874,8 +874,8 @@ namespace AlneNix {
                 // this. Motion detection is covered by the flag byte, and plate reads are written
                 // by WriteLPR.
                 foreach (CIVSAlarmStatus ivsAlarm in this.ivsAlarm.Values) {
-                    if (ivsAlarm.ivsType == IVSTypes.MotionDetection) continue;
-                    if (ivsAlarm.ivsType == IVSTypes.LicensePlateRecognition) continue;
+                    if (ivsAlarm.ivsType == IVSTypes.Motion) continue;
+                    if (ivsAlarm.ivsType == IVSTypes.LPR) continue;
                     if (ivsAlarm.isAlarm) {
                         ivsAlarmRects.Add(ivsAlarm.ivsType, ivsAlarm.GetAlarmPoints());
                         ivsAlarmRectCount += (byte)ivsAlarmRects[ivsAlarm.ivsType].Count;
@@ -903,9 +903,9 @@ namespace AlneNix {
                 }
             }
 
-            WriteMotionEnhancedAlarmRecData(IVSTypes.MotionEnhanced_PeopleCounting);
-            WriteMotionEnhancedAlarmRecData(IVSTypes.MotionEnhanced_FlameDetection);
-            WriteMotionEnhancedAlarmRecData(IVSTypes.MotionEnhanced_Human_Detection);
+            WriteMotionEnhancedAlarmRecData(IVSTypes.PeopleCounting);
+            WriteMotionEnhancedAlarmRecData(IVSTypes.Flame);
+            WriteMotionEnhancedAlarmRecData(IVSTypes.ObjectDetect);
             WriteLPR();
 
             // Block values are attached only to key frames, and package.blocks is set only for
@@ -983,9 +983,9 @@ namespace AlneNix {
         }
 
         private void WriteLPR() {
-            if (!ivsAlarm.ContainsKey(IVSTypes.LicensePlateRecognition)) return;
+            if (!ivsAlarm.ContainsKey(IVSTypes.LPR)) return;
 
-            var ROIAlarmStatus = ivsAlarm[IVSTypes.LicensePlateRecognition].GetROIAlarmStatus() ;
+            var ROIAlarmStatus = ivsAlarm[IVSTypes.LPR].GetROIAlarmStatus() ;
             if (ROIAlarmStatus == null) return;
 
             // Walks backwards so RemoveAt doesn't skip the next entry. ROIs with no points are
@@ -1053,11 +1053,11 @@ namespace AlneNix {
                     ms.Write(BitConverter.GetBytes(objectInfo.objectRect.Right), 0, 4);
                     ms.Write(BitConverter.GetBytes(objectInfo.objectRect.Bottom), 0, 4);
                     switch (type) {
-                        case IVSTypes.MotionEnhanced_PeopleCounting:
+                        case IVSTypes.PeopleCounting:
                             ms.WriteByte((byte)1);
                             ms.WriteByte((byte)(objectInfo.isMask ? 1 : 0));
                             break;
-                        case IVSTypes.MotionEnhanced_FlameDetection:
+                        case IVSTypes.Flame:
                             ms.WriteByte((byte)1);
                             ms.WriteByte((byte)objectInfo.flameType);
                             break;

@@ -5,8 +5,8 @@ using System.Collections.Generic;
 using System.Drawing;
 using System.IO;
 using System.Text;
-using TxEnum;
-using TxStruct;
+using static AlneNix.TxEnum;
+using static AlneNix.TxStruct;
 
 namespace AlneNix
 {

@@ -1,6 +1,5 @@
 namespace AlneNix
 {
-    using libAudioCodec;
     using libIVSDataStruct;
     using libTools;
     using System;
@@ -225,7 +224,7 @@ namespace AlneNix
             this._TypeID = TypeID;
             // A device of undefined type gets no channels. Login still works, but the per-channel
             // queries are skipped.
-            if (this._TypeID != CTxUDPDefine.TypeIDs.Undefine)
+            if (this._TypeID != CTxUDPDefine.TypeIDs.Empty)
             {
                 this.InitChannel();
             }
@@ -401,7 +400,7 @@ namespace AlneNix
             // The settings queries are sent only after a successful login to a typed device that
             // has channels. Cmd is re-checked before each send, because the connection may drop
             // partway through the loop.
-            if (LoginOK && ((this._TypeID != CTxUDPDefine.TypeIDs.Undefine) && (this._Channels != null)))
+            if (LoginOK && ((this._TypeID != CTxUDPDefine.TypeIDs.Empty) && (this._Channels != null)))
             {
                 for (int i = 0; i < this._Channels.Length; i++)
                 {

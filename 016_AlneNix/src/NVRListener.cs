@@ -3,9 +3,7 @@ using System.Net.Sockets;
 using System.Net;
 using System.Collections.Generic;
 using System.Runtime.CompilerServices;
-using AlneNix.TxStruct;
-using NVRDataCore;
-using SNetStream;
+using static AlneNix.TxStruct;
 using System.Security.Cryptography.X509Certificates;
 using System.Net.Security;
 using System.Security.Authentication;
@@ -14,18 +12,6 @@ using System.Security.Authentication;
 
 namespace AlneNix
 {
-	public delegate void EH_Listener_Closed(CNVRListener sender);
-	public delegate void EH_Listener_ClientConnection(CNVRListener sender, CNVRClient client);
-	public delegate void EH_Listener_ClientClosed(CNVRListener sender,CNVRClient client,bool bUserClose);
-	public delegate void EH_Listener_Notify(TxEnum.EventNotify code);
-	public delegate void EH_Listener_SsuFrame(CNVRListener sender, CNVRClient client, byte type, byte[] buf);
-	public delegate void EH_Listener_AudioOutFrame(CNVRListener sender, CNVRClient client, byte[] buf);
-	public delegate void EH_Listener_Raid5Control(CNVRListener sender, CNVRClient client, TxEnum.Raid5Control ctl);
-	public delegate void EH_Listener_GetRaid5Status(CNVRListener sender, CNVRClient client);
-	public delegate void EH_Listener_SetShutDown(CNVRListener sender);
-	public delegate void EH_Listener_SetAlarmFullSpeed(CNVRListener sender, bool bFullSpeed, bool bWhole);
-	public delegate void EH_Listener_BuzzerStop(CNVRListener sender, CNVRClient client, bool IsPlay);
-    public delegate void EH_Listener_OnRedundantInfo_Response(CNVRListener sender, CNVRClient client, string redundant_mac, string redundant_ip, Dictionary<long, Dictionary<long, long>> info);
     public class CNVRListener : IDisposable
 	{
 		#region Public Delegates

@@ -38,6 +38,7 @@ namespace AlneNix
            Rebuild        = 7,  // for DiskRebuildMgr使用
            Loss           = 8,  // for pass event from xxx HW into HighPointMgr::CallBackProcEx use
            Warring        = 9,  // for pass event from xxx Warring into HighPointMgr::CallBackProcEx use 
+           Unknown        = 10,
         }
 
         public enum HDRaidMode
@@ -766,6 +767,31 @@ namespace AlneNix
            /// </summary>
            DESC             = 0,
            ASC              = 1,
+        }
+        /// <summary>
+        /// Stream of a recorded frame (FrameTail.PackType); the values of CNVRRecChannel.enumFrameType.
+        /// </summary>
+        public enum FrameType : byte
+        {
+            None        = 0,
+            MasterStrm  = 1,
+            SlaveStrm   = 2,
+            RecordStrm  = 3,
+            AudioStrm   = 4,
+        }
+        /// <summary>
+        /// Type byte of each block that CNVRRecChannel appends after a recorded frame's tail; the
+        /// tags that TxNVRPlayer.ParseRecTags reads.
+        /// </summary>
+        public enum TailExtendType : byte
+        {
+            MotionAlarm                 = 1,
+            CardReaderText              = 5,
+            VideoFilter                 = 13,
+            IVSAlarmData                = 15,
+            IVSAlarmObjectInformation   = 16,
+            LPR                         = 18,
+            BlocksValue                 = 21,
         }
     }
 

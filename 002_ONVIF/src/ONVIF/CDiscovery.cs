@@ -3,7 +3,7 @@ using System.Net.Sockets;
 
 namespace ONVIF
 {
-    public class CDiscovery : IDisposable
+    public partial class CDiscovery : IDisposable
     {
         /// <summary>
         /// Created once at type initialization and shared by every caller.
@@ -49,6 +49,7 @@ namespace ONVIF
 
         private void ReleaseManagedResources()
         {
+            _udp.Close();
         }
 
         protected virtual void Dispose(bool disposing)

@@ -130,6 +130,140 @@ namespace libRTSPClient
       UpdateRecvTime();
       raise_RTSPEvent(this, e);
     }
+    /// <summary>
+    /// Hands one received frame (preHeader already in front) to the RTPEvent handlers; pts counts
+    /// from the first frame's presentation time.
+    /// </summary>
+    internal unsafe void RaiseRTPEvent(uint frameSize, timeval presentationTime, byte* data, MediaSubsession* subsession)
+    {
+      double t = presentationTime.tv_sec + presentationTime.tv_usec / 1000000.0;
+      if (pts_offset == 0.0)
+      {
+        pts_offset = t;
+      }
+      UpdateRecvTime();
+      raise_RTPEvent(this, new RTPEventArgs(data, frameSize, TimeSpan.FromSeconds(t - pts_offset), subsession));
+    }
+    /// <summary>
+    /// Starts the session on its own thread: OPTIONS, DESCRIBE, an SDPEvent for each stream and
+    /// SETUP for those a handler marks Receive, PLAY, then frames as RTPEvent until Close. Each
+    /// command's answer is an RTSPEvent (0 on success, else the RTSP status); a session that ends
+    /// by itself (connection lost, no data for timeout_msec) ends with CLOSED.
+    /// </summary>
+    public void Open(CClientInfo info)
+    {
+      _client_info = info;
+      Closed = false;
+      pts_offset = 0.0;
+      Module1.RegisterClientInstance(this);
+      _service_thread = new System.Threading.Thread(Service);
+      _service_thread.IsBackground = true;
+      _service_thread.Start();
+    }
+    private unsafe void Service()
+    {
+      CClientInfo info = _client_info;
+      var subsessions = new System.Collections.Generic.Dictionary<Rtsp.SdpMedia, IntPtr>();
+      Rtsp.RtspClient rtsp = null;
+      try
+      {
+        int timeout = info.timeout_msec > 0 ? info.timeout_msec : 10000;
+        System.Collections.Generic.List<Rtsp.SdpMedia> media;
+        rtsp = new Rtsp.RtspClient(info.url, info.username, info.password, timeout);
+        if (!Reply(RTSPEventArgs.RTSPCommands.OPTIONS, rtsp.Options()) || !Reply(RTSPEventArgs.RTSPCommands.DESCRIBE, rtsp.Describe(out media)))
+        {
+          return;
+        }
+        SupportGetParameter = rtsp.SupportsGetParameter;
+        foreach (Rtsp.SdpMedia m in media)
+        {
+          MediaSubsession* s = MediaSubsession.Create(m.Medium, m.Codec, m.FmtpValue("sprop-parameter-sets"), m.FmtpValue("config"), m.Fps, m.Width, m.Height, m.ClockRate);
+          subsessions[m] = (IntPtr)s;
+          SDPEventArgs e = new SDPEventArgs(s);
+          RaiseSDPEvent(e);
+          if (e.Receive && !Reply(RTSPEventArgs.RTSPCommands.SETUP, rtsp.Setup(m, info.tcpInterleaved)))
+          {
+            return;
+          }
+        }
+        rtsp.OnFrame = (m, frame, offset, count, time) => DeliverFrame((MediaSubsession*)subsessions[m], frame, offset, count, time);
+        if (!Reply(RTSPEventArgs.RTSPCommands.PLAY, rtsp.Play()))
+        {
+          return;
+        }
+        DateTime keepAlive = DateTime.Now.AddSeconds(rtsp.SessionTimeout / 2.0);
+        while (!Closed)
+        {
+          if (!rtsp.Receive(100) && (DateTime.Now - info.lastRecvTime).TotalMilliseconds > timeout)
+          {
+            throw new TimeoutException("No data from " + info.url);
+          }
+          // Over UDP the server hears nothing else from the client, so it always gets keep-alives.
+          if ((info.keepAlive || !info.tcpInterleaved) && DateTime.Now >= keepAlive)
+          {
+            if (!Reply(SupportGetParameter ? RTSPEventArgs.RTSPCommands.GETPARAMETER : RTSPEventArgs.RTSPCommands.OPTIONS, rtsp.KeepAlive()))
+            {
+              return;
+            }
+            info.lastAckTime = DateTime.Now;
+            keepAlive = info.lastAckTime.AddSeconds(rtsp.SessionTimeout / 2.0);
+          }
+        }
+        rtsp.Teardown();
+      }
+      catch (Exception ex)
+      {
+        if (!Closed)
+        {
+          Report(RTSPEventArgs.RTSPCommands.CLOSED, -1, ex.Message);
+        }
+      }
+      finally
+      {
+        if (rtsp != null)
+        {
+          rtsp.Dispose();
+        }
+        Module1.UnregisterClientInstance(this);
+        foreach (IntPtr s in subsessions.Values)
+        {
+          MediaSubsession.Delete((MediaSubsession*)s);
+        }
+      }
+    }
+    private bool Reply(RTSPEventArgs.RTSPCommands command, Rtsp.RtspMessage response)
+    {
+      bool ok = response.StatusCode / 100 == 2;
+      Report(command, ok ? 0 : response.StatusCode, ok ? response.BodyText : response.Reason);
+      return ok;
+    }
+    private unsafe void Report(RTSPEventArgs.RTSPCommands command, int code, string text)
+    {
+      IntPtr s = System.Runtime.InteropServices.Marshal.StringToHGlobalAnsi(text);
+      try
+      {
+        RaiseRTSPEvent(new RTSPEventArgs(command, code, (sbyte*)s));
+      }
+      finally
+      {
+        System.Runtime.InteropServices.Marshal.FreeHGlobal(s);
+      }
+    }
+    /// <summary>Puts preHeader in front of the frame and hands it on through Module1's dispatcher.</summary>
+    private unsafe void DeliverFrame(MediaSubsession* subsession, byte[] frame, int offset, int count, double time)
+    {
+      byte[] pre = _client_info.preHeader ?? new byte[0];
+      byte[] buf = new byte[pre.Length + count];
+      Buffer.BlockCopy(pre, 0, buf, 0, pre.Length);
+      Buffer.BlockCopy(frame, offset, buf, pre.Length, count);
+      timeval tv;
+      tv.tv_sec = (int)time;
+      tv.tv_usec = (int)((time - tv.tv_sec) * 1000000.0);
+      fixed (byte* p = buf)
+      {
+        Module1.DispatchRtpFrame((uint)buf.Length, tv, p, subsession, _index);
+      }
+    }
     internal void RaiseSDPEvent(SDPEventArgs e)
     {
       raise_SDPEvent(this, e);

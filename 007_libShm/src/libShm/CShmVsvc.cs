@@ -70,6 +70,9 @@ namespace libShm
             return _reader.Read(buf, start, size);
         }
 
+        /// <summary>True when the other side has written a block not yet read.</summary>
+        public bool CanRead { get { return _reader != null && _reader.CanRead; } }
+
         protected void Cleanup(bool disposing)
         {
             // The flag makes a repeated Dispose or a later finalizer run do nothing. The fields

@@ -6,7 +6,7 @@ using System.Threading;
 
 namespace libWave
 {
-   public class CWaveOut : IDisposable
+   public partial class CWaveOut : IDisposable
    {
       public delegate void WaveOutDelegate(CWaveOut sender, WaveEventArgs e)	;
       private WaveOutDelegate _waveOutHandlers = null;

@@ -37,7 +37,7 @@ public class WaveEventArgs : System.EventArgs
 /// <summary>
 /// Records from a wave-in device and reports each stage through WaveInEvent.
 /// </summary>
-public class CWaveIn : System.IDisposable
+public partial class CWaveIn : System.IDisposable
 {
     public delegate void WaveInDelegate(CWaveIn sender, WaveEventArgs e);
 

@@ -464,6 +464,8 @@ namespace RalvoTro.Multimedia
 
 
 				#endregion
+
+				internal unsafe AvPacket(AVPacket * p) : base(p) { }
 				
 
 

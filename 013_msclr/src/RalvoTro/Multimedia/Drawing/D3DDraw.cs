@@ -118,7 +118,7 @@ namespace RalvoTro.Multimedia.Drawing
 								}
 				}
 
-				private unsafe void ConvertString(string s, std.NBasicString_w* os)
+				private unsafe void ConvertString(string s, std.nt* os)
 				{
 						IntPtr str;
 						char* uintPtr;
@@ -132,7 +132,7 @@ namespace RalvoTro.Multimedia.Drawing
 						Marshal.FreeHGlobal(_native);
 				}
 
-				private unsafe void ConvertString(string s, std.NBasicString* os)
+				private unsafe void ConvertString(string s, std.ag* os)
 				{
 						IntPtr str ;
 						SByte* uintPtr;

@@ -1,0 +1,39 @@
+// Camera stand-in: plays the part of an IP camera for the NVR, on 127.0.0.1 only. It serves RTSP
+// (RtspServer) with a short clip (Clip) and asks for a user name and password. Further camera
+// protocols go beside RtspServer as their own server class, started here from the same settings.
+//
+//   mono CameraStandIn.exe [--rtsp-port 8554] [--user admin] [--password admin] [--auth digest|basic]
+//                          [--clip clip.h264|x.h265] [--fps 5] [--audio tone.ulaw|tone.alaw]
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Threading;
+
+namespace CameraStandIn
+{
+    public static class Program
+    {
+        public static void Main(string[] args)
+        {
+            var o = new Dictionary<string, string>
+            {
+                { "rtsp-port", "8554" }, { "user", "admin" }, { "password", "admin" }, { "auth", "digest" },
+                { "clip", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "clip.h264") }, { "fps", "5" }, { "audio", null },
+            };
+            for (int i = 0; i + 1 < args.Length; i += 2)
+            {
+                string key = args[i].TrimStart('-');
+                if (!o.ContainsKey(key))
+                {
+                    Console.Error.WriteLine("unknown setting " + args[i]);
+                    Environment.Exit(2);
+                }
+                o[key] = args[i + 1];
+            }
+            var rtsp = new RtspServer(int.Parse(o["rtsp-port"]), o["user"], o["password"], o["auth"], new Clip(o["clip"]), int.Parse(o["fps"]), o["audio"]);
+            rtsp.Start();
+            Console.WriteLine("RTSP on rtsp://127.0.0.1:{0}/ (user {1})", rtsp.Port, o["user"]);
+            Thread.Sleep(Timeout.Infinite);
+        }
+    }
+}
