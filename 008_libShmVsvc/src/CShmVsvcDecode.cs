@@ -60,7 +60,7 @@ namespace libShmVsvc
             // the helper.
             _shm_size = (width * height * 3 + 54 + 100);
             _io_buf = new Byte[_shm_size];
-            _vsvc_client = new CShmVsvc(VsvcModes.VSVC_DECODE, _shm_name, _shm_size, _shm_count);
+            _vsvc_client = new CShmVsvc(VsvcModes.Decode_Client, _shm_name, _shm_size, _shm_count);
             _is_host_open = open_vsvc_host();
             _event_host = new EventWaitHandle(false, EventResetMode.AutoReset, string.Format("{0}_host", _shm_name));
             _event_client = new EventWaitHandle(false, EventResetMode.AutoReset, string.Format("{0}_client", _shm_name));
@@ -69,7 +69,7 @@ namespace libShmVsvc
 
         bool open_vsvc_host()
         {
-            string host_path = AppDomain.CurrentDomain.BaseDirectory + "\\Host\\VsvcHostDecode.exe";
+            string host_path = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Host", "VsvcHostDecode.exe");
             if( ! File.Exists(host_path))
             {
                 MessageBox.Show(string.Format("{0} not exist",host_path));
@@ -83,6 +83,13 @@ namespace libShmVsvc
                 (_shm_name ?? string.Empty).Replace("\"", "\\\""), _shm_count, _shm_size, Process.GetCurrentProcess().Id);
          
             startInfo.WindowStyle = ProcessWindowStyle.Hidden;
+            if (Environment.OSVersion.Platform == PlatformID.Unix)
+            {
+                // Mono runs the host: the program file goes first among the arguments.
+                startInfo.Arguments = string.Format("\"{0}\" {1}", host_path, startInfo.Arguments);
+                startInfo.FileName = "mono";
+                startInfo.UseShellExecute = false;
+            }
             _process_host = Process.Start(startInfo);
             _process_host.EnableRaisingEvents = true;
             _process_host.Exited += _process_host_Exited;
@@ -126,7 +133,7 @@ namespace libShmVsvc
             _sw.Reset();
             _sw.Start();
             int _write_len = (int)_total_len;
-            vsvcERR_E _err_code = vsvcERR_E.vsvcErr_InvalidParam;
+            vsvcERR_E _err_code = vsvcERR_E.vsvcERR_BADPARAM;
             int _int_val;
             Byte[] _int_bytes = BitConverter.GetBytes(_write_len);
             Array.Copy(_int_bytes, 0, (_io_buf), 0, _int_bytes.Length);
@@ -142,8 +149,9 @@ namespace libShmVsvc
 
             this._vsvc_client.Write(_io_buf, 0, _io_buf.Length);
             _event_client.Set();
-            // The wait result is not checked, so the read runs even after the 1 s timeout.
-            _event_host.WaitOne(1000);
+            // Mono shares no named event between processes, so the status bytes tell of the reply.
+            // The read runs even after the 1 s timeout.
+            while (!_vsvc_client.CanRead && _sw.ElapsedMilliseconds < 1000) _event_host.WaitOne(1);
             int _read_len = this._vsvc_client.Read(_io_buf, 0, _io_buf.Length);
             if (_read_len > 0)
             {
@@ -155,13 +163,13 @@ namespace libShmVsvc
                 
                 // An OK reply is downgraded when its length would read past _io_buf or overflow
                 // bmpFrame.data.
-                if (_err_code == vsvcERR_E.vsvcErr_OK &&
+                if (_err_code == vsvcERR_E.vsvcERR_OK &&
                     (_write_len < 8 || _write_len > _io_buf.Length ||
                      (bmpFrame != null && bmpFrame.data != null && _write_len - 8 > bmpFrame.data.Length)))
                 {
-                    _err_code = vsvcERR_E.vsvcErr_InvalidParam;
+                    _err_code = vsvcERR_E.vsvcERR_BADPARAM;
                 }
-                if (_err_code == vsvcERR_E.vsvcErr_OK)
+                if (_err_code == vsvcERR_E.vsvcERR_OK)
                 {
 
 

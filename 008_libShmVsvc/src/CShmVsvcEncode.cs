@@ -70,7 +70,7 @@ namespace libShmVsvc
             // size on its command line.
             _shm_size = ( width * height * 3 + 54 + 100);
             _io_buf = new Byte[_shm_size];
-            _vsvc_client = new CShmVsvc(VsvcModes.VSVC_ENCODE, _shm_name, _shm_size, _shm_count);
+            _vsvc_client = new CShmVsvc(VsvcModes.Encode_Client, _shm_name, _shm_size, _shm_count);
             _is_host_open = open_vsvc_host(info);
             // The names come from the shared-memory name. This side sets "_client" after writing a
             // request and waits on "_host" for the reply.
@@ -81,7 +81,7 @@ namespace libShmVsvc
 
         bool open_vsvc_host(vsvcEncoder.EncoderInfo encode_info)
         {
-            string host_path = AppDomain.CurrentDomain.BaseDirectory + "\\Host\\VsvcHost.exe";
+            string host_path = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Host", "VsvcHost.exe");
             if ( ! File.Exists(host_path))
             {
                 MessageBox.Show(string.Format("{0} not exist", host_path));
@@ -94,6 +94,13 @@ namespace libShmVsvc
             startInfo.Arguments = string.Format("\"{0}\" {1} {2} {3} {4} {5} {6} {7}",
                 (_shm_name ?? string.Empty).Replace("\"", "\\\""), _shm_count, _shm_size, encode_info.dstWidth, encode_info.dstHeight, encode_info.quality, encode_info.gop, Process.GetCurrentProcess().Id);
             startInfo.WindowStyle = ProcessWindowStyle.Hidden;
+            if (Environment.OSVersion.Platform == PlatformID.Unix)
+            {
+                // Mono runs the host: the program file goes first among the arguments.
+                startInfo.Arguments = string.Format("\"{0}\" {1}", host_path, startInfo.Arguments);
+                startInfo.FileName = "mono";
+                startInfo.UseShellExecute = false;
+            }
             _process_host = Process.Start(startInfo);
             _process_host.EnableRaisingEvents = true;
             _process_host.Exited += _process_host_Exited;
@@ -142,7 +149,7 @@ namespace libShmVsvc
             // Request layout: [0] total length (payload + 16), [4] frame type, [8] NumOfGop, [12]
             // SeqNum, [16..] bitmap bytes. A 230,400-byte frame gives 230,416.
             int _write_len = (int)bmpFrame.data_len +16;
-            vsvcERR_E _err_code = vsvcERR_E.vsvcErr_InvalidParam;
+            vsvcERR_E _err_code = vsvcERR_E.vsvcERR_BADPARAM;
             Byte[] _int_bytes = BitConverter.GetBytes(_write_len);
             Array.Copy(_int_bytes, 0, ( _io_buf), 0, _int_bytes.Length);
 
@@ -162,8 +169,9 @@ namespace libShmVsvc
             // The whole buffer is written. The helper uses the length field to find the used part.
             this._vsvc_client.Write(_io_buf, 0, _io_buf.Length);
             _event_client.Set();
-            // The wait result is not checked, so the read below runs even after the 1 s timeout.
-            _event_host.WaitOne(1000);
+            // Mono shares no named event between processes, so the status bytes tell of the reply.
+            // The read below runs even after the 1 s timeout.
+            while (!_vsvc_client.CanRead && _sw.ElapsedMilliseconds < 1000) _event_host.WaitOne(1);
             int _read_len = this._vsvc_client.Read(_io_buf, 0, _io_buf.Length);
             if (_read_len > 0)
             {
@@ -174,13 +182,13 @@ namespace libShmVsvc
                 _err_code = (vsvcERR_E)_int_val;
                 // An OK reply is downgraded when its length would read past _io_buf or overflow
                 // the caller's buffer.
-                if (_err_code == vsvcERR_E.vsvcErr_OK &&
+                if (_err_code == vsvcERR_E.vsvcERR_OK &&
                     (_write_len < 60 || _write_len > _io_buf.Length ||
                      (vsvcFrame.data != null && _write_len - 60 > vsvcFrame.data.Length)))
                 {
-                    _err_code = vsvcERR_E.vsvcErr_InvalidParam;
+                    _err_code = vsvcERR_E.vsvcERR_BADPARAM;
                 }
-                if (_err_code == vsvcERR_E.vsvcErr_OK)
+                if (_err_code == vsvcERR_E.vsvcERR_OK)
                 {
                     _int_val = BitConverter.ToInt32(_io_buf, 8);
                     frameInfo.FrameType = (vsvcFrameType_E)_int_val;

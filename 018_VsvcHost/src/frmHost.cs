@@ -69,7 +69,7 @@ namespace VsvcHost
             _event_client = new EventWaitHandle(false, EventResetMode.AutoReset, String.Format("{0}_client", _shm_name));
 
             _io_buf = new byte[_shm_size];
-            _vsvc_host = new CShmVsvc(VsvcModes.RX,_shm_name, _shm_size, _shm_count);
+            _vsvc_host = new CShmVsvc(VsvcModes.Encode_Host,_shm_name, _shm_size, _shm_count);
             #endregion
         }
         private void frmHost_Load(object sender, EventArgs e)
@@ -126,7 +126,8 @@ namespace VsvcHost
 
             Int32 data_len = 0;
             Int32 enc_type = 0;
-            _event_client.WaitOne();
+            // Named events reach no other process under Mono: a CanRead status byte tells of a request.
+            while (_encode_thread_falg && !_vsvc_host.CanRead) _event_client.WaitOne(1);
             _sw.Reset();
             _sw.Start();
 
@@ -163,8 +164,8 @@ namespace VsvcHost
 
                 #region frameInfo init.
                 _frameInfo.FrameType = (vsvcFrameType_E)enc_type;
-                _frameInfo.NumOfGop = BitConverter.ToUInt32(_io_buf, 4);
-                _frameInfo.SeqNum = BitConverter.ToUInt32(_io_buf, 4);
+                _frameInfo.NumOfGop = BitConverter.ToUInt32(_io_buf, 8);
+                _frameInfo.SeqNum = BitConverter.ToUInt32(_io_buf, 12);
                 #endregion
 
                 if (frame_valid)
@@ -181,13 +182,13 @@ namespace VsvcHost
 
                     // The reply puts a 60-byte header before the payload, so output that would not
                     // fit is reported as a failure.
-                    if (enc_result == vsvcERR_E.OK && (Int64)_vsvcFrame.data_len + 60 > _io_buf.Length)
+                    if (enc_result == vsvcERR_E.vsvcERR_OK && (Int64)_vsvcFrame.data_len + 60 > _io_buf.Length)
                     {
                         enc_result = (vsvcERR_E)(-100);
                     }
                 }
 
-                if (enc_result == vsvcERR_E.OK)
+                if (enc_result == vsvcERR_E.vsvcERR_OK)
                 {
                     // Reply layout: the length (payload + 60) at 0, the result at 4, the frame
                     // type at 8, NumOfGop at 12, SeqNum at 16, a 40-byte info header at 20, and

@@ -43,6 +43,7 @@ namespace VsvcHostDecode
             this.Name = "frmHostDecode";
             this.Text = "VSVC HOST DECODE";
             this.Load += new System.EventHandler(this.frmHostDecode_Load);
+            this.FormClosed += new System.Windows.Forms.FormClosedEventHandler(this.frmHost_FormClosed);
             this.ResumeLayout(false);
             this.PerformLayout();
         }

@@ -60,7 +60,7 @@ namespace VsvcHostDecode
             _event_client = new EventWaitHandle(false, EventResetMode.AutoReset, string.Format("{0}_client", _shm_name));
 
             _io_buf = new byte[_shm_size];
-            _vsvc_host = new CShmVsvc(libShm.VsvcModes.VSVC_READ,_shm_name, _shm_size, _shm_count);
+            _vsvc_host = new CShmVsvc(libShm.VsvcModes.Decode_Host,_shm_name, _shm_size, _shm_count);
         }
 
         private void frmHostDecode_Load(object sender, EventArgs e)
@@ -110,11 +110,12 @@ namespace VsvcHostDecode
         void vsvc_decode()
         {
             // This stays as the reply code when the header is rejected.
-            vsvcERR_E res = vsvcERR_E.VSVC_BAD_PARAM;
+            vsvcERR_E res = vsvcERR_E.vsvcERR_BADPARAM;
 
             int total_len = 0;
             int frameType = 0;
-            _event_client.WaitOne();
+            // Named events reach no other process under Mono: a CanRead status byte tells of a request.
+            while (_decode_thread_falg && !_vsvc_host.CanRead) _event_client.WaitOne(1);
              
                
 
@@ -179,7 +180,7 @@ namespace VsvcHostDecode
                     }
 
 
-                    if (res == vsvcERR_E.VSVC_OK)
+                    if (res == vsvcERR_E.vsvcERR_OK)
                     {
                         // Reply layout: the total length including the 8-byte header, then the
                         // result code at offset 4, then the BMP bytes.
