@@ -26,7 +26,7 @@ namespace AlneNix
         /// Replies and queries go to the limited broadcast address on the same port used to send,
         /// which only reaches the local segment.
         /// </summary>
-        EndPoint _epBroadCast = new IPEndPoint(IPAddress.Broadcast, SENDPORT_);
+        EndPoint _epBroadCast = new IPEndPoint(CGlobal.Config.Basic.DiscoveryIP == "" ? IPAddress.Broadcast : IPAddress.Parse(CGlobal.Config.Basic.DiscoveryIP), SENDPORT_);
         /// <summary>
         /// Guards every use and replacement of _bcUDP. Public methods call BroadCast while holding
         /// it, which works because Monitor locks are reentrant on the same thread.
@@ -65,6 +65,12 @@ namespace AlneNix
                     }
                     if (_NICs.Count > 0)
                     {
+                        // A set DiscoveryIP takes the place of the NIC's address and of the
+                        // broadcast address; the NIC still gives the MAC.
+                        if (CGlobal.Config.Basic.DiscoveryIP != "")
+                        {
+                            _NICs[0].bindEP = new IPEndPoint(IPAddress.Parse(CGlobal.Config.Basic.DiscoveryIP), _NICs[0].bindEP.Port);
+                        }
                         _bcUDP = new CBroadCastUDP(_NICs[0]);
                         _bcUDP.name = _NICs[0].ni.Name;
                         AddUDPEvents(_bcUDP);

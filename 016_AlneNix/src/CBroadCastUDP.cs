@@ -62,7 +62,9 @@ namespace AlneNix
                 byte[] inValue = new byte[] { 0, 0, 0, 0 };
                 byte[] outValue = new byte[] { 0, 0, 0, 0 };
 
-                 _client.IOControl(SIO_UDP_CONNRESET, inValue, outValue);
+                // Windows only: Mono on Linux has no such control and throws, and Linux reports no
+                // such errors on an unconnected socket, so the bind below goes on without it.
+                try { _client.IOControl(SIO_UDP_CONNRESET, inValue, outValue); } catch (Exception) { }
                 _client.EnableBroadcast = true;
                 _client.Bind(_NIC.bindEP);
                 // One shared buffer is reused for every receive, which is why each datagram is

@@ -8,8 +8,11 @@ namespace AlneNix
 {
     public class CConfig
     {
-        public const string DOM_PATH = @"D:\Backup\WINNVR\";
-        public const string LAST_OK_CONF = @"D:\Backup\WINNVR\last_ok_config.xml";
+        /// <summary>
+        /// The backup folder (D:\Backup\WINNVR\ on the Windows NVR) is Backup/WINNVR/ in the program folder.
+        /// </summary>
+        public static readonly string DOM_PATH = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Backup", "WINNVR") + Path.DirectorySeparatorChar;
+        public static readonly string LAST_OK_CONF = DOM_PATH + "last_ok_config.xml";
 
         /// <summary>
         /// 每顆 2 TB 硬碟可使用的最大 Reserve 空間
@@ -278,6 +281,12 @@ namespace AlneNix
             /// SSL port
             /// </summary>
             public int TCPListenPort_SSL = 34000;
+            /// <summary>
+            /// Discovery (CBroadCastMgr, UDP 6750) binds to and broadcasts on this address instead
+            /// of the NIC's address and 255.255.255.255 when set, e.g. 127.0.0.1 to stay on this
+            /// machine. Default "" (the NIC).
+            /// </summary>
+            public string DiscoveryIP = "";
             /// <summary>
             /// Default = 0
             /// </summary>

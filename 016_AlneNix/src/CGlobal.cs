@@ -134,10 +134,10 @@ namespace AlneNix
         public static void BackupDBToDom()
         {
 
-            if (System.IO.Directory.Exists(@"D:\Backup\WINNVR\"))
+            if (System.IO.Directory.Exists(CConfig.DOM_PATH))
             {
-                string SourceDB = @"D:\Backup\WINNVR\_NVR_New.DB";
-                string TargetDB = @"D:\Backup\WINNVR\_NVR.DB";
+                string SourceDB = CConfig.DOM_PATH + "_NVR_New.DB";
+                string TargetDB = CConfig.DOM_PATH + "_NVR.DB";
 
                 if (Config.NVRDB.ToLower() != SourceDB.ToLower())
                 {

@@ -9,6 +9,17 @@ namespace AlneNix
     /// </summary>
     public class CH264
     {
+        /// <summary>
+        /// Decode results that give no new picture but need no decoder reset: H264LIB's codes,
+        /// libavcodec's AVERROR values under the Linux stand-in.
+        /// </summary>
+        public enum DecodeErrCode
+        {
+            NeedData = -11,             // AVERROR(EAGAIN): no new picture yet
+            DisplayOut = -541478725,    // AVERROR_EOF: every picture handed out
+            NeedSync = -1094995529,     // AVERROR_INVALIDDATA: no key frame to start from yet
+        }
+
         public IntPtr H264ID
         {
             get { return _H264ID; }

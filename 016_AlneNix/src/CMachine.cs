@@ -337,10 +337,14 @@ namespace AlneNix
             }
             return ret;
         }
+        /// <summary>
+        /// Shutdown.exe is in the system folder; on Linux that is empty, so it is found on PATH
+        /// (the stand-ins in stubs/WindowsTools), like netsh, ipconfig, w32tm and net below.
+        /// </summary>
         public static void Reboot()
         {
             Process myProc = new Process();
-            myProc.StartInfo.FileName = Environment.SystemDirectory + "\\Shutdown.exe";
+            myProc.StartInfo.FileName = Path.Combine(Environment.SystemDirectory, "Shutdown.exe");
             // /r restarts, /f closes running applications without prompting, and /t 0 removes the
             // delay.
             myProc.StartInfo.Arguments = " /r /f /t 0"; //re boot
@@ -350,7 +354,7 @@ namespace AlneNix
         public static void Shutdown()
         {
             Process myProc = new Process();
-            myProc.StartInfo.FileName = Environment.SystemDirectory + "\\Shutdown.exe";
+            myProc.StartInfo.FileName = Path.Combine(Environment.SystemDirectory, "Shutdown.exe");
             // These are the same switches as Reboot, with /s to power off instead.
             myProc.StartInfo.Arguments = " /s /f /t 0";//shut down
             myProc.Start();

@@ -15,15 +15,16 @@ namespace AlneNix
 
         /// <summary>
         /// A single letter such as "d" becomes "D:\"; upper-casing and GetFullPath make equal
-        /// drives compare equal in getDB.
+        /// drives compare equal in getDB. A folder (a drive on Linux) keeps its case, and "X:" (the
+        /// writer's form) names the same drive as "X" (the search's).
         /// </summary>
         private static string GetNormalizedDrive(string drive)
         {
+            drive = drive.TrimEnd(':');
             if (drive.Length <= 1)
             {
-                drive = string.Format("{0}:\\", drive);
+                drive = string.Format("{0}:\\", drive.ToUpper());
             }
-            drive = drive.ToUpper();
             drive = Path.GetFullPath(drive);
             return drive;
         }

@@ -612,6 +612,9 @@ namespace AlneNix
                 case CNVRClientRead.PackageType.Audio:
                     _cmd.NVR_ResponseAudioFrame2(p.ShowNo, p.RecNo, p.mode, p.mac, p.FrameIndex, p.Tail.UTCTime, p.buf, p.Flag, p.ActionSN, p.SecTicker);
                     break;
+                case CNVRClientRead.PackageType.ResponseCode:
+                    _cmd.NVR_PlayResponse(p.ShowNo, p.RecNo, p.ResponseCode);
+                    break;
             }
             Thread.Sleep(0);
         }
@@ -649,6 +652,8 @@ namespace AlneNix
                             _MergeDataThread.Abort();
                         }
 
+                        _FirstBuffer.Clear();
+                        _SecondBuffer.Clear();
                         _MergeDataThreadFlag = true;
                         _MergeDataThread = new Thread(new ThreadStart(Merge_Forward_Proc));
                         _MergeDataThread.Name = "Merge Data Theard : Forward";
@@ -675,6 +680,8 @@ namespace AlneNix
                             if (_MergeDataThread.IsAlive)
                                 _MergeDataThread.Abort();
                         }
+                        _FirstBuffer.Clear();
+                        _SecondBuffer.Clear();
                         _MergeDataThreadFlag = true;
                         _MergeDataThread = new Thread(new ThreadStart(Merge_Backward_Proc));
                         _MergeDataThread.Name = "Merge Data Theard : Backward";

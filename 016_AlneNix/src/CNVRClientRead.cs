@@ -766,10 +766,10 @@ namespace AlneNix
                             p.Flag = PackageFlag.None;
                             p.Reverse = false;
                             _TimeIndex = tail.UTCTime;
-                            // Each key frame restarts the list, so it ends up holding only the
-                            // last GOP up to SeekTime. Non-key frames met before any key frame are
-                            // dropped.
-                            if (tail.IsKeyFrame == 1)
+                            // Each key frame up to SeekTime restarts the list, so it ends up
+                            // holding only the last GOP up to SeekTime. Non-key frames met before
+                            // any key frame are dropped.
+                            if (tail.IsKeyFrame == 1 && (l.Count == 0 || p.Tail.UTCTime <= SeekTime))
                             {
                                 l.Clear();
                                 _TimeIndex = tail.UTCTime;
@@ -780,9 +780,8 @@ namespace AlneNix
                                 _TimeIndex = tail.UTCTime;
                                 l.Add(p);
                             }
-                            // The first frame later than SeekTime ends the walk. It is not added
-                            // unless it is itself a key frame, in which case the list holds just
-                            // that frame.
+                            // The first frame later than SeekTime ends the walk. It is added only
+                            // as a key frame when nothing came before it.
                             if (p.Tail.UTCTime > SeekTime)
                             {
                                 p.Flag = PackageFlag.ShowBackgroundImage;
@@ -1247,6 +1246,7 @@ namespace AlneNix
                     p.RecNo = _RecNo;
                     p.ActionSN = _ActionSN;
                     p.Flag = PackageFlag.OutOfRange;
+                    p.ResponseCode = PlayResponseCode.OutOfRange;
                     p.Tail.UTCTime = _StartTime;
                     l.Add(p);
                     _FirstSendBufferList.Add(l);

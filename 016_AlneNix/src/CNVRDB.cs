@@ -764,7 +764,8 @@ namespace AlneNix
             CLog.WriteLine(CLog.LogType.System, "Transform Database {0}", strDB);
 
             //原数据库改名为临时文件
-            string tmpDB = strDB.ToUpper().Replace(".DB", ".TMP");
+            // The name keeps its case (ToUpper would name another file on Linux).
+            string tmpDB = Path.ChangeExtension(strDB, ".TMP");
             if (File.Exists(tmpDB))
             {
                 // A .TMP file left by an earlier run would block File.Move, so it is removed
@@ -4453,9 +4454,9 @@ namespace AlneNix
                 cmd.CommandText = string.Format("SELECT MIN(AccessTime),Max(AccessTime) FROM {0};", T_CardReaderInfo);
                 using (SQLiteDataReader reader = cmd.ExecuteReader())
                 {
-                    // MIN and MAX over an empty table give one row of NULLs, which GetInt32 does
-                    // not accept.
-                    if (reader.HasRows && reader.Read())
+                    // MIN and MAX over an empty table give one row of NULLs: the empty info is
+                    // returned.
+                    if (reader.HasRows && reader.Read() && !reader.IsDBNull(0))
                     {
                         info.AccessTime_start = libTools.BitConverterEx.FromTime_T((uint)reader.GetInt32(0));
                         info.AccessTime_end = libTools.BitConverterEx.FromTime_T((uint)reader.GetInt32(1));

@@ -34,14 +34,15 @@ namespace AlneNix
         public static void Start(CConfig config)
         {
             CGlobal.Config = config;
+            CGlobal.nic = CMachine.GetNICInfo(config.nic.Name);
             CGlobal.HDDs.Clear();
             foreach (CConfig.HDDSettings hdd in config.HDDs)
             {
                 if (!hdd.SlotOn || hdd.Driver == "")
                     continue;
-                // Recording files are named Driver + ":\" + file (CNVRDB); with MONO_IOMAP that
-                // is the folder "Driver:".
-                Directory.CreateDirectory(hdd.Driver + ":\\");
+                // Recording files are named Driver + ":\" + file (CNVRDB); under MONO_IOMAP that is
+                // in the folder "Driver:".
+                Directory.CreateDirectory(hdd.Driver + ":");
                 DriveInfo drive = new DriveInfo(Path.GetFullPath(hdd.Driver));
                 CGlobal.HDDs.Add(new TxStruct.HDDInfo
                 {

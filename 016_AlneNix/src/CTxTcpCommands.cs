@@ -492,8 +492,9 @@ namespace AlneNix
                 ms.WriteInt32(info.EndTime);
                 ms.WriteByte((byte)info.SeekMode);
                 ms.WriteInt32(info.ActionSN);
-                ms.WriteByte((byte)info.PlayList.Count);
-                foreach (TxStruct.SyncPlay p in info.PlayList)
+                List<TxStruct.SyncPlay> list = info.PlayList ?? new List<TxStruct.SyncPlay>(); // play, pause, stop, speed and export name no cameras
+                ms.WriteByte((byte)list.Count);
+                foreach (TxStruct.SyncPlay p in list)
                 {
                     ms.WriteInt32(p.ShowNo);
                     ms.WriteInt32(p.RecNo);

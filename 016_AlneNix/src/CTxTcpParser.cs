@@ -2498,9 +2498,9 @@ namespace AlneNix
                 RecordInfo info = new RecordInfo();
                 info.mac = buf[start].ToString("X2") + buf[start + 1].ToString("X2") + buf[start + 2].ToString("X2") + buf[start + 3].ToString("X2") + buf[start + 4].ToString("X2") + buf[start + 5].ToString("X2");
                 start += 6;
-                info.uid = Encoding.UTF8.GetString(buf, start, 8);
+                info.uid = Encoding.UTF8.GetString(buf, start, 8).Trim('\0');
                 start += 8;
-                info.pwd = Encoding.UTF8.GetString(buf, start, 8);
+                info.pwd = Encoding.UTF8.GetString(buf, start, 8).Trim('\0');
                 start += 8;
                 int iNameLen = buf[start];
                 start++;

@@ -13,6 +13,20 @@ namespace AlneNix
         public event EH_ODINInfo OnODINShow;
 
         
+        /// <summary>
+        /// Mono 6.8 cannot open a pseudo-terminal (the watchdog stand-in's port): its DTR/RTS ioctl
+        /// fails there. Its MonoPosixHelper is pointed at stubs/native/serialpty.c when that lies
+        /// beside this assembly.
+        /// </summary>
+        [System.Runtime.InteropServices.DllImport("__Internal")]
+        private static extern void mono_dllmap_insert(IntPtr assembly, string dll, string func, string tdll, string tfunc);
+        static CTxUsbWatchDog()
+        {
+            string shim = System.IO.Path.Combine(System.IO.Path.GetDirectoryName(typeof(CTxUsbWatchDog).Assembly.Location), "libserialpty.so");
+            if (Type.GetType("Mono.Runtime") != null && System.IO.File.Exists(shim))
+                mono_dllmap_insert(IntPtr.Zero, "MonoPosixHelper", null, shim, null);
+        }
+
         public CTxUsbWatchDog()
         {
             m_Port = new SerialPort();
@@ -120,8 +134,11 @@ namespace AlneNix
 
             bool retval = false;
 
-            // The name must match an entry from GetPortNames exactly, including case.
+            // The name must match an entry from GetPortNames exactly, including case. Mono lists
+            // only /dev/ttyS*, ttyUSB* and ttyACM*, so a device given by its path is taken too.
             string[] PortNames = SerialPort.GetPortNames();
+            if (System.IO.File.Exists(PortName))
+                PortNames = new string[] { PortName };
 
             foreach (string name in PortNames)
             {
@@ -181,6 +198,13 @@ namespace AlneNix
 
                 // Attach a method to be called when there is data waiting in the port's buffer
                 m_Port.DataReceived += new System.IO.Ports.SerialDataReceivedEventHandler(m_Port_DataReceived);
+                // Mono raises no DataReceived for serial ports: there a thread calls the handler
+                // while bytes are waiting, until the port closes.
+                if (Type.GetType("Mono.Runtime") != null)
+                {
+                    SerialPort port = m_Port;
+                    new System.Threading.Thread(() => { try { while (port.IsOpen) { if (port.BytesToRead > 0) m_Port_DataReceived(port, null); else System.Threading.Thread.Sleep(5); } } catch (Exception) { } }) { IsBackground = true }.Start();
+                }
 
                 // The board must answer @R2 here. That answer also loads m_WatchDogTimer, which is
                 // then written back with power-on enabled.

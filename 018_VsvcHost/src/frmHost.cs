@@ -261,8 +261,9 @@ namespace VsvcHost
             try
             {
                 // GetProcessById throws once the parent is gone, and the catch closes this helper.
+                // Mono keeps handing out a process it has handed out before: HasExited tells.
                 Process p = Process.GetProcessById(_process_id);
-                if (p == null)
+                if (p == null || p.HasExited)
                 {
                     Close();
                 }

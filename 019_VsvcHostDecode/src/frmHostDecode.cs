@@ -248,10 +248,10 @@ namespace VsvcHostDecode
             try
             {
                 // GetProcessById throws when no process has that id. The catch then closes the
-                // form.
+                // form. Mono keeps handing out a process it has handed out before: HasExited tells.
                 Process process = Process.GetProcessById(_process_id);
 
-                if (process == null)
+                if (process == null || process.HasExited)
                 {
                     this.Close();                    
                 }

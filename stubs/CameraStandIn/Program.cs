@@ -4,6 +4,9 @@
 //
 //   mono CameraStandIn.exe [--rtsp-port 8554] [--user admin] [--password admin] [--auth digest|basic]
 //                          [--clip clip.h264|x.h265] [--fps 5] [--audio tone.ulaw|tone.alaw]
+//                          [--tx-port 34100] [--size 176x144]
+// --tx-port serves the camera's own protocol (TxCameraServer) with the same user, clip and fps;
+// --size is the clip's picture size that it reports.
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -19,6 +22,7 @@ namespace CameraStandIn
             {
                 { "rtsp-port", "8554" }, { "user", "admin" }, { "password", "admin" }, { "auth", "digest" },
                 { "clip", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "clip.h264") }, { "fps", "5" }, { "audio", null },
+                { "tx-port", "34100" }, { "size", "176x144" },
             };
             for (int i = 0; i + 1 < args.Length; i += 2)
             {
@@ -33,6 +37,10 @@ namespace CameraStandIn
             var rtsp = new RtspServer(int.Parse(o["rtsp-port"]), o["user"], o["password"], o["auth"], new Clip(o["clip"]), int.Parse(o["fps"]), o["audio"]);
             rtsp.Start();
             Console.WriteLine("RTSP on rtsp://127.0.0.1:{0}/ (user {1})", rtsp.Port, o["user"]);
+            string[] size = o["size"].Split('x');
+            var tx = new TxCameraServer(int.Parse(o["tx-port"]), o["user"], o["password"], new Clip(o["clip"]), int.Parse(o["fps"]), int.Parse(size[0]), int.Parse(size[1]));
+            tx.Start();
+            Console.WriteLine("Camera protocol on 127.0.0.1:{0}", tx.Port);
             Thread.Sleep(Timeout.Infinite);
         }
     }

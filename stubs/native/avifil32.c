@@ -270,8 +270,17 @@ int32_t AVIFileOpen(AviFile **ppfile, const char *path, uint32_t mode, int32_t c
 {
     AviFile *f;
     int32_t err = AVIERR_OK;
+    char mapped[4096];
     (void)clsidHandler;
     if (!ppfile || !path) return AVIERR_BADPARAM;
+    /* Under MONO_IOMAP, Mono's own file calls read '\' as '/' (016 names recordings Driver + ":\" +
+       file); so does this, so that both reach the same file. */
+    if (getenv("MONO_IOMAP") && strlen(path) < sizeof mapped) {
+        char *c;
+        strcpy(mapped, path);
+        for (c = mapped; *c; c++) if (*c == '\\') *c = '/';
+        path = mapped;
+    }
     *ppfile = NULL;
     if (!(f = calloc(1, sizeof *f))) return AVIERR_MEMORY;
     f->refs = 1;

@@ -123,7 +123,7 @@ namespace TxComponent
             set { _IsDebug = value; }
         }
 
-        TxEnum.PlaySpeed _Speed = TxEnum.PlaySpeed.x1;
+        TxEnum.PlaySpeed _Speed = TxEnum.PlaySpeed.X1;
         public TxEnum.PlaySpeed Speed
         {
             get { return _Speed; }
@@ -136,7 +136,7 @@ namespace TxComponent
         }
         bool _ShowSpeed = true;
 
-        TxEnum.PlayStreamType _PlayStreamType = TxEnum.PlayStreamType.Single;
+        TxEnum.PlayStreamType _PlayStreamType = TxEnum.PlayStreamType.Stream_B;
 
         /// <summary>
         /// Frames waiting to be decoded. DecodeProc peeks at the head and Decode removes it. All
@@ -171,7 +171,7 @@ namespace TxComponent
         List<TxStruct.FramePackage> _ReverseFrameBufferList = new List<TxStruct.FramePackage>();
 
         Graphics _DisplayGraphic;
-        TxEnum.PlaybackWay _Way = TxEnum.PlaybackWay.Single;
+        TxEnum.PlaybackWay _Way = TxEnum.PlaybackWay.Forward;
 
         bool _IsNoFrame = false;
 
@@ -186,7 +186,7 @@ namespace TxComponent
         CDisplayInfo _diLastRender = null;
         int _InterBuffer = 0;
 
-        CAdpcm _adpcm = new CAdpcm(16);
+        CAdpcm.clsAdpcm _adpcm = new CAdpcm.clsAdpcm(16);
         CWin32.SetBufferCallback _setBufferCallback;
         Queue<byte[]> _WaveDataQueue = new Queue<byte[]>();
 
@@ -397,7 +397,7 @@ namespace TxComponent
                     if (_AviExportFPS == 0)
                         _AviExportFPS = frame.Tail.FPS;
                     CAvi.fccCodec fcc = CAvi.fccCodec.H264;
-                    if (frame.Tail.CodecMap == (int)TxEnum.RecVideoCodec.rvcIPPMp4)
+                    if (frame.Tail.CodecMap == (int)TxEnum.RecVideoCodec.HEVC)
                     {
                         fcc = CAvi.fccCodec.HEVC;
                     }
@@ -1159,7 +1159,7 @@ namespace TxComponent
                 AddExportFrame(frame);
             // Audio is played only at normal speed. At other speeds the samples would not match
             // the video timing, so they are dropped.
-            if (_AudioOn & _Speed == TxEnum.PlaySpeed.x1)
+            if (_AudioOn & _Speed == TxEnum.PlaySpeed.X1)
             {
                 try
                 {
@@ -1189,7 +1189,7 @@ namespace TxComponent
                     {
                         switch (((TxEnum.RecAudioCodec)frame.Tail.FormatMap))
                         {
-                            case TxEnum.RecAudioCodec.racADPCM:
+                            case TxEnum.RecAudioCodec.ADPCM:
                                 {
                                     if (size != 2003 && size != 178) break;
 
@@ -1207,12 +1207,12 @@ namespace TxComponent
 
                                     break;
                                 }
-                            case TxEnum.RecAudioCodec.racPCMA:
+                            case TxEnum.RecAudioCodec.PCMA:
                                 byte[] decodeDataA = CPCMA.decode(frame.data);
                                 if (m_Fifo != null)
                                     m_Fifo.Write(decodeDataA, 0, decodeDataA.Length);
                                 break;
-                            case TxEnum.RecAudioCodec.racPCMU:
+                            case TxEnum.RecAudioCodec.PCMU:
                                 byte[] decodeDataU = CPCMU.decode(frame.data);
                                 if (m_Fifo != null)
                                     m_Fifo.Write(decodeDataU, 0, decodeDataU.Length);
@@ -1299,11 +1299,11 @@ namespace TxComponent
                         switch (_VideoDecodeMode)
                         {
                             case VideoDecodeModes.IPP:
-                                if ((_PlayStreamType == TxEnum.PlayStreamType.Single) ||
-                                    (_PlayStreamType == TxEnum.PlayStreamType.Pair))
+                                if ((_PlayStreamType == TxEnum.PlayStreamType.Stream_B) ||
+                                    (_PlayStreamType == TxEnum.PlayStreamType.Stream_BS))
 
                                 {
-                                    if (frame.Mode == CTxTcp.PlayActionCode.paReverse)
+                                    if (frame.Mode == CTxTcp.PlayActionCode.Play_Sync_Backward)
                                     {
                                         if (frame.Reverse)
                                         {
@@ -1328,10 +1328,10 @@ namespace TxComponent
                                 {
                                     switch (frame.Mode)
                                     {
-                                        case CTxTcp.PlayActionCode.paForward:
+                                        case CTxTcp.PlayActionCode.Play_Sync_Forward:
                                             Decode(frame);
                                             break;
-                                        case CTxTcp.PlayActionCode.paReverse:
+                                        case CTxTcp.PlayActionCode.Play_Sync_Backward:
                                             if (frame.Reverse)
                                             {
                                                 if (_DisplayList.Count < InterPolationFrames)
@@ -1359,8 +1359,8 @@ namespace TxComponent
                                                 }
                                             }
                                             break;
-                                        case CTxTcp.PlayActionCode.paStep_Forward:
-                                        case CTxTcp.PlayActionCode.paStep_Reverse:
+                                        case CTxTcp.PlayActionCode.Play_Sync_SeekFrame:
+                                        case CTxTcp.PlayActionCode.Play_Sync_Seek:
                                             Decode(frame);
                                             break;
                                     }
@@ -1370,7 +1370,7 @@ namespace TxComponent
                                 {
                                     switch (frame.Mode)
                                     {
-                                        case CTxTcp.PlayActionCode.paReverse:
+                                        case CTxTcp.PlayActionCode.Play_Sync_Backward:
                                             {
                                                 if (frame.Reverse)
                                                 {
@@ -1492,8 +1492,8 @@ namespace TxComponent
 
                     if (res >= 0 || res == -11)
                     {
-                        if (((frame.Flag & CNVRClientRead.PackageFlag.IpcTripo) == CNVRClientRead.PackageFlag.IpcTripo) ||
-                            ((frame.Flag & CNVRClientRead.PackageFlag.IpcQuad) == CNVRClientRead.PackageFlag.IpcQuad))
+                        if (((frame.Flag & CNVRClientRead.PackageFlag.ShowBackgroundImage) == CNVRClientRead.PackageFlag.ShowBackgroundImage) ||
+                            ((frame.Flag & CNVRClientRead.PackageFlag.Show) == CNVRClientRead.PackageFlag.Show))
                         {
                             _diDecode.RectList = frame.RectList;
                             _diDecode.Tail = frame.Tail;
@@ -1508,11 +1508,11 @@ namespace TxComponent
                             _diDecode.motionEnhancedInfo = frame.motionEnhancedInfo;
                             _diDecode.lprInfos = frame.lprInfos;
                             _diDecode.cardText = frame.cardText;
-                            if ((frame.Flag & CNVRClientRead.PackageFlag.IpcTripo) == CNVRClientRead.PackageFlag.IpcTripo)
+                            if ((frame.Flag & CNVRClientRead.PackageFlag.ShowBackgroundImage) == CNVRClientRead.PackageFlag.ShowBackgroundImage)
                             {
                                 StretchAndDrawToPictureBox_IPP(_diDecode, true, frame);
                             }
-                            else if ((frame.Flag & CNVRClientRead.PackageFlag.IpcQuad) == CNVRClientRead.PackageFlag.IpcQuad)
+                            else if ((frame.Flag & CNVRClientRead.PackageFlag.Show) == CNVRClientRead.PackageFlag.Show)
                             {
                                 StretchAndDrawToPictureBox_IPP(_diDecode, false, frame);
                             }
@@ -1869,6 +1869,7 @@ namespace TxComponent
                     int hdrHeight = Marshal.ReadInt32(di.HdrPtr, 8);
                     Rectangle rc = GetShowRect(hdrWidth, hdrHeight);
                     _diRender.rc = rc;
+                    System.IO.File.AppendAllText("/tmp/txcomponent-helper-scratch/dbg.txt", string.Format("show{0} disp {1}x{2} src {3}x{4} dsthdr {5}x{6} bmp {7}x{8} rc {9} t{10}\n", _ShowNo, DisplayWidth, DisplayHeight, hdrWidth, hdrHeight, Marshal.ReadInt32(_diRender.HdrPtr,4), Marshal.ReadInt32(_diRender.HdrPtr,8), _diRender.bmp.Width, _diRender.bmp.Height, rc, Thread.CurrentThread.ManagedThreadId));
                     BitmapData bmpData = _diRender.bmp.LockBits(new Rectangle(0, 0, _diRender.bmp.Width, _diRender.bmp.Height), ImageLockMode.WriteOnly, PixelFormat.Format24bppRgb);
 
                     try
@@ -2233,7 +2234,7 @@ namespace TxComponent
         /// </summary>
         private bool IsRenderReverse()
         {
-            return (_Way == TxEnum.PlaybackWay.Backward) && (_Speed == TxEnum.PlaySpeed.x1);
+            return (_Way == TxEnum.PlaybackWay.Backward) && (_Speed == TxEnum.PlaySpeed.X1);
         }
 
         #region void Reset()
@@ -2623,9 +2624,9 @@ namespace TxComponent
         {
             if (DRAW_PARAMS.Count <= 0)
             {
-                DRAW_PARAMS.Add(IVSTypes.AI, new CDRAW_PARAMS(Pens.Red, Brushes.Red));
-                DRAW_PARAMS.Add(IVSTypes.MD, new CDRAW_PARAMS(Pens.Green, Brushes.Green));
-                DRAW_PARAMS.Add(IVSTypes.SOD, new CDRAW_PARAMS(Pens.Blue, Brushes.Blue));
+                DRAW_PARAMS.Add(IVSTypes.ObjectDetect, new CDRAW_PARAMS(Pens.Red, Brushes.Red));
+                DRAW_PARAMS.Add(IVSTypes.Motion, new CDRAW_PARAMS(Pens.Green, Brushes.Green));
+                DRAW_PARAMS.Add(IVSTypes.Abandon, new CDRAW_PARAMS(Pens.Blue, Brushes.Blue));
                 DRAW_PARAMS.Add(IVSTypes.LPR, new CDRAW_PARAMS(Pens.Red, Brushes.Green));
             }
             if (DRAW_PARAMS.ContainsKey(ivsType))
@@ -2647,13 +2648,13 @@ namespace TxComponent
                 string txt = string.Empty;
                 switch (type)
                 {
-                    case IVSTypes.MovingObject:
+                    case IVSTypes.PeopleCounting:
                         if (ori.isMask) txt = "Mask";
                         break;
                     case IVSTypes.Flame:
                         switch (ori.flameType)
                         {
-                            case CObjectRectInfo.FlameROITypes.Fire: txt = "Flame"; break;
+                            case CObjectRectInfo.FlameROITypes.Flame: txt = "Flame"; break;
                             case CObjectRectInfo.FlameROITypes.Smoke: txt = "Smoke"; break;
                         }
                         break;
@@ -2741,7 +2742,7 @@ namespace TxComponent
             var size = g.MeasureString(msg, font);
 
             {
-                if (_ShowSpeed & _Speed != TxEnum.PlaySpeed.x1)
+                if (_ShowSpeed & _Speed != TxEnum.PlaySpeed.X1)
                 {
                     DrewText(g, font, INSET, h - fontY.ToSize().Height, Brushes.Blue, System.Convert.ToInt32(_Speed).ToString() + "x");
                 }

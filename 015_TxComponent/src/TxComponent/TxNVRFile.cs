@@ -285,7 +285,7 @@ namespace TxComponent
         }
         long _TicksPerSecond = 0;
 
-        TxEnum.PlayStreamType _PlayStreamType = TxEnum.PlayStreamType.Master;
+        TxEnum.PlayStreamType _PlayStreamType = TxEnum.PlayStreamType.Stream_B;
         /// <summary>
         /// 設定檔案格式
         /// </summary>
@@ -359,7 +359,6 @@ namespace TxComponent
         public void Forward()
         {
             // Speed steps X1 → X2 → X4 → X8 and stops at X8. Backward steps down and stops at X1.
-            // NoDrop is left unchanged by both.
             switch (_Speed)
             {
                 case TxEnum.PlaySpeed.X1:
@@ -749,7 +748,7 @@ namespace TxComponent
 
 
         #region Audio
-        TxAudioLib.CAdpcm _adpcm = new TxAudioLib.CAdpcm(16);
+        CAdpcm.clsAdpcm _adpcm = new CAdpcm.clsAdpcm(16);
         Queue<byte[]> _WaveDataQueue = new Queue<byte[]>();
         #endregion
 
@@ -950,7 +949,7 @@ namespace TxComponent
 
         bool IsRenderReverse()
         {
-            return _Way == TxEnum.PlaybackWay.Reverse && _Speed == TxEnum.PlaySpeed.X1;
+            return _Way == TxEnum.PlaybackWay.Backward && _Speed == TxEnum.PlaySpeed.X1;
         }
 
         void Reset()
@@ -1039,7 +1038,7 @@ namespace TxComponent
             }
             catch (Exception ex)
             {
-                CLog.WriteLine(AlneNix.CLog.LogType.Debug, "TXNVRFile::ShowStatusPic msg={0}", ex.Message);
+                CLog.WriteLine(AlneNix.CLog.LogType.Info, "TXNVRFile::ShowStatusPic msg={0}", ex.Message);
             }
 
         }
@@ -1183,7 +1182,7 @@ namespace TxComponent
             }
             catch (Exception ex)
             {
-                CLog.WriteLine(AlneNix.CLog.LogType.Debug, "TXNVRFile::SetButtenEnable msg={0}", ex.Message);
+                CLog.WriteLine(AlneNix.CLog.LogType.Info, "TXNVRFile::SetButtenEnable msg={0}", ex.Message);
             }
         }
 
@@ -1294,8 +1293,8 @@ namespace TxComponent
         #region ToolBar Button
         private void btnPlay_Click(object sender, EventArgs e)
         {
-            Seek(TxEnum.PlaySeekMode.Normal, sliderTime.Value);
-            Play(sliderTime.Value, TxEnum.PlaybackWay.Play);
+            Seek(TxEnum.PlaySeekMode.Farward, sliderTime.Value);
+            Play(sliderTime.Value, TxEnum.PlaybackWay.Forward);
 
             picDisplay.Focus();
         }
@@ -1355,7 +1354,7 @@ namespace TxComponent
             }
             catch (Exception ex)
             {
-                CLog.WriteLine(AlneNix.CLog.LogType.Debug, "TXNVRFile::ChangePosition msg={0}", ex.Message);
+                CLog.WriteLine(AlneNix.CLog.LogType.Info, "TXNVRFile::ChangePosition msg={0}", ex.Message);
             }
         }
 
@@ -1369,7 +1368,7 @@ namespace TxComponent
             {
                 Pause();
 
-                Seek(TxEnum.PlaySeekMode.Normal, sliderTime.Value);
+                Seek(TxEnum.PlaySeekMode.Farward, sliderTime.Value);
                 Forward();
                 btnPlay.PerformClick();
             }
@@ -1381,7 +1380,7 @@ namespace TxComponent
             {
                 Pause();
 
-                Seek(TxEnum.PlaySeekMode.Reverse, sliderTime.Value);
+                Seek(TxEnum.PlaySeekMode.Backward, sliderTime.Value);
                 Backward();
 
                 btnPlay.PerformClick();
@@ -1403,7 +1402,7 @@ namespace TxComponent
         private void sliderTime_MouseUp(object sender, MouseEventArgs e)
         {
             ClearFrame();
-            Seek(TxEnum.PlaySeekMode.Normal, sliderTime.Value);
+            Seek(TxEnum.PlaySeekMode.Farward, sliderTime.Value);
             lblSeekTime.Visible = false;
         }
 
@@ -1414,7 +1413,7 @@ namespace TxComponent
                 // The slider value is a UTC Unix timestamp in seconds, shown in local time.
                 DateTime st = CNVRTime.TimeStampToDateTime(sliderTime.Value);//UTC時間輸入
                 lblSeekTime.Text = st.ToLocalTime().ToString("yyyy-MM-dd HH:mm:ss");
-                Seek(TxEnum.PlaySeekMode.Normal, sliderTime.Value);
+                Seek(TxEnum.PlaySeekMode.Farward, sliderTime.Value);
             }
         }
         #endregion
@@ -1422,12 +1421,12 @@ namespace TxComponent
         #region 滑鼠右鍵
         private void cms_PB_Play_Click(object sender, EventArgs e)
         {
-            Play(sliderTime.Value, TxEnum.PlaybackWay.Play);
+            Play(sliderTime.Value, TxEnum.PlaybackWay.Forward);
         }
 
         private void cms_PB_PlayBackward_Click(object sender, EventArgs e)
         {
-            Play(sliderTime.Value, TxEnum.PlaybackWay.Reverse);
+            Play(sliderTime.Value, TxEnum.PlaybackWay.Backward);
         }
 
         private void cms_PB_Pause_Click(object sender, EventArgs e)
@@ -1463,8 +1462,6 @@ namespace TxComponent
                     break;
                 case TxEnum.PlaySpeed.X8:
                     cms_PB_Speed_8.Checked = true;
-                    break;
-                case TxEnum.PlaySpeed.NoDrop:
                     break;
             }
 
@@ -1515,18 +1512,18 @@ namespace TxComponent
         }
         private void cms_PB_Seek_VF_Click(object sender, EventArgs e)
         {
-            Seek(TxEnum.PlaySeekMode.Normal, sliderTime.Value);
+            Seek(TxEnum.PlaySeekMode.Farward, sliderTime.Value);
         }
 
         private void cms_PB_Seek_VB_Click(object sender, EventArgs e)
         {
-            Seek(TxEnum.PlaySeekMode.Reverse, sliderTime.Value);
+            Seek(TxEnum.PlaySeekMode.Backward, sliderTime.Value);
         }
         #endregion
 
         private void cms_PB_Stream_Master_Click(object sender, EventArgs e)
         {
-            PlayStreamType = TxEnum.PlayStreamType.Master;
+            PlayStreamType = TxEnum.PlayStreamType.Stream_B;
 
             cms_PB_Stream_Master.Checked = true;
             cms_PB_Stream_Slave.Checked = false;
@@ -1534,7 +1531,7 @@ namespace TxComponent
 
         private void cms_PB_Stream_Slave_Click(object sender, EventArgs e)
         {
-            PlayStreamType = TxEnum.PlayStreamType.Slave;
+            PlayStreamType = TxEnum.PlayStreamType.Stream_S;
 
             cms_PB_Stream_Master.Checked = false;
             cms_PB_Stream_Slave.Checked = true;
@@ -1547,7 +1544,7 @@ namespace TxComponent
 
         private void cms_AviExportStart_Click(object sender, EventArgs e)
         {
-            AviExportStart("D:\\123456789.avi", 1275976800, 1275977400, TxEnum.PlayStreamType.Master, true);
+            AviExportStart("D:\\123456789.avi", 1275976800, 1275977400, TxEnum.PlayStreamType.Stream_B, true);
         }
 
         private void cmsAviExportStartToolStripMenuItem_Click(object sender, EventArgs e)

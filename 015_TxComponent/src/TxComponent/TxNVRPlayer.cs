@@ -8,8 +8,8 @@ using System.Runtime.InteropServices;
 using System.Text;
 using System.Threading;
 using AlneNix;
-using AlneNix.TxEnum;
-using AlneNix.TxStruct;
+using static AlneNix.TxEnum;
+using static AlneNix.TxStruct;
 using static AlneNix.CNVRClientRead;
 using static AlneNix.CTxTcp;
 using static AlneNix.CTxTcpParser;
@@ -138,7 +138,7 @@ namespace TxComponent {
 
 		private Thread _ThreadVideo = null;
 		private bool _TheardVideoFlag = false;
-		private AlneNix.CTxTcp.PlayActionCode _PlayActionCode = AlneNix.CTxTcp.PlayActionCode.PD_Open;
+		private AlneNix.CTxTcp.PlayActionCode _PlayActionCode = AlneNix.CTxTcp.PlayActionCode.Play_Open;
 		private int _ActionSN = 0;
 		private Thread _ThreadSayHello = null;
 		private AutoResetEvent _VideoEvent = new AutoResetEvent(false);
@@ -164,9 +164,9 @@ namespace TxComponent {
 
         bool _ssl = false;
 
-        private PlaySpeed _playSpeed = PlaySpeed.PlaySpeed_1;
+        private PlaySpeed _playSpeed = PlaySpeed.X1;
 
-        private PlayActionCode _prePlayActionCode = AlneNix.CTxTcp.PlayActionCode.PD_PlaySyncForward;
+        private PlayActionCode _prePlayActionCode = AlneNix.CTxTcp.PlayActionCode.Play_Sync_Forward;
 
         private int _LastReceiveFrameTime = 0;
         private List<FramePackage> _fpBufferList = null;
@@ -518,14 +518,14 @@ namespace TxComponent {
 		/// 回應音訊
 		/// </summary>
 		public event EH_COM_AudioFrame OnAudioFrame = null;
-        private void Parser_OnResponseAudioFrame(AudioFrameInfo frame)
+        private void Parser_OnResponseAudioFrame(CTxTcpParser.AudioFrameInfo frame)
         {
             GCHandle VideoHandle = GCHandle.Alloc(frame.Data, GCHandleType.Pinned);
             try
             {
                 FramePackage fp = new FramePackage();
 
-                fp.type = PackageType.Audio;
+                fp.type = TxEnum.PackageType.Audio;
 
                 if (frame.Length < 4 || frame.Length > frame.Data.Length)
                     return;
@@ -560,8 +560,8 @@ namespace TxComponent {
                 fp.ActionSN = frame.ActionCode;
                 fp.SecTick = frame.SecTick;
 
-                if ((fp.Flag & PackageFlag.Last) == PackageFlag.Last
-                    || (fp.Flag & PackageFlag.First) == PackageFlag.First)
+                if ((fp.Flag & PackageFlag.SendOneFrame) == PackageFlag.SendOneFrame
+                    || (fp.Flag & PackageFlag.SendStartFrame) == PackageFlag.SendStartFrame)
                 {
                     _fpBufferList = new List<FramePackage>();
                 }
@@ -572,8 +572,8 @@ namespace TxComponent {
                 }
                 _fpBufferList.Add(fp);
 
-                if ((fp.Flag & PackageFlag.Last) == PackageFlag.Last
-                    || (fp.Flag & PackageFlag.Backward) == PackageFlag.Backward)
+                if ((fp.Flag & PackageFlag.SendOneFrame) == PackageFlag.SendOneFrame
+                    || (fp.Flag & PackageFlag.SendEndFrame) == PackageFlag.SendEndFrame)
                 {
                     lock (_SecordVideoFrameList)
                     {
@@ -604,14 +604,14 @@ namespace TxComponent {
 		/// 回應影像
 		/// </summary>
 		public event EH_COM_VideoFrame OnVideoFrame = null;
-        private void Parser_OnResponseVideoFrame(VideoFrameInfo frame)
+        private void Parser_OnResponseVideoFrame(CTxTcpParser.VideoFrameInfo frame)
         {
             GCHandle VideoHandle = GCHandle.Alloc(frame.Data, GCHandleType.Pinned);
             try
             {
                 FramePackage fp = new FramePackage();
 
-                fp.type = PackageType.Video;
+                fp.type = TxEnum.PackageType.Video;
 
                 fp.ShowNo = frame.ShowNo;
                 fp.RecNo = frame.RecNo;
@@ -661,8 +661,8 @@ namespace TxComponent {
                     ParseRecTags(frame.Data, StartPos, len, ref fp);
                 }
 
-                if ((fp.Flag & PackageFlag.Last) == PackageFlag.Last
-                    || (fp.Flag & PackageFlag.First) == PackageFlag.First)
+                if ((fp.Flag & PackageFlag.SendOneFrame) == PackageFlag.SendOneFrame
+                    || (fp.Flag & PackageFlag.SendStartFrame) == PackageFlag.SendStartFrame)
                 {                    
                     _fpBufferList = new List<FramePackage>();
                 }
@@ -673,8 +673,8 @@ namespace TxComponent {
                 }
                 _fpBufferList.Add(fp);
 
-                if ((fp.Flag & PackageFlag.Last) == PackageFlag.Last
-                    || (fp.Flag & PackageFlag.Backward) == PackageFlag.Backward)
+                if ((fp.Flag & PackageFlag.SendOneFrame) == PackageFlag.SendOneFrame
+                    || (fp.Flag & PackageFlag.SendEndFrame) == PackageFlag.SendEndFrame)
                 {
                     lock (_SecordVideoFrameList)
                     {
@@ -857,10 +857,10 @@ namespace TxComponent {
                     byte[] Bytes = br.ReadBytes(byteLength);
                     switch (ivsType)
                     {
-                        case libIVSDataStruct.IVSTypes.IVSType_Covered:
+                        case libIVSDataStruct.IVSTypes.PeopleCounting:
                             info.isMask = Bytes[0] > 0;
                             break;
-                        case libIVSDataStruct.IVSTypes.IVSType_FLM:
+                        case libIVSDataStruct.IVSTypes.Flame:
                             info.flameType = (libIVSDataStruct.CObjectRectInfo.FlameROITypes)Bytes[0];
                             break;
                     }
@@ -969,6 +969,10 @@ namespace TxComponent {
 		/// 收到登入檢查結果
 		/// </summary>
 		public event EH_COM_Login OnLogin = null;		
+		private void Parser_OnLoginResponse(bool LoginOK)
+		{
+			if (OnLogin != null) OnLogin(this, new LoginEventArgs(LoginOK));
+		}
 
 		/// <summary>
 		/// 是否開啟此播放頁面
@@ -977,7 +981,7 @@ namespace TxComponent {
 		{
 			get
 			{
-				return _PlayActionCode != AlneNix.CTxTcp.PlayActionCode.PD_Open;
+				return _PlayActionCode != AlneNix.CTxTcp.PlayActionCode.Play_Open;
 			}
 		}
 
@@ -1002,7 +1006,7 @@ namespace TxComponent {
             playinfo.StartTime = StartTime;
             playinfo.EndTime = EndTime;
 
-            _PlayActionCode = PlayActionCode.PD_CH_Open;
+            _PlayActionCode = PlayActionCode.Play_Sync_Open;
 			_NVRClient.Cmd.NVR_SetPlayActionSync(_PlayActionCode, playinfo);
         }
 
@@ -1016,7 +1020,7 @@ namespace TxComponent {
             SyncPlayInfo playinfo = new SyncPlayInfo();
             playinfo.PlayList = GetSyncPlayList();
             playinfo.ActionSN = _ActionSN;
-            _NVRClient.Cmd.NVR_SetPlayActionSync(PlayActionCode.Change_ShowNo, playinfo);        
+            _NVRClient.Cmd.NVR_SetPlayActionSync(PlayActionCode.Play_Sync_ChangeShowNo, playinfo);        
         }
         
 		/// <summary>
@@ -1037,7 +1041,7 @@ namespace TxComponent {
 			SyncPlayInfo playinfo = new SyncPlayInfo();
 			playinfo.PlayList = sps;
 			playinfo.ActionSN = _ActionSN;
-			_NVRClient.Cmd.NVR_SetPlayActionSync(PlayActionCode.AddCam, playinfo);
+			_NVRClient.Cmd.NVR_SetPlayActionSync(PlayActionCode.Play_Sync_Add, playinfo);
         }
 
 		/// <summary>
@@ -1058,7 +1062,7 @@ namespace TxComponent {
 			SyncPlayInfo playinfo = new SyncPlayInfo();
 			playinfo.PlayList = sps;
 			playinfo.ActionSN = _ActionSN;
-			_NVRClient.Cmd.NVR_SetPlayActionSync(PlayActionCode.RemoveCam, playinfo);
+			_NVRClient.Cmd.NVR_SetPlayActionSync(PlayActionCode.Play_Sync_Remove, playinfo);
         }
         public void ExportPrivacy(int SeekTime)
         {
@@ -1091,10 +1095,10 @@ namespace TxComponent {
 			SyncPlayInfo playinfo = new SyncPlayInfo();
 			playinfo.SeekTime = SeekTime;
 			playinfo.ActionSN = _ActionSN;
-			_PlayActionCode = PlayActionCode.PD_Export;
+			_PlayActionCode = PlayActionCode.Play_Sync_Export;
 			_NVRClient.Cmd.NVR_SetPlayActionSync(_PlayActionCode, playinfo);
             //匯出時直接跳成32x播放速度
-			ChangeSpeed(AlneNix.TxEnum.PlaySpeed.PlaySpeed_32);
+			ChangeSpeed(AlneNix.TxEnum.PlaySpeed.X32);
         }
 
 		private List<SyncPlay> GetSyncPlayList()
@@ -1124,7 +1128,7 @@ namespace TxComponent {
 			SyncPlayInfo playinfo = new SyncPlayInfo();
 			playinfo.ActionSN = _ActionSN;
 			playinfo.PlayList = GetSyncPlayList();
-            _PlayActionCode = PlayActionCode.PD_CH_Close;
+            _PlayActionCode = PlayActionCode.Play_Sync_Close;
             _NVRClient.Cmd.NVR_SetPlayActionSync(_PlayActionCode, playinfo);            System.Threading.Thread.Sleep(300);
 
             ClearNVRDisplay();
@@ -1154,7 +1158,7 @@ namespace TxComponent {
 			playinfo.PlayList = GetSyncPlayList();
 			playinfo.SeekTime = SeekTime;
 			playinfo.ActionSN = _ActionSN;
-            _PlayActionCode = PlayActionCode.PD_Seek;
+            _PlayActionCode = PlayActionCode.Play_Sync_Seek;
 			_NVRClient.Cmd.NVR_SetPlayActionSync(_PlayActionCode, playinfo);
         }
 
@@ -1177,7 +1181,7 @@ namespace TxComponent {
             playinfo.StartTime = frameIndex;
             playinfo.ActionSN = _ActionSN;
 
-            _PlayActionCode = PlayActionCode.PD_SeekFrame;
+            _PlayActionCode = PlayActionCode.Play_Sync_SeekFrame;
             _NVRClient.Cmd.NVR_SetPlayActionSync(_PlayActionCode, playinfo);
 
         }
@@ -1192,13 +1196,13 @@ namespace TxComponent {
             switch (Way)
             {
                 case PlaybackWay.Forward:
-                    _PlayActionCode = PlayActionCode.PD_PlaySyncForward;
+                    _PlayActionCode = PlayActionCode.Play_Sync_Forward;
                     break;
                 case PlaybackWay.Backward:
-                    _PlayActionCode = PlayActionCode.PD_PlaySyncBackward;
+                    _PlayActionCode = PlayActionCode.Play_Sync_Backward;
                     break;
-                case PlaybackWay.Step:
-                    _PlayActionCode = PlayActionCode.PD_PlaySyncStep;
+                case PlaybackWay.Pause:
+                    _PlayActionCode = PlayActionCode.Play_Sync_Pause;
                     break;
             }
 
@@ -1230,7 +1234,7 @@ namespace TxComponent {
 			if (_dicDisplay.Count == 0) return;
 			SyncPlayInfo playinfo = new SyncPlayInfo();
 			playinfo.ActionSN = _ActionSN;
-			_PlayActionCode = PlayActionCode.PD_PlaySyncStep;
+			_PlayActionCode = PlayActionCode.Play_Sync_Pause;
             
             _NVRClient.Cmd.NVR_SetPlayActionSync(_PlayActionCode, playinfo);
         }
@@ -1242,7 +1246,7 @@ namespace TxComponent {
 		{
 			if (_NVRClient == null || _NVRClient.Cmd == null) return;
 			if (_dicDisplay.Count == 0) return;
-			if (_PlayActionCode == PlayActionCode.PD_Export)
+			if (_PlayActionCode == PlayActionCode.Play_Sync_Export)
 			{
 				foreach (TxNVRDisplay display in _dicDisplay.Values)
 				{
@@ -1260,7 +1264,7 @@ namespace TxComponent {
             _ActionSN++;
 			SyncPlayInfo playinfo = new SyncPlayInfo();
 			playinfo.ActionSN = _ActionSN;
-			_PlayActionCode = PlayActionCode.PD_Stop;
+			_PlayActionCode = PlayActionCode.Play_Sync_Stop;
 			_NVRClient.Cmd.NVR_SetPlayActionSync(_PlayActionCode, playinfo);
 		}
 
@@ -1284,26 +1288,26 @@ namespace TxComponent {
 			{
 				switch (speed)
 				{
-					case PlaySpeed.PlaySpeed_1:
-						_NVRClient.Cmd.NVR_SetPlayActionSync(PlayActionCode.PD_Speed_1, playinfo);
+					case PlaySpeed.X1:
+						_NVRClient.Cmd.NVR_SetPlayActionSync(PlayActionCode.Play_Sync_Speed_1, playinfo);
 						break;
-					case PlaySpeed.PlaySpeed_2:
-						_NVRClient.Cmd.NVR_SetPlayActionSync(PlayActionCode.PD_Speed_2, playinfo);
+					case PlaySpeed.X2:
+						_NVRClient.Cmd.NVR_SetPlayActionSync(PlayActionCode.Play_Sync_Speed_2, playinfo);
 						break;
-					case PlaySpeed.PlaySpeed_4:
-						_NVRClient.Cmd.NVR_SetPlayActionSync(PlayActionCode.PD_Speed_4, playinfo);
+					case PlaySpeed.X4:
+						_NVRClient.Cmd.NVR_SetPlayActionSync(PlayActionCode.Play_Sync_Speed_4, playinfo);
 						break;
-					case PlaySpeed.PlaySpeed_8:
-						_NVRClient.Cmd.NVR_SetPlayActionSync(PlayActionCode.PD_Speed_8, playinfo);
+					case PlaySpeed.X8:
+						_NVRClient.Cmd.NVR_SetPlayActionSync(PlayActionCode.Play_Sync_Speed_8, playinfo);
 						break;
-					case PlaySpeed.PlaySpeed_16:
-						_NVRClient.Cmd.NVR_SetPlayActionSync(PlayActionCode.PD_Speed_16, playinfo);
+					case PlaySpeed.X16:
+						_NVRClient.Cmd.NVR_SetPlayActionSync(PlayActionCode.Play_Sync_Speed_16, playinfo);
 						break;
-					case PlaySpeed.PlaySpeed_32:
-						_NVRClient.Cmd.NVR_SetPlayActionSync(PlayActionCode.PD_Speed_32, playinfo);
+					case PlaySpeed.X32:
+						_NVRClient.Cmd.NVR_SetPlayActionSync(PlayActionCode.Play_Sync_Speed_32, playinfo);
 						break;
-					case PlaySpeed.PlaySpeed_64:
-						_NVRClient.Cmd.NVR_SetPlayActionSync(PlayActionCode.PD_Speed_64, playinfo);
+					case PlaySpeed.X64:
+						_NVRClient.Cmd.NVR_SetPlayActionSync(PlayActionCode.Play_Sync_Speed_64, playinfo);
 						break;
 				}
 			}
@@ -1319,7 +1323,7 @@ namespace TxComponent {
 			playinfo.SeekTime = SeekTime;
 			playinfo.PlayList = GetSyncPlayList();
 			playinfo.ActionSN = _ActionSN;
-			_NVRClient.Cmd.NVR_SetPlayActionSync(PlayActionCode.PD_Ack, playinfo);
+			_NVRClient.Cmd.NVR_SetPlayActionSync(PlayActionCode.Play_Sync_VideoAck, playinfo);
 		}
 
 		private void ClearFrame()
@@ -1357,27 +1361,27 @@ namespace TxComponent {
                 mpf = 1000 * Convert.ToInt32(_playSpeed) / NUM_SEC_SPLIT;
                 switch (_PlayActionCode)
                 {
-                    case AlneNix.CTxTcp.PlayActionCode.PD_CH_Open:
+                    case AlneNix.CTxTcp.PlayActionCode.Play_Sync_Open:
                         break;
-                    case AlneNix.CTxTcp.PlayActionCode.PD_Seek:
+                    case AlneNix.CTxTcp.PlayActionCode.Play_Sync_Seek:
                         ProcSyncSeek(mpf);
                         break;
-                    case AlneNix.CTxTcp.PlayActionCode.PD_SeekFrame:
+                    case AlneNix.CTxTcp.PlayActionCode.Play_Sync_SeekFrame:
                         ProcSyncSeekFrame(mpf);
                         break;
-                    case AlneNix.CTxTcp.PlayActionCode.PD_PlaySyncForward:
+                    case AlneNix.CTxTcp.PlayActionCode.Play_Sync_Forward:
                         while (_FirstVideoFrameList.Count > 0 && _TheardVideoFlag)
                         {
                             ProcSyncPlayForward(mpf);
                         }
                         break;
-                    case AlneNix.CTxTcp.PlayActionCode.PD_PlaySyncBackward:
+                    case AlneNix.CTxTcp.PlayActionCode.Play_Sync_Backward:
                         while (_FirstVideoFrameList.Count > 0 && _TheardVideoFlag)
                         {
                             ProcSyncPlayBackward(mpf);
                         }
                         break;
-                    case AlneNix.CTxTcp.PlayActionCode.PD_Export:
+                    case AlneNix.CTxTcp.PlayActionCode.Play_Sync_Export:
                         while (_FirstVideoFrameList.Count > 0 && _TheardVideoFlag)
                         {
                             ProcSyncPlayExport(ticksPerSecond);
@@ -1421,7 +1425,7 @@ namespace TxComponent {
                 while (fpglist.Count > 0)
                 {
                     fp = fpglist[0];
-                    if ((fp.Flag & PackageFlag.AviOutOfRange) == PackageFlag.AviOutOfRange)
+                    if ((fp.Flag & PackageFlag.AviExportOutOfRange) == PackageFlag.AviExportOutOfRange)
                     {
                         if (_dicDisplay.ContainsKey(fp.ShowNo))
                         {
@@ -1431,7 +1435,7 @@ namespace TxComponent {
                             }
                         }
                     }
-                    else if ((fp.Flag & PackageFlag.PlayFileChenge) == PackageFlag.PlayFileChenge)
+                    else if ((fp.Flag & PackageFlag.Show) == PackageFlag.Show)
                     {
                         if (OnChangePosition != null)
                         {
@@ -1446,7 +1450,7 @@ namespace TxComponent {
                     Thread.Sleep(0);
                 }
 
-                double process = 1000 / beat - adt.GetElapsedTime();
+                double process = 1000 / beat - adt.GetElapsedTime(1000);
                 if (process >= 1)
                 {
                     Thread.Sleep((int)process);
@@ -1493,9 +1497,9 @@ namespace TxComponent {
                 }
                 switch (_playSpeed)
                 {
-                    case PlaySpeed.PlaySpeed_1:
-                    case PlaySpeed.PlaySpeed_2:
-                    case PlaySpeed.PlaySpeed_4:
+                    case PlaySpeed.X1:
+                    case PlaySpeed.X2:
+                    case PlaySpeed.X4:
                         if (_dicDisplay.Count == 1)
                         {
                             IsNormalPlayBackWard = true;
@@ -1524,7 +1528,7 @@ namespace TxComponent {
                         {
                             displaylist = display.GetDisplayList();
                             if (displaylist != null) break;
-                            if (_adtPB1.GetElapsedTime() >= 1000) break;//最多等待1秒，防止中斷。
+                            if (_adtPB1.GetElapsedTime(1000) >= 1000) break;//最多等待1秒，防止中斷。
                             Thread.Sleep(0);
                         }
                         if (displaylist == null)
@@ -1535,7 +1539,7 @@ namespace TxComponent {
                         while (displaylist.Count > 0)
                         {
                             var di = displaylist[0];
-                            if (di.SecTick <= _adtPB1.GetElapsedTime() * beat)
+                            if (di.SecTick <= _adtPB1.GetElapsedTime(1000) * beat)
                             {
                                 display.DrawToPictureBox(di, _RenderSync);
 
@@ -1549,7 +1553,7 @@ namespace TxComponent {
                         }
                         displaylist.Clear();
 
-                        double process = 1000 / beat - _adtPB1.GetElapsedTime();
+                        double process = 1000 / beat - _adtPB1.GetElapsedTime(1000);
                         if (process >= 1)
                         {
                             Thread.Sleep((int)process);
@@ -1558,13 +1562,13 @@ namespace TxComponent {
                 }
                 else
                 {
-                    while (fpglist.Count > 0 && _PlayActionCode == PlayActionCode.PD_PlaySyncBackward)
+                    while (fpglist.Count > 0 && _PlayActionCode == PlayActionCode.Play_Sync_Backward)
                     {
                         fp = fpglist[0];
 
-                        if (fp.SecTick <= adt.GetElapsedTime() * beat)
+                        if (fp.SecTick <= adt.GetElapsedTime(1000) * beat)
                         {
-                            if (fp.data != null && fp.Mode == PlayActionCode.PD_PlaySyncBackward
+                            if (fp.data != null && fp.Mode == PlayActionCode.Play_Sync_Backward
                             && _dicDisplay.ContainsKey(fp.ShowNo)
                             && fp.IsKeyFrame)
                             {
@@ -1666,7 +1670,7 @@ namespace TxComponent {
                         if (fp.IsKeyFrame == true)
                         {
                             PackageFlag flag = fp.Flag;
-                            fp.Flag = PackageFlag.KeyFrame;
+                            fp.Flag = PackageFlag.Only_Decode;
                             _dicDisplay[fp.ShowNo].AddVideoFrame(fp, true);
                             fp.Flag = flag;
                         }
@@ -1713,7 +1717,7 @@ namespace TxComponent {
                 }
 
                 FramePackage fp = new FramePackage();
-                while (_FrameQueue.Count > 0 && _PlayActionCode == PlayActionCode.PD_PlaySyncForward)
+                while (_FrameQueue.Count > 0 && _PlayActionCode == PlayActionCode.Play_Sync_Forward)
                 {
                     fp = _FrameQueue[0];
 
@@ -1733,10 +1737,10 @@ namespace TxComponent {
                     }
                     else
                     {
-                        long u32Elapsed = adt.GetElapsedTime() * beat;//圖片繪製時間累積。
+                        long u32Elapsed = adt.GetElapsedTime(1000) * beat;//圖片繪製時間累積。
                         if (fp.SecTick <= u32Elapsed)
                         {
-                            if (fp.Mode == PlayActionCode.PD_PlaySyncForward
+                            if (fp.Mode == PlayActionCode.Play_Sync_Forward
                             && fp.data != null && _dicDisplay.ContainsKey(fp.ShowNo))
                             {
                                 if (OnChangePosition != null)
@@ -1745,12 +1749,12 @@ namespace TxComponent {
                                 }
                                 if (_dicDisplay[fp.ShowNo].IsDisplay)
                                 {
-                                    if (fp.type == PackageType.Video)
+                                    if (fp.type == TxEnum.PackageType.Video)
                                     {
-                                        fp.Flag = PackageFlag.NotKeyFrame;
+                                        fp.Flag = PackageFlag.Show;
                                         if (_IFrame_Only)
                                         {
-                                            if (fp.type == PackageType.Video && fp.IsKeyFrame && _ActionSN == fp.ActionSN)
+                                            if (fp.type == TxEnum.PackageType.Video && fp.IsKeyFrame && _ActionSN == fp.ActionSN)
                                             {
                                                 _dicDisplay[fp.ShowNo].AddVideoFrame(fp, _RenderSync);
                                             }
@@ -1885,7 +1889,7 @@ namespace TxComponent {
         {
             if (NoFrameBlackScreen)
             {
-                if (_PlayActionCode == PlayActionCode.PD_PlaySyncForward || _PlayActionCode == PlayActionCode.PD_PlaySyncBackward)
+                if (_PlayActionCode == PlayActionCode.Play_Sync_Forward || _PlayActionCode == PlayActionCode.Play_Sync_Backward)
                 {
                     int[] keys = new int[_dicDisplay.Count];
                     _dicDisplay.Keys.CopyTo(keys,0);
