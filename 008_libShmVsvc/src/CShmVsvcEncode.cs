@@ -169,9 +169,8 @@ namespace libShmVsvc
             // The whole buffer is written. The helper uses the length field to find the used part.
             this._vsvc_client.Write(_io_buf, 0, _io_buf.Length);
             _event_client.Set();
-            // Mono shares no named event between processes, so the status bytes tell of the reply.
-            // The read below runs even after the 1 s timeout.
-            while (!_vsvc_client.CanRead && _sw.ElapsedMilliseconds < 1000) _event_host.WaitOne(1);
+            // The wait result is not checked, so the read below runs even after the 1 s timeout.
+            _event_host.WaitOne(1000);
             int _read_len = this._vsvc_client.Read(_io_buf, 0, _io_buf.Length);
             if (_read_len > 0)
             {

@@ -126,8 +126,7 @@ namespace VsvcHost
 
             Int32 data_len = 0;
             Int32 enc_type = 0;
-            // Named events reach no other process under Mono: a CanRead status byte tells of a request.
-            while (_encode_thread_falg && !_vsvc_host.CanRead) _event_client.WaitOne(1);
+            _event_client.WaitOne();
             _sw.Reset();
             _sw.Start();
 

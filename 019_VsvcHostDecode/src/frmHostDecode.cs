@@ -114,8 +114,7 @@ namespace VsvcHostDecode
 
             int total_len = 0;
             int frameType = 0;
-            // Named events reach no other process under Mono: a CanRead status byte tells of a request.
-            while (_decode_thread_falg && !_vsvc_host.CanRead) _event_client.WaitOne(1);
+            _event_client.WaitOne();
              
                
 

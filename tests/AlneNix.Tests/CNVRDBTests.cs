@@ -12,7 +12,7 @@ namespace AlneNix.Tests
     /// The recording index (CNVRDB) and the motion-block index (CMicroBlocksDB) both work on the
     /// disk list in CGlobal.HDDs, so these tests run one at a time.
     /// </summary>
-    [Collection("NVR globals")]
+    [Collection("CGlobal")]
     public class CNVRDBTests
     {
         private static string NewDir()

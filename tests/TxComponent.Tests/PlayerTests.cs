@@ -51,24 +51,34 @@ namespace TxComponent.Tests
             return bmp == null ? 0 : time;
         }
 
+        /// <summary>
+        /// The tile shows the clip's colour bars: across the picture cyan, magenta, blue, yellow,
+        /// green and red come in this order.
+        /// </summary>
+        static void AssertColourBars(TxNVRDisplay tile)
+        {
+            Bitmap bmp;
+            int time;
+            tile.GetCaptureBmp(out bmp, out time);
+            Color[] row = Enumerable.Range(0, bmp.Width).Select(x => bmp.GetPixel(x, bmp.Height / 3)).ToArray();
+            Predicate<Color>[] bars =
+            {
+                c => c.R < 80 && c.G > 180 && c.B > 180, c => c.R > 180 && c.G < 80 && c.B > 180,
+                c => c.R < 80 && c.G < 80 && c.B > 180, c => c.R > 180 && c.G > 180 && c.B < 80,
+                c => c.R < 80 && c.G > 180 && c.B < 80, c => c.R > 180 && c.G < 80 && c.B < 80,
+            };
+            int[] first = bars.Select(b => Array.FindIndex(row, b)).ToArray();
+            Assert.DoesNotContain(-1, first);
+            Assert.Equal(first.OrderBy(x => x), first);
+        }
+
         [Fact]
         public void PlayDecodesTheRecordedFramesOfEachCameraIntoItsTile()
         {
             _player.Play(NVRFixture.Time(2), TxEnum.PlaybackWay.Forward);
             Assert.True(NVRFixture.Pump(() => _tiles.All(t => Shown(t) >= NVRFixture.Time(3))));
             foreach (TxNVRDisplay tile in _tiles)
-            {
-                Bitmap bmp;
-                int time;
-                tile.GetCaptureBmp(out bmp, out time);
-                bmp.Save("/tmp/cap" + tile.ShowNo + ".png");
-                System.IO.File.WriteAllBytes("/tmp/txcomponent-helper-scratch/last" + tile.ShowNo + ".bmp", tile.LastBmpBuf);
-                // The clip's colour bars: a row across the picture shows blue, yellow and red.
-                var row = Enumerable.Range(0, bmp.Width).Select(x => bmp.GetPixel(x, bmp.Height / 3)).ToList();
-                Assert.Contains(row, c => c.B > 180 && c.R < 80 && c.G < 80);
-                Assert.Contains(row, c => c.R > 180 && c.G > 180 && c.B < 80);
-                Assert.Contains(row, c => c.R > 180 && c.G < 80 && c.B < 80);
-            }
+                AssertColourBars(tile);
         }
     }
 }

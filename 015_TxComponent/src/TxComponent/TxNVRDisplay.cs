@@ -1869,7 +1869,6 @@ namespace TxComponent
                     int hdrHeight = Marshal.ReadInt32(di.HdrPtr, 8);
                     Rectangle rc = GetShowRect(hdrWidth, hdrHeight);
                     _diRender.rc = rc;
-                    System.IO.File.AppendAllText("/tmp/txcomponent-helper-scratch/dbg.txt", string.Format("show{0} disp {1}x{2} src {3}x{4} dsthdr {5}x{6} bmp {7}x{8} rc {9} t{10}\n", _ShowNo, DisplayWidth, DisplayHeight, hdrWidth, hdrHeight, Marshal.ReadInt32(_diRender.HdrPtr,4), Marshal.ReadInt32(_diRender.HdrPtr,8), _diRender.bmp.Width, _diRender.bmp.Height, rc, Thread.CurrentThread.ManagedThreadId));
                     BitmapData bmpData = _diRender.bmp.LockBits(new Rectangle(0, 0, _diRender.bmp.Width, _diRender.bmp.Height), ImageLockMode.WriteOnly, PixelFormat.Format24bppRgb);
 
                     try
@@ -1924,7 +1923,7 @@ namespace TxComponent
                             // The resize handlers keep the panel at such sizes.
                             if (DisplayWidth % 4 == 0 && DisplayHeight % 4 == 0)
                             {
-                                bmpData = _diRender.bmp.LockBits(new Rectangle(0, 0, _diRender.bmp.Width, _diRender.bmp.Height), ImageLockMode.WriteOnly, PixelFormat.Format24bppRgb);
+                                bmpData = _diRender.bmp.LockBits(new Rectangle(0, 0, _diRender.bmp.Width, _diRender.bmp.Height), ImageLockMode.ReadOnly, PixelFormat.Format24bppRgb);
 
                                 try
                                 {
@@ -2040,7 +2039,7 @@ namespace TxComponent
                                     if (width % 4 == 0 && height % 4 == 0)
                                     {
                                         BitmapData bmpData = di.bmp.LockBits(new Rectangle(0, 0,
-                                            width, height), ImageLockMode.WriteOnly,
+                                            width, height), ImageLockMode.ReadOnly,
                                             PixelFormat.Format24bppRgb);
 
                                         try

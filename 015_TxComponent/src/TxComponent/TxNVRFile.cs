@@ -890,7 +890,7 @@ namespace TxComponent
                     
                     // Pixels are locked only for the blit and are unlocked even if the native call
                     // throws, because the exception is swallowed.
-                    BitmapData bmpData = di.bmp.LockBits(new Rectangle(0, 0, w, h), ImageLockMode.WriteOnly, PixelFormat.Format24bppRgb);
+                    BitmapData bmpData = di.bmp.LockBits(new Rectangle(0, 0, w, h), ImageLockMode.ReadOnly, PixelFormat.Format24bppRgb);
                     try
                     {
                         // This writes straight to the HDC of the Graphics created in the
