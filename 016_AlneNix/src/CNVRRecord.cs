@@ -95,7 +95,23 @@ namespace AlneNix
             }
         }
 
+        /// <summary>
+        /// A camera that cannot be reached (a bad address included) only shows as not connected
+        /// and is tried again by the timer.
+        /// </summary>
         private void Connect(RecCamera c)
+        {
+            try
+            {
+                ConnectCamera(c);
+            }
+            catch (Exception ex)
+            {
+                CLog.WriteLine(CLog.LogType.Execption, "Connect camera {0} failed: {1}", c.Settings.RecNo, ex.Message);
+            }
+        }
+
+        private void ConnectCamera(RecCamera c)
         {
             CConfig.WorkMacSettings s = c.Settings;
             c.LastFrame = DateTime.UtcNow;

@@ -55,16 +55,24 @@ namespace AlneNix
             CNVRDB.DBErrCode err = File.Exists(config.NVRDB) ? CNVRDB.Open(config.NVRDB) : CNVRDB.Create(config.NVRDB);
             if (err != CNVRDB.DBErrCode.OK)
                 throw new IOException("Cannot open the recording database " + config.NVRDB);
-            CAviWriteMgr.Init();
-
-            Recorder = new CNVRRecord();
-            Recorder.Start();
+            // New files are numbered on from the highest in the database (CNVRDB.GetWriteFile).
+            long no;
+            foreach (TxStruct.DBFileInfo fi in CNVRDB.GetFileList(0))
+            {
+                if (long.TryParse(Path.GetFileNameWithoutExtension(fi.FileName), out no) && no > CGlobal.MaxFileNo)
+                    CGlobal.MaxFileNo = no;
+            }
 
             Listener = new CNVRListener(config.Basic.TCPListenNum, new IPEndPoint(IPAddress.Any, config.Basic.TCPListenPort), CGlobal.nic != null ? CGlobal.nic.mac : "000000000000");
             Listener.OnListenerNotify += Listener_OnListenerNotify;
 
+            // Discovery queries are answered only while someone listens to OnDeviceResponse.
             BroadCast = new CBroadCastMgr(CTxUDPDefine.TypeIDs.WinNVR) { IsResponseAlive = true };
             BroadCast.OnDeviceResponse += (nic, info) => { };
+
+            CAviWriteMgr.Init();
+            Recorder = new CNVRRecord();
+            Recorder.Start();
 
             _StatusTimer = new Timer(o => BroadcastStatus(), null, 1000, 5000);
             CGlobal.SysCheckPoint.IsNVRService = true;
@@ -79,7 +87,11 @@ namespace AlneNix
             if (!CGlobal.SysCheckPoint.IsNVRService)
                 return;
             CGlobal.SysCheckPoint.IsNVRService = false;
-            _StatusTimer.Dispose();
+            using (ManualResetEvent done = new ManualResetEvent(false))
+            {
+                _StatusTimer.Dispose(done);
+                done.WaitOne();
+            }
             BroadCast.Dispose();
             Listener.OnListenerNotify -= Listener_OnListenerNotify;
             Listener.Dispose();
@@ -100,20 +112,28 @@ namespace AlneNix
         }
 
         /// <summary>
-        /// Tells every client the disks and the cameras (CNVRClient.CmdResponse_HDD_Cam_Status).
+        /// Tells every client the disks (sizes in GB) and the cameras (CNVRClient.CmdResponse_HDD_Cam_Status).
         /// </summary>
         private static void BroadcastStatus()
         {
-            List<TxStruct.ResponseHDStatusInfo> hds = new List<TxStruct.ResponseHDStatusInfo>();
-            foreach (TxStruct.HDDInfo hdd in CGlobal.HDDs.ToArray())
+            try
             {
-                hds.Add(new TxStruct.ResponseHDStatusInfo
+                List<TxStruct.ResponseHDStatusInfo> hds = new List<TxStruct.ResponseHDStatusInfo>();
+                foreach (TxStruct.HDDInfo hdd in CGlobal.HDDs.ToArray())
                 {
-                    Driver = hdd.Driver, Slot = hdd.Slot, Status = hdd.Status, Work = hdd.Work,
-                    TotalSpace = (int)(hdd.TotalSpace >> 30), AvailableSpace = (int)(hdd.FreeSpace >> 30),
-                });
+                    hds.Add(new TxStruct.ResponseHDStatusInfo
+                    {
+                        Driver = hdd.Driver, Slot = hdd.Slot, Status = hdd.Status, Work = hdd.Work,
+                        TotalSpace = (int)(hdd.TotalSpace >> 30), AvailableSpace = (int)(hdd.FreeSpace >> 30),
+                    });
+                }
+                Listener.Broadcast_HD_Cam_Status(hds, Recorder.CameraStatus, false, 0, 0, (byte)Listener.ClientCount, (byte)Listener.ClientPlaybackCount);
             }
-            Listener.Broadcast_HD_Cam_Status(hds, Recorder.CameraStatus, false, 0, 0, (byte)Listener.ClientCount, (byte)Listener.ClientPlaybackCount);
+            catch (Exception ex)
+            {
+                // A client may leave while the list is walked; the next round sends again.
+                CLog.WriteLine(CLog.LogType.Execption, "BroadcastStatus: {0}", ex.Message);
+            }
         }
     }
 }

@@ -193,6 +193,7 @@ namespace AlneNix
             Send(CTxTcp.PDDesc.Record_Info, ms => { ms.WriteByte((byte)sub); writePayload(ms); });
         }
 
+        public void NVR_GetStorageMacList() { SendRecordInfo(CTxTcp.RecordInfoDesc.GetStorageMacList, ms => { }); }
         public void NVR_ResponseRecCamMax(int max) { SendRecordInfo(CTxTcp.RecordInfoDesc.ResponseRecCamMax, ms => ms.WriteInt32(max)); }
         public void NVR_ResponseCMSSettings(int value) { SendRecordInfo(CTxTcp.RecordInfoDesc.ResponseCMSSettings, ms => ms.WriteInt32(value)); }
         public void NVR_ResponseIsRaid5(bool isRaid) { SendRecordInfo(CTxTcp.RecordInfoDesc.ResponseIsRaid5, ms => ms.WriteBoolean(isRaid)); }

@@ -28,6 +28,7 @@ namespace AlneNix.Tests
             Assert.Equal(CNVRDB.DBErrCode.OK, CNVRDB.Create(Path.Combine(_dir, "nvr.db")));
             CGlobal.HDDs.Clear();
             CGlobal.HDDs.Add(new HDDInfo { SerialNumber = 7, Driver = Path.Combine(_dir, "D"), Online = true, Status = TxEnum.HDStatus.Used, FreeSpace = 1L << 40 });
+            Directory.CreateDirectory(Path.Combine(_dir, "D:")); // the disk's folder when MONO_IOMAP reads "D:\file" as D:/file
             CGlobal.Config.BaseHDReserve = 0;
             CGlobal.Config.BaseFileSize = 200L * 1024 * 1024;
             CGlobal.Config.Redundant_MonitorMac = "AABBCCDDEEFF";

@@ -28,6 +28,7 @@ namespace AlneNix.Tests
             string dir = NewDir();
             CGlobal.HDDs.Clear();
             CGlobal.HDDs.Add(new TxStruct.HDDInfo { SerialNumber = 7, Driver = Path.Combine(dir, "E"), Online = true, FreeSpace = long.MaxValue / 2 });
+            Directory.CreateDirectory(Path.Combine(dir, "E:")); // the disk's folder when MONO_IOMAP reads "E:\file" as E:/file
             Assert.Equal(CNVRDB.DBErrCode.OK, CNVRDB.Create(Path.Combine(dir, "nvr.db")));
 
             // Two files on channel 1: the older one full, the newer one still being written.

@@ -1,8 +1,6 @@
 using System;
 using System.Collections.Generic;
-using System.Drawing;
 using System.IO;
-using System.Linq;
 using System.Net;
 using System.Net.Sockets;
 using System.Threading;
@@ -10,6 +8,8 @@ using System.Windows.Forms;
 using AlneNix;
 using CameraStandIn;
 using Xunit;
+
+[assembly: CollectionBehavior(DisableTestParallelization = true)]
 
 namespace TxComponent.Tests
 {
@@ -26,7 +26,21 @@ namespace TxComponent.Tests
         public readonly int Port;
         public readonly string Dir = Path.Combine(Path.GetTempPath(), "TxComponentTests-" + Guid.NewGuid().ToString("N"));
 
+        public static readonly Clip Clip = new Clip(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "clip.h264"));
+
         public static int Time(int second) { return (int)CNVRTime.DateTimeToTimeStamp(T0.AddSeconds(second)); }
+
+        /// <summary>Recorded picture i: the clip's picture i (looped) as Annex B.</summary>
+        public static byte[] Picture(int i)
+        {
+            var pic = new MemoryStream();
+            foreach (byte[] nal in Clip.Pictures[i % Clip.Pictures.Count])
+            {
+                pic.Write(new byte[] { 0, 0, 0, 1 }, 0, 4);
+                pic.Write(nal, 0, nal.Length);
+            }
+            return pic.ToArray();
+        }
 
         public NVRFixture()
         {
@@ -47,23 +61,12 @@ namespace TxComponent.Tests
                     Schedules = { new CConfig.ScheduleSettings { Weekly = 0x7F, StartTime = 0, EndTime = 86399 } } });
             CNVRService.Start(config);
 
-            var clip = new Clip(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "clip.h264"));
             for (int n = 0; n < Macs.Length; n++)
             {
                 var channel = new CNVRRecChannel(Macs[n], n + 1) { SelectType = TxEnum.VideoSelectType.Stream_Big, IsScheduleRecording = true, CameraName = "Cam" + (n + 1) };
                 for (int i = 0; i < Seconds * 5; i++)
-                {
-                    var pic = new MemoryStream();
-                    bool key = false;
-                    foreach (byte[] nal in clip.Pictures[i % clip.Pictures.Count])
-                    {
-                        key |= (nal[0] & 0x1f) == 5;
-                        pic.Write(new byte[] { 0, 0, 0, 1 }, 0, 4);
-                        pic.Write(nal, 0, nal.Length);
-                    }
-                    channel.AddFrame(new CNVRRecChannel.RecFrame { type = CNVRRecChannel.enumFrameType.MasterStrm, buf = pic.ToArray(), IFrame = key,
+                    channel.AddFrame(new CNVRRecChannel.RecFrame { type = CNVRRecChannel.enumFrameType.MasterStrm, buf = Picture(i), IFrame = i % 10 == 0,
                         Time = T0.AddMilliseconds(200 * i), Width = 176, Height = 144, RecFPS = 5, VideoCodec = TxEnum.RecVideoCodec.H264 }, false);
-                }
                 channel.ForceWrite();
                 for (int w = 0; w < 500 && CAviWriteMgr.WriteQueueCount > 0; w++) Thread.Sleep(10);
                 channel.Dispose();

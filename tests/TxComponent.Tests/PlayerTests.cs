@@ -1,7 +1,9 @@
 using System;
 using System.Collections.Generic;
 using System.Drawing;
+using System.IO;
 using System.Linq;
+using System.Threading;
 using System.Windows.Forms;
 using AlneNix;
 using Xunit;
@@ -14,12 +16,14 @@ namespace TxComponent.Tests
     [Collection("NVR")]
     public class PlayerTests : IDisposable
     {
+        readonly NVRFixture _nvr;
         readonly Form _form = new Form { Width = 400, Height = 200 };
         readonly TxNVRPlayer _player = new TxNVRPlayer();
         readonly List<TxNVRDisplay> _tiles = new List<TxNVRDisplay>();
 
         public PlayerTests(NVRFixture nvr)
         {
+            _nvr = nvr;
             for (int n = 0; n < NVRFixture.Macs.Length; n++)
             {
                 var tile = new TxNVRDisplay { ShowNo = n, RecNo = n + 1, MAC = NVRFixture.Macs[n], Left = n * 184, Width = 180, Height = 150 };
@@ -34,7 +38,7 @@ namespace TxComponent.Tests
             Assert.True(login);
             foreach (TxNVRDisplay tile in _tiles)
                 _player.AddNVRDisplay(tile);
-            _player.Open(NVRFixture.Time(0), NVRFixture.Time(NVRFixture.Seconds), NVRFixture.Time(0));
+            _player.Open(NVRFixture.Time(0), NVRFixture.Time(NVRFixture.Seconds - 1), NVRFixture.Time(0));
         }
 
         public void Dispose()
@@ -79,6 +83,61 @@ namespace TxComponent.Tests
             Assert.True(NVRFixture.Pump(() => _tiles.All(t => Shown(t) >= NVRFixture.Time(3))));
             foreach (TxNVRDisplay tile in _tiles)
                 AssertColourBars(tile);
+        }
+
+        [Fact]
+        public void SeekShowsThePictureOfTheSoughtSecondAndPauseStopsThePictures()
+        {
+            _player.Seek(NVRFixture.Time(7));
+            Assert.True(NVRFixture.Pump(() => _tiles.All(t => Shown(t) == NVRFixture.Time(7))));
+            AssertColourBars(_tiles[0]);
+
+            _player.Play(NVRFixture.Time(7), TxEnum.PlaybackWay.Forward);
+            Assert.True(NVRFixture.Pump(() => Shown(_tiles[0]) >= NVRFixture.Time(8)));
+            _player.Pause();
+            NVRFixture.Pump(() => false, 300);
+            int paused = Shown(_tiles[0]);
+            NVRFixture.Pump(() => false, 1500);
+            Assert.Equal(paused, Shown(_tiles[0]));
+        }
+
+        [Fact]
+        public void AtFourTimesTheSpeedTwelveSecondsPlayInUnderFive()
+        {
+            _player.ChangeSpeed(TxEnum.PlaySpeed.X4);
+            DateTime start = DateTime.Now;
+            _player.Play(NVRFixture.Time(0), TxEnum.PlaybackWay.Forward);
+            Assert.True(NVRFixture.Pump(() => _tiles.All(t => Shown(t) >= NVRFixture.Time(12)), 5000));
+            Assert.True(DateTime.Now - start < TimeSpan.FromSeconds(5));
+            Assert.Equal(TxEnum.PlaySpeed.X4, _tiles[1].Speed);
+        }
+
+        [Fact]
+        public void ExportWritesEachCamerasFramesFromTheSoughtKeyFrameToAnAviFileThatCAviReadReads()
+        {
+            var ended = new List<int>();
+            for (int n = 0; n < _tiles.Count; n++)
+                _tiles[n].AviExportFile = Path.Combine(_nvr.Dir, "export" + n + ".avi");
+            _player.OnAviExportOutOfRange += (s, recNo, files) => { lock (ended) ended.Add(recNo); };
+            _player.Export(NVRFixture.Time(4), 5);
+            Assert.True(NVRFixture.Pump(() => ended.Count == 2));
+            _player.Stop();
+
+            var clip = NVRFixture.Clip;
+            var read = new CAviRead();
+            Assert.True(read.OpenFile(Path.Combine(_nvr.Dir, "export1.avi")));
+            Assert.Equal((NVRFixture.Seconds - 4) * 5, read.AVIStreamLength);
+            for (int i = 0; i < read.AVIStreamLength; i++)
+            {
+                var tail = new TxStruct.FrameTail();
+                byte[] buf = null;
+                int size = read.GetFrame(i, ref tail, ref buf);
+                Assert.Equal(NVRFixture.Picture(20 + i), buf.Take(size - BitConverter.ToInt32(buf, size - 4)).ToArray());
+                Assert.Equal(NVRFixture.Time(4 + i / 5), tail.UTCTime);
+                Assert.Equal(i % 10 == 0 ? 1 : 0, tail.IsKeyFrame);
+            }
+            read.Close();
+            read.Dispose();
         }
     }
 }
