@@ -2,8 +2,8 @@
 // for the recorded cameras, gives the first two a TxNVRDisplay tile each and plays them from the start
 // of their recordings; a TxNVRFile control sits beside the tiles. Each second it prints the recording
 // time that each tile shows; it closes after 15 seconds.
-//   mono TxComponentExample.exe [port [user password]]     (the service's defaults: 34000 and its
-//                                                           config's Basic.MD5UID/MD5PWD)
+//   mono TxComponentExample.exe [port [user password]]
+// Without arguments it logs in as the service's default config does (port 34000, Basic.MD5UID/MD5PWD).
 using System;
 using System.Drawing;
 using System.Windows.Forms;
@@ -23,7 +23,7 @@ static class Program
         var tiles = new TxNVRDisplay[2];
         for (int n = 0; n < tiles.Length; n++)
         {
-            tiles[n] = new TxNVRDisplay { ShowNo = n, Location = new Point(4 + n * 364, 4), Size = new Size(360, 292), RenderMode = (Environment.GetEnvironmentVariable("DBGD3D") != null ? TxNVRDisplay.RenderModes.D3D : TxNVRDisplay.RenderModes.GDI) };
+            tiles[n] = new TxNVRDisplay { ShowNo = n, Location = new Point(4 + n * 364, 4), Size = new Size(360, 292) };
             form.Controls.Add(tiles[n]);
         }
         var file = new TxNVRFile { Location = new Point(732, 4), Size = new Size(244, 292) };
@@ -56,35 +56,34 @@ static class Program
             player.Play(e.StartTime, TxEnum.PlaybackWay.Forward);
         });
 
-        // On Linux the tiles' direct GDI output (gdi32's SetDIBitsToDevice) is a stand-in that draws
-        // nothing, so the last picture of each tile is also put up as its background.
+        // On Linux the tiles' direct output (gdi32's SetDIBitsToDevice) is a stand-in that draws
+        // nothing, and libgdiplus paints no 24-bit bitmap written through LockBits: so the example
+        // also puts a 32-bit copy of each tile's last picture (GetCaptureBmp) up as its background.
         var timer = new Timer { Interval = 200 };
         int ticks = 0;
         timer.Tick += (s, e) =>
         {
             for (int n = 0; n < shown; n++)
-                if (Environment.GetEnvironmentVariable("DBGRED2") != null && n == 0) { var red = new Bitmap(50, 50, System.Drawing.Imaging.PixelFormat.Format24bppRgb); using (var g = Graphics.FromImage(red)) g.Clear(Color.Red); tiles[0].picDisplay.BackgroundImage = red; } else
-                tiles[n].DrawBackgroundImage();
-            if (++ticks % 5 == 0)
             {
-                for (int n = 0; n < shown; n++)
-                {
-                    Bitmap bmp;
-                    int time;
-                    tiles[n].GetCaptureBmp(out bmp, out time);
-                    Console.WriteLine("tile {0} (camera {1}): {2}", n, tiles[n].RecNo, bmp == null ? "no picture yet" : CNVRTime.TimeStampToFormat(time, "HH:mm:ss") + ", " + bmp.Width + "x" + bmp.Height);
-                    if (bmp != null) bmp.Save("/tmp/txcomponent-helper-scratch/excap" + n + ".png");
-                    Console.WriteLine("dbg {0} {1} {2} {3} {4} {5}", tiles[n].picDisplay.BackgroundImage == null ? "null" : tiles[n].picDisplay.BackgroundImage.Size.ToString(), tiles[n].picDisplay.Bounds, tiles[n].picDisplay.Visible, tiles[n].picDisplay.BackgroundImageLayout, tiles[n].picDisplay.Parent.Bounds, tiles[n].lblSelect.Visible);
-                    if (bmp != null)
-                        result = 0;
-                }
+                Bitmap bmp;
+                int time;
+                tiles[n].GetCaptureBmp(out bmp, out time);
+                if (bmp == null)
+                    continue;
+                Image old = tiles[n].picDisplay.BackgroundImage;
+                tiles[n].picDisplay.BackgroundImage = new Bitmap(bmp);
+                bmp.Dispose();
+                if (old != null)
+                    old.Dispose();
+                result = 0;
+                if (ticks % 5 == 0)
+                    Console.WriteLine("tile {0} (camera {1}): {2}", n, tiles[n].RecNo, CNVRTime.TimeStampToFormat(time, "HH:mm:ss"));
             }
-            if (ticks == 75)
+            if (++ticks == 75)
                 form.Close();
         };
         form.Shown += (s, e) =>
         {
-            if (Environment.GetEnvironmentVariable("DBGRED") != null) { var red = new Bitmap(50, 50); using (var g = Graphics.FromImage(red)) g.Clear(Color.Red); tiles[0].picDisplay.BackgroundImage = red; }
             player.Connect("127.0.0.1", port, user, password);
             timer.Start();
         };

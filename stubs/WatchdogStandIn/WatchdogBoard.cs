@@ -128,6 +128,7 @@ namespace WatchdogStandIn
                         return "R";
                     }
                     _seconds = Convert.ToInt32(body.Substring(2), 16);
+                    _deadline = DateTime.Now.AddSeconds(_seconds);
                     _report.WriteLine("watchdog: timer {0} s, power-on {1}", _seconds, body[1] == '1' ? "on" : "off");
                     return "R";
                 case 'S':
