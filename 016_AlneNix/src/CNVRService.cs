@@ -65,6 +65,8 @@ namespace AlneNix
 
             Listener = new CNVRListener(config.Basic.TCPListenNum, new IPEndPoint(IPAddress.Any, config.Basic.TCPListenPort), CGlobal.nic != null ? CGlobal.nic.mac : "000000000000");
             Listener.OnListenerNotify += Listener_OnListenerNotify;
+            // A client's shutdown request powers the machine off.
+            Listener.OnListenerSetShutDown += l => { CGlobal.IsNotifyShutdown = true; CMachine.Shutdown(); };
 
             // Discovery queries are answered only while someone listens to OnDeviceResponse.
             BroadCast = new CBroadCastMgr(CTxUDPDefine.TypeIDs.WinNVR) { IsResponseAlive = true };
