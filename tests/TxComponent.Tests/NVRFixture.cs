@@ -51,6 +51,7 @@ namespace TxComponent.Tests
             probe.Stop();
 
             var config = new CConfig { NVRDB = Path.Combine(Dir, "nvr.db"), BaseHDReserve = 0 };
+            config.Basic.DiscoveryIP = "127.0.0.1";
             config.Basic.TCPListenPort = Port;
             config.Basic.MD5UID = User;
             config.Basic.MD5PWD = Password;

@@ -146,6 +146,9 @@ namespace TxComponent
         Queue<TxStruct.FramePackage> _BufferQueue = new Queue<TxStruct.FramePackage>();
         ManualResetEvent _DecodeEvent = new ManualResetEvent(false);
         bool _ThreadDecodeFlag = true;
+        // libgdiplus (Mono) measures and draws text unsafely when several threads do it at once:
+        // the tiles' decode threads take turns.
+        static readonly object _TextLock = new object();
         Thread _ThreadDecode;
         /// <summary>
         /// Size of the frame tail. FillBmpInfo uses it to skip past the tail to the motion data
@@ -1887,9 +1890,9 @@ namespace TxComponent
                     UpdateFPS();
 
                     Graphics g = Graphics.FromImage(_diRender.bmp);
-                    DrawMessage(g, di, DisplayWidth, DisplayHeight);
+                    lock (_TextLock) DrawMessage(g, di, DisplayWidth, DisplayHeight);
                     ShowMotionRect(g, di);
-                    ShowCardText(g, di);
+                    lock (_TextLock) ShowCardText(g, di);
                     if (di.ivsPoints != null)
                     {
                         foreach (IVSTypes ivsType in di.ivsPoints.Keys)
@@ -2003,9 +2006,9 @@ namespace TxComponent
                     UpdateFPS();
 
                     Graphics g = Graphics.FromImage(di.bmp);
-                    DrawMessage(g, di, width, height);
+                    lock (_TextLock) DrawMessage(g, di, width, height);
                     ShowMotionRect(g, di);
-                    ShowCardText(g, di);
+                    lock (_TextLock) ShowCardText(g, di);
                     if (di.ivsPoints != null)
                     {
                         foreach (IVSTypes ivsType in di.ivsPoints.Keys)
