@@ -99,6 +99,7 @@ namespace libTools
         public void WriteInt16(short value) { writeBE((ulong)value, 2); }
         public void WriteUInt16(ushort value) { writeBE(value, 2); }
         public void WriteInt32(int value) { writeBE((ulong)value, 4); }
+        public void WriteInt64(long value) { writeBE((ulong)value, 8); }
         public void WriteBoolean(bool value) { WriteByte((byte)(value ? 1 : 0)); }
         public void WriteBytes(params byte[] values) { Write(values, 0, values.Length); }
 

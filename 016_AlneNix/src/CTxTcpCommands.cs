@@ -69,12 +69,6 @@ namespace AlneNix
             }
         }
 
-        private static void WriteInt64(BEMemoryStream ms, long value)
-        {
-            ms.WriteInt32((int)(value >> 32));
-            ms.WriteInt32((int)value);
-        }
-
         /// <summary>
         /// value's UTF-8 bytes cut or padded with zeros to size.
         /// </summary>
@@ -199,7 +193,7 @@ namespace AlneNix
         public void NVR_ResponseIsRaid5(bool isRaid) { SendRecordInfo(CTxTcp.RecordInfoDesc.ResponseIsRaid5, ms => ms.WriteBoolean(isRaid)); }
         public void NVR_ResponseRaid5Control(byte result) { SendRecordInfo(CTxTcp.RecordInfoDesc.Raid5ControlResponse, ms => ms.WriteByte(result)); }
         public void NVR_ResponseRAIDType(TxEnum.RAIDTypes type) { SendRecordInfo(CTxTcp.RecordInfoDesc.ResponseRAIDType, ms => ms.WriteByte((byte)type)); }
-        public void NVR_ResponseCurrentRecordingFile(long fileNo) { SendRecordInfo(CTxTcp.RecordInfoDesc.CurrentRecordingFile, ms => WriteInt64(ms, fileNo)); }
+        public void NVR_ResponseCurrentRecordingFile(long fileNo) { SendRecordInfo(CTxTcp.RecordInfoDesc.CurrentRecordingFile, ms => ms.WriteInt64(fileNo)); }
 
         public void NVR_ResponseAlarmFullSpeed(bool fullSpeed, bool whole)
         {
@@ -358,12 +352,12 @@ namespace AlneNix
                 ms.WriteInt32(info.Count);
                 foreach (KeyValuePair<long, Dictionary<long, long>> day in info)
                 {
-                    WriteInt64(ms, day.Key);
+                    ms.WriteInt64(day.Key);
                     ms.WriteInt32(day.Value.Count);
                     foreach (KeyValuePair<long, long> f in day.Value)
                     {
-                        WriteInt64(ms, f.Key);
-                        WriteInt64(ms, f.Value);
+                        ms.WriteInt64(f.Key);
+                        ms.WriteInt64(f.Value);
                     }
                 }
             });

@@ -12,9 +12,8 @@ using Rtsp;
 
 namespace CameraStandIn
 {
-    public class RtspServer
+    public class RtspServer : LoopbackServer
     {
-        private readonly TcpListener _listener;
         private readonly string _user, _password, _auth;
         private readonly Clip _clip;
         private readonly byte[] _audio;
@@ -24,8 +23,8 @@ namespace CameraStandIn
 
         /// <summary>auth is "digest" or "basic"; audio (raw G.711, .ulaw or .alaw) may be null.</summary>
         public RtspServer(int port, string user, string password, string auth, Clip clip, int fps, string audioFile)
+            : base(port)
         {
-            _listener = new TcpListener(IPAddress.Loopback, port);
             _user = user;
             _password = password;
             _auth = auth;
@@ -38,33 +37,8 @@ namespace CameraStandIn
             }
         }
 
-        public int Port { get { return ((IPEndPoint)_listener.LocalEndpoint).Port; } }
-
         /// <summary>Sessions sending media now.</summary>
         public int Playing { get { return _playing; } }
-
-        public void Start()
-        {
-            _listener.Start();
-            new Thread(() =>
-            {
-                try
-                {
-                    while (true)
-                    {
-                        TcpClient c = _listener.AcceptTcpClient();
-                        new Thread(() => Serve(c)) { IsBackground = true }.Start();
-                    }
-                }
-                catch (SocketException) { }
-                catch (ObjectDisposedException) { }
-            }) { IsBackground = true }.Start();
-        }
-
-        public void Stop()
-        {
-            _listener.Stop();
-        }
 
         private class Track
         {
@@ -72,7 +46,7 @@ namespace CameraStandIn
             public IPEndPoint Udp;
         }
 
-        private void Serve(TcpClient client)
+        protected override void Serve(TcpClient client)
         {
             NetworkStream stream = client.GetStream();
             var reader = new RtspReader(stream);

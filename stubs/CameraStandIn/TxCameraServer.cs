@@ -16,7 +16,7 @@ using System.Threading;
 
 namespace CameraStandIn
 {
-    public class TxCameraServer
+    public class TxCameraServer : LoopbackServer
     {
         private const int PACK_LEN = 192;
         // Message codes (CTxTcp.PDDesc).
@@ -27,15 +27,14 @@ namespace CameraStandIn
         private const byte TypeVideoServer = 0x12;
         private static readonly byte[] Mac = { 0x02, 0x00, 0x00, 0x00, 0x00, 0x01 };
 
-        private readonly TcpListener _listener;
         private readonly string _user, _password;
         private readonly Clip _clip;
         private readonly int _fps, _width, _height;
         private int _streaming;
 
         public TxCameraServer(int port, string user, string password, Clip clip, int fps, int width, int height)
+            : base(port)
         {
-            _listener = new TcpListener(IPAddress.Loopback, port);
             _user = user;
             _password = password;
             _clip = clip;
@@ -44,35 +43,10 @@ namespace CameraStandIn
             _height = height;
         }
 
-        public int Port { get { return ((IPEndPoint)_listener.LocalEndpoint).Port; } }
-
         /// <summary>Logged-in connections sending video now.</summary>
         public int Streaming { get { return _streaming; } }
 
-        public void Start()
-        {
-            _listener.Start();
-            new Thread(() =>
-            {
-                try
-                {
-                    while (true)
-                    {
-                        TcpClient c = _listener.AcceptTcpClient();
-                        new Thread(() => Serve(c)) { IsBackground = true }.Start();
-                    }
-                }
-                catch (SocketException) { }
-                catch (ObjectDisposedException) { }
-            }) { IsBackground = true }.Start();
-        }
-
-        public void Stop()
-        {
-            _listener.Stop();
-        }
-
-        private void Serve(TcpClient c)
+        protected override void Serve(TcpClient c)
         {
             NetworkStream s = c.GetStream();
             bool loggedIn = false;
