@@ -889,7 +889,7 @@ namespace libDeviceSetupUI
             if (_curIVSInfo == null) return;
             if (_curIVSInfo.IVSType != IVSTypes.Fighting) return;
 
-            _curIVSInfo.ivsSet.fightingAlarmInterval = (byte)nudAlarmInterval.Value;
+            _curIVSInfo.ivsSet.fightingAlarmInterval = (ushort)nudAlarmInterval.Value;
             _curIVSInfo.changed = true;
         }
         private void nudHumanHeight_ValueChanged(object sender, EventArgs e)

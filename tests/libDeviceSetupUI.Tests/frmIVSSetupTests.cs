@@ -76,6 +76,20 @@ namespace libDeviceSetupUI.Tests
             }
         }
 
+        [Fact]
+        public void AFightingAlarmIntervalAboveAByteComesBackInTheSettings()
+        {
+            frmIVSSetup dlg = new frmIVSSetup(CIVSDefinations.ParsingDefinations(new byte[] { 1, 0x0C, 0, 0, 0, 0 }, 0));
+            using (dlg)
+            {
+                dlg.CloneCurrentDetections(new CIVSCurrentDetections(new byte[] { 0, 1, (byte)IVSTypes.Fighting }, 0));
+                dlg.Show();
+                Application.DoEvents();
+                ((NumericUpDown)dlg.Controls.Find("nudAlarmInterval", true)[0]).Value = 300;
+                Assert.Equal(new byte[] { 1, 44 }, new List<byte>(dlg.IVSSettings(IVSTypes.Fighting).ToDescriptorData()).GetRange(5, 2));
+            }
+        }
+
         static object[] ToArray(ComboBox.ObjectCollection items)
         {
             object[] a = new object[items.Count];

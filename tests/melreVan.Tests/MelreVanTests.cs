@@ -72,5 +72,47 @@ namespace melreVan.Tests
                 Assert.True(pnlMap.Width > width);
             }
         }
+
+        [Fact]
+        public void EnteringBlockModeRepaintsTheMapPanel()
+        {
+            using (Form form = new Form { Size = new Size(640, 480) })
+            {
+                csMap map = new csMap { Dock = DockStyle.Fill };
+                form.Controls.Add(map);
+                form.Show();
+                map.MapIamge = new Bitmap(800, 600);
+                Application.DoEvents();
+
+                Control pnlMap = map.Controls.Find("pnlMap", true)[0];
+                bool repainted = false;
+                pnlMap.Invalidated += (s, e) => repainted = true;
+                ((RadioButton)map.Controls.Find("rdoBlockMode", true)[0]).Checked = true;
+                Assert.True(repainted);
+            }
+        }
+    }
+
+    public class CsAlarmSoundTests
+    {
+        [Fact]
+        public void AMissingSoundFileIsReportedAndDoesNotEndTheProgram()
+        {
+            // Under Mono the player loads the file on a thread of its own; the error must reach
+            // the code's own catch, which prints it, instead of ending the program on that thread.
+            var output = new System.IO.StringWriter();
+            System.IO.TextWriter console = Console.Out;
+            Console.SetOut(output);
+            try
+            {
+                using (csAlarmSound sound = new csAlarmSound())
+                    sound.SndSnd("/nonexistent/alarm.wav");
+            }
+            finally
+            {
+                Console.SetOut(console);
+            }
+            Assert.Contains("csAlarmSound.AlarmSound() err=", output.ToString());
+        }
     }
 }

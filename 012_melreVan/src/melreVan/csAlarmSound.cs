@@ -89,6 +89,7 @@ namespace melreVan
                 // countdown.
                 wavPlayer.Stop();
                 wavPlayer.SoundLocation = wavFiles;
+                wavPlayer.Load();
                 wavPlayer.PlayLooping();
                 StartTimers();
             }

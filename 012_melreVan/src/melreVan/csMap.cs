@@ -1097,7 +1097,7 @@ namespace melreVan
                     brush1.Dispose();
                 }
             }
-            this.Invalidate();
+            pnlMap.Invalidate();
         }
 
 //===========  副程式: ICOM測試  =====
