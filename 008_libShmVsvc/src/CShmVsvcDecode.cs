@@ -20,8 +20,8 @@ namespace libShmVsvc
         bool _is_host_open;
         Stopwatch _sw = new Stopwatch();
         Process _process_host = null;
-        EventWaitHandle _event_host;
-        EventWaitHandle _event_client;
+        ShmEvent _event_host;
+        ShmEvent _event_client;
         bool _disposed;
         public int ShmSize { get { return _shm_size; } }
         public bool IsHostOpen { get { return _is_host_open; } }
@@ -62,8 +62,8 @@ namespace libShmVsvc
             _io_buf = new Byte[_shm_size];
             _vsvc_client = new CShmVsvc(VsvcModes.Decode_Client, _shm_name, _shm_size, _shm_count);
             _is_host_open = open_vsvc_host();
-            _event_host = new EventWaitHandle(false, EventResetMode.AutoReset, string.Format("{0}_host", _shm_name));
-            _event_client = new EventWaitHandle(false, EventResetMode.AutoReset, string.Format("{0}_client", _shm_name));
+            _event_host = new ShmEvent(string.Format("{0}_host", _shm_name));
+            _event_client = new ShmEvent(string.Format("{0}_client", _shm_name));
 
         }
 

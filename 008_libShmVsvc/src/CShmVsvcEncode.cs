@@ -24,8 +24,8 @@ namespace libShmVsvc
         bool _is_host_open;
         Stopwatch _sw = new Stopwatch();
         Process _process_host = null;
-        EventWaitHandle _event_host ;
-        EventWaitHandle _event_client;
+        ShmEvent _event_host ;
+        ShmEvent _event_client;
         bool _disposed;
         public int ShmSize { get { return _shm_size; } }
         public bool IsHostOpen { get { return _is_host_open; } }
@@ -74,8 +74,8 @@ namespace libShmVsvc
             _is_host_open = open_vsvc_host(info);
             // The names come from the shared-memory name. This side sets "_client" after writing a
             // request and waits on "_host" for the reply.
-            _event_host = new EventWaitHandle(false, EventResetMode.AutoReset, string.Format("{0}_host",  _shm_name));
-            _event_client = new EventWaitHandle(false, EventResetMode.AutoReset, string.Format("{0}_client", _shm_name));
+            _event_host = new ShmEvent(string.Format("{0}_host",  _shm_name));
+            _event_client = new ShmEvent(string.Format("{0}_client", _shm_name));
 
         }
 

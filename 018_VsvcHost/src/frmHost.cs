@@ -23,8 +23,8 @@ namespace VsvcHost
         private Int32 _curr_height = 0;
         private bmpFrameData _bmpFrame = null;
         private vsvcFrameData _vsvcFrame = null;
-        private EventWaitHandle _event_host = null;
-        private EventWaitHandle _event_client = null;
+        private ShmEvent _event_host = null;
+        private ShmEvent _event_client = null;
 
         #region _params ...
         /// <summary>
@@ -65,8 +65,8 @@ namespace VsvcHost
             _process_id = id;
             // Both events are named after the shared memory name, so the parent and this process
             // open the same pair. Being auto-reset, each Set releases exactly one wait.
-            _event_host = new EventWaitHandle(false, EventResetMode.AutoReset, String.Format("{0}_host", _shm_name));
-            _event_client = new EventWaitHandle(false, EventResetMode.AutoReset, String.Format("{0}_client", _shm_name));
+            _event_host = new ShmEvent(String.Format("{0}_host", _shm_name));
+            _event_client = new ShmEvent(String.Format("{0}_client", _shm_name));
 
             _io_buf = new byte[_shm_size];
             _vsvc_host = new CShmVsvc(VsvcModes.Encode_Host,_shm_name, _shm_size, _shm_count);

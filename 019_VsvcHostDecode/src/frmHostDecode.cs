@@ -31,8 +31,8 @@ namespace VsvcHostDecode
         vsvcFrameData _vsvcFrame;
         bmpFrameData _bmpFrame;
 
-        EventWaitHandle _event_host;
-        EventWaitHandle _event_client;
+        ShmEvent _event_host;
+        ShmEvent _event_client;
 
         vsvcDecoder _decoder;
         vsvcDecoder.FrameInfo _frameInfo=new vsvcDecoder.FrameInfo();
@@ -56,8 +56,8 @@ namespace VsvcHostDecode
 
             // The auto-reset events are named from the shared-memory name. Each Set releases one
             // waiter.
-            _event_host= new EventWaitHandle(false, EventResetMode.AutoReset, string.Format("{0}_host", _shm_name));
-            _event_client = new EventWaitHandle(false, EventResetMode.AutoReset, string.Format("{0}_client", _shm_name));
+            _event_host= new ShmEvent(string.Format("{0}_host", _shm_name));
+            _event_client = new ShmEvent(string.Format("{0}_client", _shm_name));
 
             _io_buf = new byte[_shm_size];
             _vsvc_host = new CShmVsvc(libShm.VsvcModes.Decode_Host,_shm_name, _shm_size, _shm_count);

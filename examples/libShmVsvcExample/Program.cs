@@ -33,7 +33,6 @@ namespace libShmVsvcExample
                 vsvcFrameData vsvc = new vsvcFrameData(new byte[enc.ShmSize], 0);
                 vsvcERR_E err = enc.Encode(new bmpFrameData(src, src.Length), ref vsvc, ref fi);
                 Console.WriteLine("encode: {0}, {1} -> {2} bytes, {3}, GOP {4}, #{5}", err, src.Length, vsvc.data_len, fi.FrameType, fi.NumOfGop, fi.SeqNum);
-                // Under Mono the named events reach no other process, so the host is not woken (README).
                 if (err != vsvcERR_E.vsvcERR_OK) return;
                 bmpFrameData back = new bmpFrameData(new byte[src.Length], 0);
                 err = dec.Decode(ref back, vsvc, new vsvcDecoder.FrameInfo { FrameType = fi.FrameType });
