@@ -398,6 +398,64 @@ namespace AlneNix {
                 SendToAviWrite();
             }
         }
+        /// <summary>
+        /// A camera's alarm message (sensor, motion or video loss). An alarm that goes on starts
+        /// its T_AlarmLog row, IsWriteToDB telling that the row was written; one that goes off
+        /// gives the row its end. Motion keeps the message's rectangles for the frame tail.
+        /// </summary>
+        public void SetAlarm(TxStruct.AlarmInfo info, DateTime now) {
+            switch (info.Type) {
+                case AlarmLogType.Sensor: SetAlarm(ref _SensorAlarm, info, now); break;
+                case AlarmLogType.Motion: SetAlarm(ref _MotionAlarm, info, now); break;
+                case AlarmLogType.VLoss: SetAlarm(ref _VideolossAlarm, info, now); break;
+            }
+        }
+
+        private void SetAlarm(ref Alarm alarm, TxStruct.AlarmInfo info, DateTime now) {
+            alarm.RectList = info.RectList;
+            if (info.IsAlarmOn) {
+                if (!alarm.On) {
+                    alarm.On = true;
+                    alarm.StartTime = alarm.EndTime = now;
+                    alarm.IsWriteToDB = CNVRDB.AddAlarmLog(AlarmLog(info.Type, alarm)) == CNVRDB.DBErrCode.OK;
+                }
+                alarm.LastTriggerTime = now;
+            } else if (alarm.On) {
+                alarm.On = false;
+                alarm.EndTime = now;
+                if (alarm.IsWriteToDB)
+                    CNVRDB.UpdateAlarmLog(AlarmLog(info.Type, alarm));
+                alarm.IsWriteToDB = false;
+            }
+            CheckAlarm(ref alarm, now);
+        }
+
+        private TxStruct.AlarmLogInfo AlarmLog(AlarmLogType type, Alarm alarm) {
+            return new TxStruct.AlarmLogInfo {
+                RecNo = _RecNo, MAC = _MAC, Type = type, CameraName = _CameraName,
+                StartTime = (int)CNVRTime.DateTimeToTimeStamp(alarm.StartTime),
+                EndTime = (int)CNVRTime.DateTimeToTimeStamp(alarm.EndTime),
+            };
+        }
+
+        /// <summary>
+        /// Called with every alarm message and once a second. A sensor or motion alarm records
+        /// while it is on, for AfterAlarm seconds after its last trigger (its whole course with
+        /// AlarmRecordWholeCourse), and once off, KeepAlarm seconds more if it was recording.
+        /// Seconds are truncated, as HaveAlarmRecording does.
+        /// </summary>
+        public void CheckAlarms(DateTime now) {
+            CheckAlarm(ref _SensorAlarm, now);
+            CheckAlarm(ref _MotionAlarm, now);
+        }
+
+        private static void CheckAlarm(ref Alarm alarm, DateTime now) {
+            if (alarm.On)
+                alarm.Recording = CGlobal.Config.Basic.AlarmRecordWholeCourse || (int)(now - alarm.LastTriggerTime).TotalSeconds <= CGlobal.Config.Basic.AfterAlarm;
+            else
+                alarm.Recording = alarm.Recording && (int)(now - alarm.EndTime).TotalSeconds <= CGlobal.Config.Basic.KeepAlarm;
+        }
+
         private bool _Wait_Master_IFrame = true;
         private bool _Wait_Rec_IFrame = true;
         private bool _Wait_Slave_IFrame = true;

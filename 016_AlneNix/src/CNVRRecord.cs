@@ -3,12 +3,14 @@ using System.Collections.Generic;
 using System.IO;
 using System.Runtime.InteropServices;
 using System.Threading;
+using libIVSDataStruct;
 
 namespace AlneNix
 {
     /// <summary>
     /// The recorder: for each camera of CConfig.WorkMacList with IsWork it connects a Camera (the
-    /// camera protocol) or a CRTSPLive555 (TypeID RTSP) and feeds its frames to a CNVRRecChannel.
+    /// camera protocol) or a CRTSPLive555 (TypeID RTSP) and feeds its frames, audio, alarms, motion
+    /// blocks and card reads to a CNVRRecChannel.
     /// Also the camera status sent to clients, and the per-channel links to the recording files
     /// (Links\&lt;RecNo&gt;\&lt;file&gt; in the folder of the file).
     /// </summary>
@@ -123,6 +125,8 @@ namespace AlneNix
                 c.Rtsp.OnRtspDisconnected += sender => SetConnection(c, false);
                 c.Rtsp.OnOnVideoFrameCompleted += (sender, buf, codec, iframe) =>
                     AddFrame(c, new CNVRRecChannel.RecFrame { type = CNVRRecChannel.enumFrameType.MasterStrm, buf = buf, IFrame = iframe, VideoCodec = codec, Width = sender.videoWidth, Height = sender.videoHeight, FrameRate = (byte)sender.frameRate }, true);
+                c.Rtsp.OnAudioFrameCompleted += (sender, buf, codec) =>
+                    AddFrame(c, new CNVRRecChannel.RecFrame { type = CNVRRecChannel.enumFrameType.Audio, buf = buf, AudioCodec = codec }, true);
                 c.Rtsp.Connect(string.Format("rtsp://{0}:{1}/", s.ip, s.Port), s.uid, s.pwd, false, s.rtspInfo == null || s.rtspInfo.tcpInterleaved);
             }
             else
@@ -142,6 +146,14 @@ namespace AlneNix
                             MotionRefWidth = strm.MotionRefWidth, MotionRefHeight = strm.MotionRefHeight, VideoNeedFilter = sender.VideoNeedFilter,
                         }, false);
                 };
+                // The camera protocol names no audio codec: its audio is ADPCM, the default.
+                c.Camera.OnAudioFrameCompleted += (sender, buf) =>
+                    AddFrame(c, new CNVRRecChannel.RecFrame { type = CNVRRecChannel.enumFrameType.Audio, buf = buf }, false);
+                c.Camera.OnCameraAlarm += (sender, info) => { lock (c) c.Channel.SetAlarm(info, DateTime.Now); };
+                c.Camera.OnIVSAlarm += (sender, alarm) => { lock (c) AlarmStatus(c.Channel.ivsAlarm, alarm.ivsType, t => new CIVSAlarmStatus(t)).Update(alarm); };
+                c.Camera.OnMotionEnhancedAlarm += (sender, alarm) => { lock (c) AlarmStatus(c.Channel.motionEnhancedAlarm, alarm.ivsType, t => new CMotionEnhancedAlarmStatus(t)).Update(alarm); };
+                c.Camera.OnCameraMicroBlocksResponse += (sender, blocks) => { lock (c) c.Channel.microBlocks = blocks; };
+                c.Camera.OnCameraCardReaderResponse += (sender, info) => CardRead(c, info);
                 if (s.ssl)
                     c.Camera.ConnectSSL(s.ip, s.Port, s.uid, s.pwd);
                 else
@@ -166,12 +178,46 @@ namespace AlneNix
             CLog.WriteLine(ok ? CLog.LogType.System : CLog.LogType.Warring, "Camera {0} ({1}) {2}", c.Settings.RecNo, c.Settings.mac, ok ? "logged in" : "not connected");
         }
 
+        /// <summary>
+        /// The channel's status of one IVS type, made on its first alarm.
+        /// </summary>
+        private static T AlarmStatus<T>(Dictionary<IVSTypes, T> status, IVSTypes type, Func<IVSTypes, T> create)
+        {
+            if (!status.ContainsKey(type))
+                status.Add(type, create(type));
+            return status[type];
+        }
+
+        /// <summary>
+        /// A card read at a camera: shown in its frames and logged in T_CardReaderInfo.
+        /// </summary>
+        private static void CardRead(RecCamera c, TxStruct.CCardReaderInfo info)
+        {
+            lock (c)
+                c.Channel.cardReaderInfo = info;
+            CNVRDB.AddCardReaderInfoLog(new TxStruct.CardInfoLog(info, c.Settings.mac, c.Settings.TypeID, 0));
+        }
+
+        /// <summary>
+        /// A client's card read (CNVRListener.OnTriggerCardReader), for the camera of its camMac.
+        /// </summary>
+        public void TriggerCardReader(TxStruct.CCardReaderInfo info)
+        {
+            lock (_Cameras)
+                foreach (RecCamera c in _Cameras)
+                    if (string.Equals(c.Settings.mac, info.camMac, StringComparison.OrdinalIgnoreCase))
+                        CardRead(c, info);
+        }
+
+        /// <summary>
+        /// Frame times are local: the channel ages its pre-alarm frames against DateTime.Now.
+        /// </summary>
         private static void AddFrame(RecCamera c, CNVRRecChannel.RecFrame frame, bool fromRtsp)
         {
-            frame.Time = DateTime.UtcNow;
+            frame.Time = DateTime.Now;
             lock (c)
             {
-                c.LastFrame = frame.Time;
+                c.LastFrame = DateTime.UtcNow;
                 c.Channel.AddFrame(frame, fromRtsp);
             }
         }
@@ -188,7 +234,10 @@ namespace AlneNix
                 foreach (RecCamera c in _Cameras)
                 {
                     lock (c)
+                    {
+                        c.Channel.CheckAlarms(DateTime.Now);
                         c.Channel.ForceWrite();
+                    }
                     if ((DateTime.UtcNow - c.LastFrame).TotalSeconds >= RECONNECT_SEC)
                     {
                         SetConnection(c, false);

@@ -67,6 +67,8 @@ namespace AlneNix
             Listener.OnListenerNotify += Listener_OnListenerNotify;
             // A client's shutdown request powers the machine off.
             Listener.OnListenerSetShutDown += l => { CGlobal.IsNotifyShutdown = true; CMachine.Shutdown(); };
+            // A client's card read goes to the recorder's camera of that MAC.
+            Listener.OnTriggerCardReader += (sender, info) => Recorder.TriggerCardReader(info);
 
             // Discovery queries are answered only while someone listens to OnDeviceResponse.
             BroadCast = new CBroadCastMgr(CTxUDPDefine.TypeIDs.WinNVR) { IsResponseAlive = true };

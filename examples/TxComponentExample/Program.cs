@@ -1,7 +1,8 @@
 // The video controls (015) against the running NVR service: a TxNVRPlayer logs in on 127.0.0.1, asks
 // for the recorded cameras, gives the first two a TxNVRDisplay tile each and plays them from the start
-// of their recordings; a TxNVRFile control sits beside the tiles. Each second it prints the recording
-// time that each tile shows; it closes after 15 seconds.
+// of their recordings, the second tile with its sound on (AudioOn); a TxNVRFile control sits beside the
+// tiles. Each second it prints the recording time that each tile shows and the audio frames that the
+// player has had for the second tile; it closes after 15 seconds.
 //   mono TxComponentExample.exe [port [user password]]
 // Without arguments it logs in as the service's default config does (port 34000, Basic.MD5UID/MD5PWD).
 using System;
@@ -30,7 +31,9 @@ static class Program
         form.Controls.Add(file);
 
         var player = new TxNVRPlayer();
-        int shown = 0, result = 1;
+        int shown = 0, result = 1, audio = 0;
+        tiles[1].AudioOn = true;
+        player.OnAudioFrame += (s, e) => { if (e.Frame.ShowNo == 1) audio++; };
         player.OnLogin += (s, e) =>
         {
             Console.WriteLine("login {0}", e.LoginOK ? "accepted" : "refused");
@@ -79,6 +82,8 @@ static class Program
                 if (ticks % 5 == 0)
                     Console.WriteLine("tile {0} (camera {1}): {2}", n, tiles[n].RecNo, CNVRTime.TimeStampToFormat(time, "HH:mm:ss"));
             }
+            if (ticks % 5 == 0 && audio > 0)
+                Console.WriteLine("tile 1: {0} audio frames", audio);
             if (++ticks == 75)
                 form.Close();
         };

@@ -4,9 +4,10 @@
 //
 //   mono CameraStandIn.exe [--rtsp-port 8554] [--user admin] [--password admin] [--auth digest|basic]
 //                          [--clip clip.h264|x.h265] [--fps 5] [--audio tone.ulaw|tone.alaw]
-//                          [--tx-port 34100] [--size 176x144]
-// --tx-port serves the camera's own protocol (TxCameraServer) with the same user, clip and fps;
-// --size is the clip's picture size that it reports.
+//                          [--tx-port 34100] [--size 176x144] [--events N]
+// --tx-port serves the camera's own protocol (TxCameraServer) with the same user, clip, fps and
+// audio; --size is the clip's picture size that it reports; --events N (seconds, 0 for none) sends
+// alarms, a card read and motion blocks there every N seconds.
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -22,7 +23,7 @@ namespace CameraStandIn
             {
                 { "rtsp-port", "8554" }, { "user", "admin" }, { "password", "admin" }, { "auth", "digest" },
                 { "clip", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "clip.h264") }, { "fps", "5" }, { "audio", null },
-                { "tx-port", "34100" }, { "size", "176x144" },
+                { "tx-port", "34100" }, { "size", "176x144" }, { "events", "0" },
             };
             for (int i = 0; i + 1 < args.Length; i += 2)
             {
@@ -38,7 +39,7 @@ namespace CameraStandIn
             rtsp.Start();
             Console.WriteLine("RTSP on rtsp://127.0.0.1:{0}/ (user {1})", rtsp.Port, o["user"]);
             string[] size = o["size"].Split('x');
-            var tx = new TxCameraServer(int.Parse(o["tx-port"]), o["user"], o["password"], new Clip(o["clip"]), int.Parse(o["fps"]), int.Parse(size[0]), int.Parse(size[1]));
+            var tx = new TxCameraServer(int.Parse(o["tx-port"]), o["user"], o["password"], new Clip(o["clip"]), int.Parse(o["fps"]), int.Parse(size[0]), int.Parse(size[1]), o["audio"], int.Parse(o["events"]));
             tx.Start();
             Console.WriteLine("Camera protocol on 127.0.0.1:{0}", tx.Port);
             Thread.Sleep(Timeout.Infinite);

@@ -6,9 +6,17 @@
 // Numbers are big-endian. It answers the MAC, firmware, version and login requests, the setting
 // queries that follow a login (settings, name, other channel, frame rate, resolution, record
 // settings), then sends a video header and the clip's pictures as video frames on stream 0, looping.
+// With an audio file (G.711, .ulaw or .alaw) it also sends audio frames as the camera does: ADPCM
+// (012's clsAdpcm), 4000 samples and the coder's state a frame, every 0.5 s. With events every N
+// seconds it sends, at each start of N, a motion alarm with one rectangle (the picture's middle
+// quarter), a sensor alarm and a card read, turns both alarms off N/2 seconds later, and sends the
+// motion blocks (16x16 blocks of 40x30 on a 640x480 grid, level 100 where the rectangle is while
+// the motion alarm is on) before each key frame.
 // A wrong user name or password gets a refused login and the connection is closed.
 using System;
+using System.Collections.Generic;
 using System.IO;
+using System.Linq;
 using System.Net;
 using System.Net.Sockets;
 using System.Text;
@@ -23,16 +31,19 @@ namespace CameraStandIn
         private const byte LoginRequest = 0x00, LoginResponse = 0x01, VideoHeader = 0x10, VideoFrame = 0x11,
             GetResolution = 40, ResponseResolution = 41, OtherChannel = 0x38, GetFrameRate = 70, ResponseFrameRate = 71,
             GetCameraName = 0x4C, ResponseCameraName = 0x4D, GetFirmwareVersion = 0x50, ResponseFirmwareVer = 0x51,
-            VersionInfo = 0xBC, GetMac = 0xD9, ResponseMac = 0xDA, CMSSetting = 0xDB, RecordSetting = 0xDC;
+            VersionInfo = 0xBC, GetMac = 0xD9, ResponseMac = 0xDA, CMSSetting = 0xDB, RecordSetting = 0xDC,
+            AudioFrame = 0x13, CardReaderInfo = 0x1E, MicroBlocks = 0x54, NotifyAlarm = 0xD1;
         private const byte TypeVideoServer = 0x12;
         private static readonly byte[] Mac = { 0x02, 0x00, 0x00, 0x00, 0x00, 0x01 };
 
         private readonly string _user, _password;
         private readonly Clip _clip;
-        private readonly int _fps, _width, _height;
+        private readonly int _fps, _width, _height, _events;
+        private readonly List<byte[]> _audio = new List<byte[]>();
         private int _streaming;
 
-        public TxCameraServer(int port, string user, string password, Clip clip, int fps, int width, int height)
+        /// <summary>audioFile (raw G.711, .ulaw or .alaw) may be null; events 0 sends none.</summary>
+        public TxCameraServer(int port, string user, string password, Clip clip, int fps, int width, int height, string audioFile = null, int events = 0)
             : base(port)
         {
             _user = user;
@@ -41,6 +52,41 @@ namespace CameraStandIn
             _fps = fps;
             _width = width;
             _height = height;
+            _events = events;
+            if (audioFile != null)
+            {
+                byte[] g711 = File.ReadAllBytes(audioFile);
+                bool alaw = audioFile.EndsWith(".alaw", StringComparison.OrdinalIgnoreCase);
+                var adpcm = new CAdpcm.clsAdpcm(16);
+                for (int at = 0; at == 0 || at + 4000 <= g711.Length; at += 4000)
+                {
+                    byte[] pcm = new byte[8000], code = null;
+                    for (int i = 0; i < 4000; i++)
+                    {
+                        short v = alaw ? ALaw(g711[(at + i) % g711.Length]) : ULaw(g711[(at + i) % g711.Length]);
+                        pcm[2 * i] = (byte)v;
+                        pcm[2 * i + 1] = (byte)(v >> 8);
+                    }
+                    ushort sample = 0;
+                    byte index = 0;
+                    adpcm.Encode(pcm, ref code, ref sample, ref index);
+                    _audio.Add(code.Concat(new[] { (byte)(sample >> 8), (byte)sample, index }).ToArray());
+                }
+            }
+        }
+
+        private static short ULaw(byte b)
+        {
+            int u = ~b, t = (((u & 0x0F) << 3) + 0x84) << ((u & 0x70) >> 4);
+            return (short)((u & 0x80) != 0 ? 0x84 - t : t - 0x84);
+        }
+
+        private static short ALaw(byte b)
+        {
+            int a = b ^ 0x55, seg = (a & 0x70) >> 4, t = ((a & 0x0F) << 4) + (seg == 0 ? 8 : 0x108);
+            if (seg > 1)
+                t <<= seg - 1;
+            return (short)((a & 0x80) != 0 ? t : -t);
         }
 
         /// <summary>Logged-in connections sending video now.</summary>
@@ -140,8 +186,14 @@ namespace CameraStandIn
                     WriteInt(w, 0);
                     WriteInt(w, _width * _height * 3);
                 });
-                for (int i = 0; c.Connected; i = (i + 1) % _clip.Pictures.Count)
+                var clock = System.Diagnostics.Stopwatch.StartNew();
+                bool alarm = false;
+                for (int i = 0, audio = 0; c.Connected; i = (i + 1) % _clip.Pictures.Count)
                 {
+                    for (; _audio.Count > 0 && clock.ElapsedMilliseconds >= audio * 500L; audio++)
+                        Send(s, AudioFrame, 0, w => { WriteInt(w, 0); WriteShort(w, _audio[audio % _audio.Count].Length); w.Write(_audio[audio % _audio.Count], 0, _audio[audio % _audio.Count].Length); });
+                    if (_events > 0 && alarm != clock.ElapsedMilliseconds % (_events * 1000L) < _events * 500L)
+                        SendEvents(s, alarm = !alarm);
                     MemoryStream pic = new MemoryStream();
                     bool key = false;
                     foreach (byte[] nal in _clip.Pictures[i])
@@ -151,6 +203,19 @@ namespace CameraStandIn
                         pic.Write(new byte[] { 0, 0, 0, 1 }, 0, 4);
                         pic.Write(nal, 0, nal.Length);
                     }
+                    if (key && _events > 0)
+                        Send(s, MicroBlocks, 0, w =>
+                        {
+                            w.WriteByte(2);
+                            w.WriteByte(0);
+                            WriteInt(w, 640);
+                            WriteInt(w, 480);
+                            w.WriteByte(40);
+                            w.WriteByte(30);
+                            WriteInt(w, 256);
+                            for (int b = 0; b < 256; b++)
+                                w.WriteByte((byte)(alarm && b / 16 >= 4 && b / 16 < 8 && b % 16 >= 4 && b % 16 < 8 ? 100 : 0));
+                        });
                     // Four bytes the NVR skips, the key-frame flag (0 for a key frame), the length.
                     Send(s, VideoFrame, 0, w =>
                     {
@@ -168,6 +233,35 @@ namespace CameraStandIn
             {
                 Interlocked.Decrement(ref _streaming);
             }
+        }
+
+        /// <summary>
+        /// The motion alarm (its rectangle, or none for off) and the sensor alarm on channel 0; when
+        /// on, a card read too (user "Ann", card "0001", reader 1, in, now in UTC).
+        /// </summary>
+        private void SendEvents(NetworkStream s, bool on)
+        {
+            Send(s, NotifyAlarm, 0, w =>
+            {
+                w.Write(new byte[] { 1, 2, 0 }, 0, 3);
+                foreach (int v in new[] { _width / 4, _height / 4, _width / 2, _height / 2 })
+                    WriteShort(w, on ? v : 0);
+                w.Write(new byte[24], 0, 24);
+            });
+            Send(s, NotifyAlarm, 0, w => w.Write(new byte[] { 1, 1, 0, (byte)(on ? 1 : 0) }, 0, 4));
+            if (!on)
+                return;
+            DateTime now = DateTime.UtcNow;
+            Send(s, CardReaderInfo, 0, w =>
+            {
+                w.WriteByte(2);
+                w.WriteByte(0);
+                WriteString(w, "Ann");
+                WriteString(w, "0001");
+                WriteShort(w, 1);
+                w.WriteByte(1);
+                w.Write(new[] { (byte)(now.Year - 2000), (byte)now.Month, (byte)now.Day, (byte)now.Hour, (byte)now.Minute, (byte)now.Second }, 0, 6);
+            });
         }
 
         /// <summary>The NVR sends whole packets, and every request fits in one.</summary>

@@ -5,16 +5,18 @@ using System.IO;
 using System.Linq;
 using System.Net;
 using System.Net.Sockets;
+using System.Reflection;
 using System.Threading;
 using AlneNix;
 using CameraStandIn;
+using libTools;
 using Xunit;
 
 namespace AlneNix.Tests
 {
     /// <summary>
     /// The NVR service (CNVRService, as Program.Main starts it) on loopback with the camera
-    /// stand-in: recording, camera status, discovery.
+    /// stand-in: recording, camera status, a camera's events and audio, discovery.
     /// </summary>
     [Collection("CGlobal")]
     public class ServiceTests : IDisposable
@@ -106,6 +108,107 @@ namespace AlneNix.Tests
             {
                 tx.Stop();
                 rtsp.Stop();
+            }
+        }
+
+        static void AlarmInfo(CTxTcp client, CTxTcp.AlarmInfoDesc sub, Action<BEMemoryStream> payload)
+        {
+            typeof(CTxTcpCommands).GetMethod("Send", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(client.Cmd,
+                new object[] { CTxTcp.PDDesc.Alarm_Info, (Action<BEMemoryStream>)(ms => { ms.WriteByte((byte)sub); payload(ms); }), (byte)0 });
+        }
+
+        [Fact]
+        public void RecordsACamerasAlarmsBlocksCardReadsAndAudioForTheClientsSearchesAndPlayback()
+        {
+            string audio = Path.Combine(_dir, "silence.ulaw");
+            File.WriteAllBytes(audio, Enumerable.Repeat((byte)0xFF, 8000).ToArray());
+            // Events every 2 s: alarms on for 1 s, a card read, blocks with the key frames.
+            var tx = new TxCameraServer(0, "admin", "secret", new Clip(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "clip.h264")), 5, 176, 144, audio, 2);
+            tx.Start();
+            var client = new CTxTcp();
+            try
+            {
+                AddCamera(1, tx.Port, "secret", CTxUDPDefine.TypeIDs.VideoServer);
+                _config.WorkMacList[0].CameraName = "Gate";
+                CNVRService.Start(_config);
+                Assert.True(WaitFor(() => CNVRDB.GetAlarmLogInfoList(1, 0, int.MaxValue).Count(a => a.EndTime > a.StartTime) >= 4), "no second alarm ended");
+                Thread.Sleep(1500); // written to the recording and the block index
+
+                var alarms = new List<TxStruct.AlarmLogInfo>();
+                TxStruct.CardReaderLogs cards = null;
+                List<int> blocks = null;
+                var frames = new List<CTxTcpParser.VideoFrameInfo>();
+                var sounds = new List<CTxTcpParser.AudioFrameInfo>();
+                bool login = false;
+                client.Parser.OnLoginResponse += ok => login = ok;
+                client.Parser.OnResponseFilteredAlarmLog += (l, page, last) => alarms.AddRange(l);
+                client.Parser.OnResponseCardReaderLogs += l => cards = l;
+                client.Parser.OnResponseBlockTriggerTimes += (c, times) => blocks = times;
+                client.Parser.OnResponseVideoFrame += f => { lock (frames) frames.Add(f); };
+                client.Parser.OnResponseAudioFrame2 += f => { lock (sounds) sounds.Add(f); };
+                client.Connect("127.0.0.1", _config.Basic.TCPListenPort, _config.Basic.MD5UID, _config.Basic.MD5PWD);
+                Assert.True(WaitFor(() => login));
+
+                // A client's card read for the camera, then the three searches.
+                DateTime now = DateTime.UtcNow, from = now.AddMinutes(-1);
+                AlarmInfo(client, CTxTcp.AlarmInfoDesc.TriggerCardReader, ms => { ms.WriteMac("0A0000000001"); ms.WriteStringWithLength("Bob"); ms.WriteStringWithLength("0002"); ms.WriteStringWithLength("Side"); ms.WriteTimeT(now); });
+                Thread.Sleep(300);
+                AlarmInfo(client, CTxTcp.AlarmInfoDesc.GetFilteredAlarmLogByRecNo, ms =>
+                {
+                    ms.WriteInt32(1);
+                    ms.WriteInt32(1);
+                    ms.WriteInt32((int)(TxEnum.AlarmLogType.Motion | TxEnum.AlarmLogType.Sensor));
+                    ms.WriteTimeT(from, now.AddMinutes(1));
+                    ms.WriteBytes(0, 1); // by start time, ascending
+                    ms.WriteInt32(2);
+                    ms.WriteInt32(0);
+                });
+                AlarmInfo(client, CTxTcp.AlarmInfoDesc.GetCardReaderLogs, ms =>
+                {
+                    ms.WriteInt32((int)TxStruct.CardReaderLogConditions.Columns.AccessTime);
+                    ms.WriteInt32((int)System.Windows.Forms.SortOrder.Ascending);
+                    ms.WriteInt32(10);
+                    ms.WriteInt32(0);
+                    ms.WriteBoolean(true);
+                    ms.WriteTimeT(from, now.AddMinutes(1));
+                    ms.WriteBoolean(false);
+                    ms.WriteInt32(0);
+                    ms.WriteBoolean(false);
+                    ms.WriteInt32(0);
+                });
+                var condition = new TxStruct.CBlockSearchCondition { recNo = 1, startTime_utc = from, endTime_utc = now, threshold = 95, block_col_count = 16, block_row_count = 16 };
+                condition.checking_block_indexes.Add(5 * 16 + 5);
+                AlarmInfo(client, CTxTcp.AlarmInfoDesc.GetBlockTriggerTimes, condition.WriteToDescriptor);
+                Assert.True(WaitFor(() => alarms.Count == 2 && cards != null && blocks != null));
+
+                // The alarms, the camera's card read and the moved blocks at one time; the client's card read.
+                int start = alarms[0].StartTime;
+                Assert.Equal(new[] { "Motion/Gate", "Sensor/Gate" }, alarms.Select(a => $"{a.Type}/{a.CameraName}").OrderBy(a => a));
+                Assert.All(alarms, a => Assert.InRange(a.StartTime, start - 1, start + 1));
+                Assert.InRange(blocks.First(), start - 1, start + 1);
+                Assert.Equal(new[] { "Ann/0001/1", "Bob/0002/Side" }, cards.logs.Take(1).Concat(cards.logs.Where(l => l.Uid == "Bob")).Select(l => $"{l.Uid}/{l.CardNo}/{l.DoorName}"));
+                Assert.InRange((int)CNVRTime.DateTimeToTimeStamp(cards.logs[0].AccessTime), start - 1, start + 1);
+                Assert.All(cards.logs, l => Assert.Equal("0A0000000001", l.CamMac));
+
+                // Playback to the end of the recording: frames in an alarm carry its flags (tail
+                // bytes 19 sensor, 21 motion), frames between alarms no motion flag; the camera's
+                // ADPCM audio frames come too.
+                client.Cmd.NVR_SetPlayActionSync(CTxTcp.PlayActionCode.Play_Sync_Open, new TxStruct.SyncPlayInfo { type = TxEnum.PlayStreamType.Stream_BA, SeekTime = start, StartTime = start, EndTime = start + 60,
+                    ActionSN = 1, PlayList = new List<TxStruct.SyncPlay> { new TxStruct.SyncPlay { ShowNo = 1, RecNo = 1, MAC = "0A0000000001" } } });
+                client.Cmd.NVR_SetPlayActionSync(CTxTcp.PlayActionCode.Play_Sync_Forward, new TxStruct.SyncPlayInfo { type = TxEnum.PlayStreamType.Stream_BA, SeekTime = start, StartTime = start, EndTime = start + 60,
+                    ActionSN = 2, PlayList = new List<TxStruct.SyncPlay> { new TxStruct.SyncPlay { ShowNo = 1, RecNo = 1, MAC = "0A0000000001" } } });
+                Assert.True(WaitFor(() => frames.Any(f => (f.Flag & (int)CNVRClientRead.PackageFlag.OutOfRange) != 0)), "no end of the recording");
+                Func<byte[], int, byte> tail = (data, offset) => data[data.Length - BitConverter.ToInt32(data, data.Length - 4) + offset];
+                var flags = frames.Where(f => f.Data.Length > 4).Select(f => (tail(f.Data, 19), tail(f.Data, 21))).ToList();
+                Assert.Contains(((byte)1, (byte)1), flags);
+                Assert.Contains(flags, f => f.Item2 == 0);
+                Assert.True(sounds.Count >= 2, sounds.Count + " audio frames");
+                Assert.All(sounds, f => Assert.Equal(2003, f.Length - BitConverter.ToInt32(f.Data, f.Length - 4)));
+            }
+            finally
+            {
+                client.Dispose();
+                tx.Stop();
             }
         }
 
