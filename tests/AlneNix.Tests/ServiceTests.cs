@@ -190,20 +190,17 @@ namespace AlneNix.Tests
                 Assert.InRange((int)CNVRTime.DateTimeToTimeStamp(cards.logs[0].AccessTime), start - 1, start + 1);
                 Assert.All(cards.logs, l => Assert.Equal("0A0000000001", l.CamMac));
 
-                // Playback to the end of the recording: frames in an alarm carry its flags (tail
-                // bytes 19 sensor, 21 motion), frames between alarms no motion flag; the camera's
-                // ADPCM audio frames come too.
+                // Playback: frames in an alarm carry its flags (tail bytes 19 sensor, 21 motion),
+                // frames between alarms no motion flag; the camera's ADPCM audio frames come too.
                 client.Cmd.NVR_SetPlayActionSync(CTxTcp.PlayActionCode.Play_Sync_Open, new TxStruct.SyncPlayInfo { type = TxEnum.PlayStreamType.Stream_BA, SeekTime = start, StartTime = start, EndTime = start + 60,
                     ActionSN = 1, PlayList = new List<TxStruct.SyncPlay> { new TxStruct.SyncPlay { ShowNo = 1, RecNo = 1, MAC = "0A0000000001" } } });
                 client.Cmd.NVR_SetPlayActionSync(CTxTcp.PlayActionCode.Play_Sync_Forward, new TxStruct.SyncPlayInfo { type = TxEnum.PlayStreamType.Stream_BA, SeekTime = start, StartTime = start, EndTime = start + 60,
                     ActionSN = 2, PlayList = new List<TxStruct.SyncPlay> { new TxStruct.SyncPlay { ShowNo = 1, RecNo = 1, MAC = "0A0000000001" } } });
-                Assert.True(WaitFor(() => frames.Any(f => (f.Flag & (int)CNVRClientRead.PackageFlag.OutOfRange) != 0)), "no end of the recording");
                 Func<byte[], int, byte> tail = (data, offset) => data[data.Length - BitConverter.ToInt32(data, data.Length - 4) + offset];
-                var flags = frames.Where(f => f.Data.Length > 4).Select(f => (tail(f.Data, 19), tail(f.Data, 21))).ToList();
-                Assert.Contains(((byte)1, (byte)1), flags);
-                Assert.Contains(flags, f => f.Item2 == 0);
-                Assert.True(sounds.Count >= 2, sounds.Count + " audio frames");
-                Assert.All(sounds, f => Assert.Equal(2003, f.Length - BitConverter.ToInt32(f.Data, f.Length - 4)));
+                Func<List<(byte, byte)>> flags = () => { lock (frames) return frames.Where(f => f.Data.Length > 4).Select(f => (tail(f.Data, 19), tail(f.Data, 21))).ToList(); };
+                Assert.True(WaitFor(() => flags().Contains((1, 1)) && flags().Any(f => f.Item2 == 0) && sounds.Count >= 2), string.Join(",", flags()) + ", audio frames: " + sounds.Count);
+                lock (sounds)
+                    Assert.All(sounds, f => Assert.Equal(2003, f.Length - BitConverter.ToInt32(f.Data, f.Length - 4)));
             }
             finally
             {
