@@ -245,13 +245,13 @@ namespace AlneNix
                                 else
                                 {
                                     // A forward seek first walks back toward index 0. Only after
-                                    // reaching it does it restart from the search result and walk
-                                    // forward.
+                                    // looking at index 0 does it restart from the search result
+                                    // and walk forward.
                                     if (mid > 0)
                                     {
                                         mid--;
                                     }
-                                    if (mid <= 0)
+                                    else
                                     {
                                         mid = Loopbackup;
                                         init = true;

@@ -149,7 +149,6 @@ namespace AlneNix
         private byte[] GetResponseAliveExCMD(CBroadCastUDP udp)
         {
             byte[] br = null;
-            Guid id = new Guid(udp.NIC.ni.Id);
             IPEndPoint ep = new IPEndPoint(udp.NIC.bindEP.Address, CGlobal.Config.Basic.TCPListenPort);
             // The flag byte stays zero unless DHCP is enabled on the bound NIC.
             byte Islocked = 0;

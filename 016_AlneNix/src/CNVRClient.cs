@@ -1173,11 +1173,11 @@ namespace AlneNix
             List<List<CNVRClientRead.Package>> buf;
 
             CNVRClientRead.Package p;
-            while (_SyncPlayInfo.Action == CTxTcp.PlayActionCode.Play_Sync_Backward)
+            while (_MergeDataThreadFlag && _SyncPlayInfo.Action == CTxTcp.PlayActionCode.Play_Sync_Backward)
             {
                 Data = new List<CNVRClientRead.Package>();
                 utc = 0;
-                foreach (CNVRClientRead CNVRClientRead in _dicSyncPlayMgr.Values)
+                foreach (CNVRClientRead CNVRClientRead in readerList)
                 {
                     if (CNVRClientRead != null)
                     {
@@ -1233,7 +1233,7 @@ namespace AlneNix
                 }
                 
                 buf = new List<List<CNVRClientRead.Package>>();
-                foreach (CNVRClientRead r in _dicSyncPlayMgr.Values)
+                foreach (CNVRClientRead r in readerList)
                 {
                     if (r != null)
                     {
@@ -1246,13 +1246,6 @@ namespace AlneNix
                                     buf.Add(r.SendBufferList[0]);
                                     try
                                     {
-                                        for (int i = 0; i < r.SendBufferList[0].Count; i++)
-                                        {
-                                            if (r.SendBufferList[0][i].type == CNVRClientRead.PackageType.ResponseCode)
-                                            {
-                                                SendFrame(r.SendBufferList[0][i]);
-                                            }
-                                        }
                                         r.SendBufferList.RemoveAt(0);
                                     }
                                     catch
@@ -1273,14 +1266,15 @@ namespace AlneNix
                             if (buf[b][0].SecTicker <= i)
                             {
                                 p = buf[b][0];
-                                if (_dicSyncPlayMgr.Count == 1)
+                                if (readerList.Length == 1)
                                 {
                                     p.Reverse = true;
                                     Data.Add(p);
                                 }
                                 else
                                 {
-                                    if (p.Tail.IsKeyFrame == 1 && p.type == CNVRClientRead.PackageType.Video)
+                                    // A response code (the end of the range) goes out in turn, after the frames before it.
+                                    if (p.Tail.IsKeyFrame == 1 && p.type == CNVRClientRead.PackageType.Video || p.type == CNVRClientRead.PackageType.ResponseCode)
                                     {
                                         Data.Add(p);
                                     }

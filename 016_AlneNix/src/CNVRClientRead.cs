@@ -812,6 +812,9 @@ namespace AlneNix
         /// <param name="serach"></param>
         public void Proc_SyncPlayForward(int seektime, bool serach, bool iframe_only)
         {
+            // Once play has stopped at the end, later calls read and send nothing.
+            if (_PlayAction == CTxTcp.PlayActionCode.Play_Stop)
+                return;
             bool search_again = true;
             // A file is searched when none is open or the caller asks for a new search. Otherwise
             // reading continues from the saved index.
@@ -1128,13 +1131,26 @@ namespace AlneNix
         /// <param name="serach"></param>
         public void Proc_SyncPlayBackward(int seektime, bool serach, bool iframe_only)
         {
-
+            // Once play has stopped at the start, later calls read and send nothing.
+            if (_PlayAction == CTxTcp.PlayActionCode.Play_Stop)
+                return;
             CAdvanceTimer advTimer = new CAdvanceTimer();
             advTimer.Start();
             bool search_again = true;
             if (!_IsFileOpen || serach)
             {
-                _IsFileOpen = (SearchAndOpen(PlaySeekMode.Farward, seektime) == CNVRClientRead.SearchResult.OK);
+                // The file holding the frames before seektime, read from the key frame after the
+                // one found (or its last frame), so no frame before seektime is passed over.
+                _IsFileOpen = (SearchAndOpen(PlaySeekMode.Backward, seektime) == CNVRClientRead.SearchResult.OK);
+                lock (_AviReadLock)
+                {
+                    if (_IsFileOpen && _AviRead != null)
+                    {
+                        _TimeIndex = seektime;
+                        if ((_FrameIndex.Curr = _AviRead.GetNextKeyFrame(_FrameIndex.Curr)) < 0)
+                            _FrameIndex.Curr = _FrameIndex.Last;
+                    }
+                }
             }
             List<Package> l = new List<Package>();
             if (_IsFileOpen)
@@ -1142,9 +1158,9 @@ namespace AlneNix
                 int rc = (-1);
                 lock (_AviReadLock)
                 {
-                    // Backward play stops once the time reaches _StartTime or another command
-                    // arrives.
-                    while ((_AviRead != null) && (_FrameIndex.Curr >= 0 && _TimeIndex > _StartTime && _PlayAction == CTxTcp.PlayActionCode.Play_Sync_Backward))
+                    // Backward play stops once a frame before _StartTime is read or another
+                    // command arrives.
+                    while ((_AviRead != null) && (_FrameIndex.Curr >= 0 && _TimeIndex >= _StartTime && _PlayAction == CTxTcp.PlayActionCode.Play_Sync_Backward))
                     {
                         FrameTail tail = new FrameTail();
                         Byte[] buf = null;
@@ -1217,14 +1233,13 @@ namespace AlneNix
                                         }
                                         // Reading runs from high index to low, so a group holds
                                         // one second's frames newest first. SecTicker offsets are
-                                        // assigned in that order. Only frames earlier than
-                                        // seektime are queued.
-                                        if (p.Tail.UTCTime < seektime)//倒推由后往前送
+                                        // assigned in that order. Only frames from _StartTime
+                                        // up to before seektime are queued.
+                                        if (p.Tail.UTCTime < seektime && p.Tail.UTCTime >= _StartTime)//倒推由后往前送
                                         {
                                             l.Add(p);
-                                            _TimeIndex = tail.UTCTime;
-
                                         }
+                                        _TimeIndex = tail.UTCTime;
                                     }
                                 }
                             }
@@ -1233,9 +1248,9 @@ namespace AlneNix
                         _FrameIndex.Curr--;
                     }
                 }
-                // The stop notice is a ResponseCode packet added straight to the first list,
-                // without the double-buffer check.
-                if (_TimeIndex <= _StartTime)
+                // The stop notice is a ResponseCode packet added straight to the first list after
+                // the last group, without the double-buffer check.
+                if (search_again && _TimeIndex <= _StartTime)
                 {
                     Package p = new Package();
                     p.type = PackageType.ResponseCode;
@@ -1248,8 +1263,9 @@ namespace AlneNix
                     p.Flag = PackageFlag.OutOfRange;
                     p.ResponseCode = PlayResponseCode.OutOfRange;
                     p.Tail.UTCTime = _StartTime;
-                    l.Add(p);
-                    _FirstSendBufferList.Add(l);
+                    if (l.Count > 0)
+                        _FirstSendBufferList.Add(l);
+                    _FirstSendBufferList.Add(new List<Package> { p });
                     _PlayAction = CTxTcp.PlayActionCode.Play_Stop;
                     search_again = false;
                 }

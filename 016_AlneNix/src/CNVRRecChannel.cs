@@ -763,6 +763,7 @@ namespace AlneNix {
 
                 package.RecNo = _RecNo;
                 package.mac = this._MAC;
+                package.CameraName = this._CameraName;
                 package.FrameQueue = _BufferFrameQueue;
                 // The writer receives the queue object itself, and new frames go into a fresh
                 // queue. The batch is sent even when it is empty.

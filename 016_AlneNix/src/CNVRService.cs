@@ -68,9 +68,10 @@ namespace AlneNix
             // A client's shutdown request powers the machine off.
             Listener.OnListenerSetShutDown += l => { CGlobal.IsNotifyShutdown = true; CMachine.Shutdown(); };
 
-            // Discovery queries are answered only while someone listens to OnDeviceResponse.
+            // Discovery queries are answered only while someone listens to OnDeviceResponse; a
+            // Reboot for this NIC's MAC restarts the machine.
             BroadCast = new CBroadCastMgr(CTxUDPDefine.TypeIDs.WinNVR) { IsResponseAlive = true };
-            BroadCast.OnDeviceResponse += (nic, info) => { };
+            BroadCast.OnDeviceResponse += (nic, info) => { if (info.ResponseCMD == CTxUDPParser.UDPResponses.Reboot) CMachine.Reboot(); };
 
             CAviWriteMgr.Init();
             Recorder = new CNVRRecord();

@@ -585,6 +585,7 @@ namespace AlneNix
 			Broadcast_CMSSettings(Value);
 			string str = string.Format("Change CMS Settings From {0} SetMappingNo={1}",client.Client.RemoteIP, Value);
 			CLog.WriteLine(str);
+			CGlobal.Config.Save();
 		}
 		void client_OnClientBuzzerDuration(CNVRClient client, bool bEnbled, Int16 iDuratioin, TxEnum.BuzzerDurationType type)
 		{

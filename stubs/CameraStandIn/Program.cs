@@ -34,6 +34,7 @@ namespace CameraStandIn
                 }
                 o[key] = args[i + 1];
             }
+            o["clip"] = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, o["clip"]); // a relative name is beside the program
             var rtsp = new RtspServer(int.Parse(o["rtsp-port"]), o["user"], o["password"], o["auth"], new Clip(o["clip"]), int.Parse(o["fps"]), o["audio"]);
             rtsp.Start();
             Console.WriteLine("RTSP on rtsp://127.0.0.1:{0}/ (user {1})", rtsp.Port, o["user"]);

@@ -106,6 +106,7 @@ namespace AlneNix.Tests
             DBFileInfo file = Files().Single();
             Assert.Equal(TxEnum.FileStatus.Used, file.Status);
             Assert.Equal(Mac, file.mac);
+            Assert.Equal("Gate", CNVRDB.GetLastFileInfo(RecNo).CameraName);
             Assert.Equal((int)CNVRTime.DateTimeToTimeStamp(T0), file.StartTime);
             Assert.Equal((int)CNVRTime.DateTimeToTimeStamp(T0.AddSeconds(7)), file.EndTime);
             AssertFrames(file, 0, sent);
@@ -119,6 +120,9 @@ namespace AlneNix.Tests
             Assert.Equal(CAviRead.ReadStatus.OK, read.TimeToFrameIndex(TxEnum.PlaySeekMode.Farward, ref time, ref index));
             Assert.Equal(3, index); // the key frame before the time found
             Assert.Equal(file.StartTime + 3, time);
+            time = file.StartTime + 2;
+            Assert.Equal(CAviRead.ReadStatus.OK, read.TimeToFrameIndex(TxEnum.PlaySeekMode.Farward, ref time, ref index));
+            Assert.Equal(0, index); // the key frame at 0 too
             string mac;
             long fileNo;
             read.GetRedundantInfo(out mac, out fileNo);

@@ -207,6 +207,14 @@ namespace AlneNix.Tests
                 config.Basic.AlarmFullSpeed, config.Basic.AlarmRecordWholeCourse, config.Basic.MappingNo));
             Assert.Equal((false, (short)45), (config.Buzzer.BuzzerEnabled, config.Buzzer.BuzzerDuration));
             Assert.Equal(("NVRTimeZone", (short)480, true, T, T + 3600), (config.Basic.TimeZoneID, config.Basic.UTCOffset, config.Basic.DaylightEnable, config.Basic.DaylightStart, config.Basic.DaylightEnd));
+
+            // The CMS value is saved as the other settings are (the name asked after it comes once it is).
+            RecordInfo(a, CTxTcp.RecordInfoDesc.SetCMSSettings, ms => ms.WriteInt32(43));
+            a.Cmd.PD_Get_CameraName(0);
+            Assert.True(WaitFor(() => names.Count == 3));
+            var saved = new CConfig();
+            CConfig.Load(ref saved);
+            Assert.Equal(43, saved.Basic.MappingNo);
         }
 
         [Fact]
@@ -267,6 +275,8 @@ namespace AlneNix.Tests
             play(CTxTcp.PlayActionCode.Play_Sync_Forward, 0, 0, T);
             Assert.Equal(Enumerable.Range(0, 12), recorded(12, false));
             Assert.True(WaitFor(() => frames.Count > 12 && (frames[12].Flag & outOfRange) != 0), "no end of range");
+            Thread.Sleep(300);
+            Assert.Equal(13, frames.Count); // one end packet
             Assert.InRange(clock.ElapsedMilliseconds, 0, 4000); // twelve seconds at 16 times
             play(CTxTcp.PlayActionCode.Play_Sync_Pause, 0, 0, T);
             Thread.Sleep(200);

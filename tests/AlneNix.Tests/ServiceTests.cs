@@ -110,8 +110,60 @@ namespace AlneNix.Tests
         }
 
         [Fact]
-        public void DiscoveryQueryGetsTheServiceAndItsPort()
+        public void BackwardPlaySendsEachFrameBackToTheRangesStartThenOneOutOfRangeRoundAfterRound()
         {
+            CNVRService.Start(_config);
+            // Two frames a second, every fourth a key frame: frame i at T + i / 2 s.
+            DateTime t0 = new DateTime(2024, 5, 1, 8, 0, 0, DateTimeKind.Utc);
+            int T = (int)CNVRTime.DateTimeToTimeStamp(t0);
+            var channel = new CNVRRecChannel("0A0000000009", 9) { SelectType = TxEnum.VideoSelectType.Stream_Big, IsScheduleRecording = true };
+            for (int i = 0; i < 12; i++)
+                channel.AddFrame(new CNVRRecChannel.RecFrame { type = CNVRRecChannel.enumFrameType.MasterStrm, buf = new byte[] { (byte)i }, IFrame = i % 4 == 0, Time = t0.AddSeconds(i / 2) }, false);
+            channel.ForceWrite();
+            Assert.True(WaitFor(() => CAviWriteMgr.WriteQueueCount == 0));
+            channel.Dispose();
+
+            using (var client = new CTxTcp())
+            {
+                var sent = new List<string>(); // frame indexes and play responses, in the order they come
+                bool login = false;
+                client.Parser.OnLoginResponse += ok => login = ok;
+                client.Parser.OnResponseVideoFrame += f => { lock (sent) sent.Add(f.Index.ToString()); };
+                client.Parser.OnPlayResponse += (show, rec, code) => { lock (sent) sent.Add(((TxEnum.PlayResponseCode)code).ToString()); };
+                client.Connect("127.0.0.1", _config.Basic.TCPListenPort, _config.Basic.MD5UID, _config.Basic.MD5PWD);
+                Assert.True(WaitFor(() => login));
+                // Backward play, then Close, kept the service alive only some of the time.
+                for (int round = 1; round <= 3; round++)
+                {
+                    foreach (CTxTcp.PlayActionCode action in new[] { CTxTcp.PlayActionCode.Play_Sync_Open, CTxTcp.PlayActionCode.Play_Sync_Speed_16, CTxTcp.PlayActionCode.Play_Sync_Backward, CTxTcp.PlayActionCode.Play_Sync_Close })
+                    {
+                        if (action == CTxTcp.PlayActionCode.Play_Sync_Close)
+                        {
+                            Assert.True(WaitFor(() => sent.Contains("OutOfRange")));
+                            Thread.Sleep(300);
+                            lock (sent)
+                            {
+                                Assert.Equal("ClearBuffer,5,4,3,2,1,0,OutOfRange", string.Join(",", sent));
+                                sent.Clear();
+                            }
+                        }
+                        client.Cmd.NVR_SetPlayActionSync(action, new TxStruct.SyncPlayInfo { type = TxEnum.PlayStreamType.Stream_B, SeekTime = T + 3, StartTime = T, EndTime = T + 5, ActionSN = round,
+                            PlayList = new List<TxStruct.SyncPlay> { new TxStruct.SyncPlay { ShowNo = 1, RecNo = 9, MAC = "0A0000000009" } } });
+                    }
+                    Assert.True(WaitFor(() => sent.Contains("ClearBuffer")));
+                    sent.Clear();
+                }
+            }
+        }
+
+        [Fact]
+        public void DiscoveryQueriesGetTheServiceAndItsPortAndARebootRestartsTheMachine()
+        {
+            string dir = AppDomain.CurrentDomain.BaseDirectory, log = Path.Combine(_dir, "tools.log");
+            while (!Directory.Exists(Path.Combine(dir, "stubs/WindowsTools")))
+                dir = Path.GetDirectoryName(dir);
+            Environment.SetEnvironmentVariable("PATH", Path.Combine(dir, "stubs/WindowsTools") + ":" + Environment.GetEnvironmentVariable("PATH"));
+            Environment.SetEnvironmentVariable("WINDOWS_TOOLS_LOG", log);
             CNVRService.Start(_config);
             // The query comes from another address (127.0.0.2) with another MAC: CBroadCastUDP drops
             // what carries its own NIC's MAC as its own echo, so a second CBroadCastMgr on this
@@ -119,20 +171,28 @@ namespace AlneNix.Tests
             using (var client = new UdpClient(new IPEndPoint(IPAddress.Parse("127.0.0.2"), 6750)))
             {
                 byte[] query = CTxUDPCmd.QueryDevice(CTxUDPDefine.TypeIDs.CMS, (IPEndPoint)client.Client.LocalEndPoint, new byte[] { 2, 0, 0, 0, 0, 9 });
-                client.Send(query, query.Length, new IPEndPoint(IPAddress.Loopback, 6750));
                 var answers = new List<CTxUDPParser.ResponseInfo>();
                 var parser = new CTxUDPParser();
                 parser.OnDeviceResponse += answers.Add;
                 client.Client.ReceiveTimeout = 5000;
-                IPEndPoint from = null;
-                byte[] answer = client.Receive(ref from);
-                parser.Parse(answer, answer.Length);
+                for (int n = 1; n <= 2; n++) // each query is answered, not only the first
+                {
+                    client.Send(query, query.Length, new IPEndPoint(IPAddress.Loopback, 6750));
+                    while (answers.Count < n)
+                    {
+                        IPEndPoint from = null;
+                        byte[] answer = client.Receive(ref from);
+                        parser.Parse(answer, answer.Length);
+                    }
+                }
+                foreach (CTxUDPParser.ResponseInfo info in answers)
+                    Assert.Equal((CTxUDPParser.UDPResponses.DeviceResponse, CTxUDPDefine.TypeIDs.WinNVR, _config.Basic.TCPListenPort, "127.0.0.1"), (info.ResponseCMD, info.TypeID, info.port, info.ip));
 
-                CTxUDPParser.ResponseInfo info = Assert.Single(answers);
-                Assert.Equal(CTxUDPParser.UDPResponses.DeviceResponse, info.ResponseCMD);
-                Assert.Equal(CTxUDPDefine.TypeIDs.WinNVR, info.TypeID);
-                Assert.Equal(_config.Basic.TCPListenPort, info.port);
-                Assert.Equal("127.0.0.1", info.ip);
+                // A Reboot for the service's MAC restarts the machine (CMachine.Reboot).
+                byte[] reboot = new byte[] { 0x23, 0xFD, 0x01, 6, 0, 0, 0 }.Concat(Enumerable.Range(0, 6).Select(i => Convert.ToByte(answers[0].mac.Substring(2 * i, 2), 16))).Concat(new byte[] { 0, 0x40 }).ToArray();
+                reboot[13] = CTxUDPDefine.CheckSum(reboot, 0, reboot.Length);
+                client.Send(reboot, reboot.Length, new IPEndPoint(IPAddress.Loopback, 6750));
+                Assert.True(WaitFor(() => File.Exists(log) && File.ReadAllText(log).Contains("Shutdown.exe /r /f /t 0")), "no reboot");
             }
         }
     }
