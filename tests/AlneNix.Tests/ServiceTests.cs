@@ -125,10 +125,11 @@ namespace AlneNix.Tests
 
             using (var client = new CTxTcp())
             {
-                var sent = new List<string>(); // frame indexes and play responses, in the order they come
+                var sent = new List<string>(); // frame indexes (a dot ends a group) and play responses, in the order they come
+                const int groupEnd = (int)(CNVRClientRead.PackageFlag.SendEndFrame | CNVRClientRead.PackageFlag.SendOneFrame);
                 bool login = false;
                 client.Parser.OnLoginResponse += ok => login = ok;
-                client.Parser.OnResponseVideoFrame += f => { lock (sent) sent.Add(f.Index.ToString()); };
+                client.Parser.OnResponseVideoFrame += f => { lock (sent) sent.Add(f.Index + ((f.Flag & groupEnd) != 0 ? "." : "")); };
                 client.Parser.OnPlayResponse += (show, rec, code) => { lock (sent) sent.Add(((TxEnum.PlayResponseCode)code).ToString()); };
                 client.Connect("127.0.0.1", _config.Basic.TCPListenPort, _config.Basic.MD5UID, _config.Basic.MD5PWD);
                 Assert.True(WaitFor(() => login));
@@ -143,7 +144,7 @@ namespace AlneNix.Tests
                             Thread.Sleep(300);
                             lock (sent)
                             {
-                                Assert.Equal("ClearBuffer,5,4,3,2,1,0,OutOfRange", string.Join(",", sent));
+                                Assert.Equal("ClearBuffer,5,4.,3,2.,1,0.,OutOfRange", string.Join(",", sent));
                                 sent.Clear();
                             }
                         }
