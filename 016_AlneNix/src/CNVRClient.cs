@@ -1092,6 +1092,10 @@ namespace AlneNix
                 {
                     _MergeDataEvent.WaitOne();
                 }
+                else
+                {
+                    Thread.Sleep(1); // nothing to merge (play has reached its end): no busy loop
+                }
             }
         }
 
@@ -1328,6 +1332,10 @@ namespace AlneNix
                 if (_SecondBuffer.Count > 0)
                 {
                     _MergeDataEvent.WaitOne();
+                }
+                else
+                {
+                    Thread.Sleep(1); // nothing to merge (play has reached its end): no busy loop
                 }
             }
             

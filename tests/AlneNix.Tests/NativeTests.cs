@@ -66,7 +66,7 @@ namespace AlneNix.Tests
                     int res = h264.Decode(data.AddrOfPinnedObject(), frame.Length, Marshal.UnsafeAddrOfPinnedArrayElement(bmp, 14),
                         Marshal.UnsafeAddrOfPinnedArrayElement(bmp, 54), bmp.Length - 54, filtered ? 1 : 0, filtered, codec, resize);
                     data.Free();
-                    // -11: no picture yet (HEVC holds pictures back for its B-frames)
+                    // -11: no picture yet
                     Assert.True(res == 0 || res == -11, "decode result " + res);
                     if (res == 0) pictures++;
                 }
