@@ -133,7 +133,7 @@ namespace AlneNix.Tests
                 client.Parser.OnPlayResponse += (show, rec, code) => { lock (sent) sent.Add(((TxEnum.PlayResponseCode)code).ToString()); };
                 client.Connect("127.0.0.1", _config.Basic.TCPListenPort, _config.Basic.MD5UID, _config.Basic.MD5PWD);
                 Assert.True(WaitFor(() => login));
-                // Backward play, then Close, kept the service alive only some of the time.
+                // Round after round: Open, backward play to the range's start, Close.
                 for (int round = 1; round <= 3; round++)
                 {
                     foreach (CTxTcp.PlayActionCode action in new[] { CTxTcp.PlayActionCode.Play_Sync_Open, CTxTcp.PlayActionCode.Play_Sync_Speed_16, CTxTcp.PlayActionCode.Play_Sync_Backward, CTxTcp.PlayActionCode.Play_Sync_Close })
