@@ -70,9 +70,10 @@ namespace AlneNix
             // A client's card read goes to the recorder's camera of that MAC.
             Listener.OnTriggerCardReader += (sender, info) => Recorder.TriggerCardReader(info);
 
-            // Discovery queries are answered only while someone listens to OnDeviceResponse.
+            // Discovery queries are answered only while someone listens to OnDeviceResponse; a
+            // Reboot for this NIC's MAC restarts the machine.
             BroadCast = new CBroadCastMgr(CTxUDPDefine.TypeIDs.WinNVR) { IsResponseAlive = true };
-            BroadCast.OnDeviceResponse += (nic, info) => { };
+            BroadCast.OnDeviceResponse += (nic, info) => { if (info.ResponseCMD == CTxUDPParser.UDPResponses.Reboot) CMachine.Reboot(); };
 
             CAviWriteMgr.Init();
             Recorder = new CNVRRecord();
