@@ -331,7 +331,7 @@ namespace AlneNix
             }
             // When no gateway is reported, the adapter's own IP stands in. A non-null result
             // therefore always has a Gateway.
-            if (ret != null && ret.Gateway == null)
+            if (ret != null && string.IsNullOrEmpty(ret.Gateway))
             {
                 ret.Gateway = ret.IP;
             }
