@@ -22,7 +22,7 @@ namespace CameraStandIn
             var o = new Dictionary<string, string>
             {
                 { "rtsp-port", "8554" }, { "user", "admin" }, { "password", "admin" }, { "auth", "digest" },
-                { "clip", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "clip.h264") }, { "fps", "5" }, { "audio", null },
+                { "clip", "clip.h264" }, { "fps", "5" }, { "audio", null },
                 { "tx-port", "34100" }, { "size", "176x144" }, { "events", "0" },
             };
             for (int i = 0; i + 1 < args.Length; i += 2)

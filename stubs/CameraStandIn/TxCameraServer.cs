@@ -6,12 +6,12 @@
 // Numbers are big-endian. It answers the MAC, firmware, version and login requests, the setting
 // queries that follow a login (settings, name, other channel, frame rate, resolution, record
 // settings), then sends a video header and the clip's pictures as video frames on stream 0, looping.
-// With an audio file (G.711, .ulaw or .alaw) it also sends audio frames as the camera does: ADPCM
-// (012's clsAdpcm), 4000 samples and the coder's state a frame, every 0.5 s. With events every N
-// seconds it sends, at each start of N, a motion alarm with one rectangle (the picture's middle
-// quarter), a sensor alarm and a card read, turns both alarms off N/2 seconds later, and sends the
-// motion blocks (16x16 blocks of 40x30 on a 640x480 grid, level 100 where the rectangle is while
-// the motion alarm is on) before each key frame.
+// With an audio file (G.711, .ulaw or .alaw, decoded by 015's CPCMU/CPCMA) it also sends audio
+// frames as the camera does: ADPCM (012's clsAdpcm), 4000 samples and the coder's state a frame,
+// every 0.5 s. With events every N seconds it sends, at each start of N, a motion alarm with one
+// rectangle (the picture's middle quarter), a sensor alarm and a card read, turns both alarms off
+// N/2 seconds later, and sends the motion blocks (16x16 blocks of 40x30 on a 640x480 grid, level
+// 100 where the rectangle is while the motion alarm is on) before each key frame.
 // A wrong user name or password gets a refused login and the connection is closed.
 using System;
 using System.Collections.Generic;
@@ -21,6 +21,7 @@ using System.Net;
 using System.Net.Sockets;
 using System.Text;
 using System.Threading;
+using libAudioCodec;
 
 namespace CameraStandIn
 {
@@ -56,37 +57,19 @@ namespace CameraStandIn
             if (audioFile != null)
             {
                 byte[] g711 = File.ReadAllBytes(audioFile);
-                bool alaw = audioFile.EndsWith(".alaw", StringComparison.OrdinalIgnoreCase);
+                byte[] pcm = audioFile.EndsWith(".alaw", StringComparison.OrdinalIgnoreCase) ? CPCMA.decode(g711) : CPCMU.decode(g711);
                 var adpcm = new CAdpcm.clsAdpcm(16);
-                for (int at = 0; at == 0 || at + 4000 <= g711.Length; at += 4000)
+                for (int at = 0; at == 0 || at + 8000 <= pcm.Length; at += 8000)
                 {
-                    byte[] pcm = new byte[8000], code = null;
-                    for (int i = 0; i < 4000; i++)
-                    {
-                        short v = alaw ? ALaw(g711[(at + i) % g711.Length]) : ULaw(g711[(at + i) % g711.Length]);
-                        pcm[2 * i] = (byte)v;
-                        pcm[2 * i + 1] = (byte)(v >> 8);
-                    }
+                    byte[] frame = new byte[8000], code = null;
+                    for (int i = 0; i < 8000; i++)
+                        frame[i] = pcm[(at + i) % pcm.Length];
                     ushort sample = 0;
                     byte index = 0;
-                    adpcm.Encode(pcm, ref code, ref sample, ref index);
+                    adpcm.Encode(frame, ref code, ref sample, ref index);
                     _audio.Add(code.Concat(new[] { (byte)(sample >> 8), (byte)sample, index }).ToArray());
                 }
             }
-        }
-
-        private static short ULaw(byte b)
-        {
-            int u = ~b, t = (((u & 0x0F) << 3) + 0x84) << ((u & 0x70) >> 4);
-            return (short)((u & 0x80) != 0 ? 0x84 - t : t - 0x84);
-        }
-
-        private static short ALaw(byte b)
-        {
-            int a = b ^ 0x55, seg = (a & 0x70) >> 4, t = ((a & 0x0F) << 4) + (seg == 0 ? 8 : 0x108);
-            if (seg > 1)
-                t <<= seg - 1;
-            return (short)((a & 0x80) != 0 ? t : -t);
         }
 
         /// <summary>Logged-in connections sending video now.</summary>
@@ -191,7 +174,10 @@ namespace CameraStandIn
                 for (int i = 0, audio = 0; c.Connected; i = (i + 1) % _clip.Pictures.Count)
                 {
                     for (; _audio.Count > 0 && clock.ElapsedMilliseconds >= audio * 500L; audio++)
-                        Send(s, AudioFrame, 0, w => { WriteInt(w, 0); WriteShort(w, _audio[audio % _audio.Count].Length); w.Write(_audio[audio % _audio.Count], 0, _audio[audio % _audio.Count].Length); });
+                    {
+                        byte[] frame = _audio[audio % _audio.Count];
+                        Send(s, AudioFrame, 0, w => { WriteInt(w, 0); WriteShort(w, frame.Length); w.Write(frame, 0, frame.Length); });
+                    }
                     if (_events > 0 && alarm != clock.ElapsedMilliseconds % (_events * 1000L) < _events * 500L)
                         SendEvents(s, alarm = !alarm);
                     MemoryStream pic = new MemoryStream();
