@@ -4,13 +4,16 @@
 //
 //   mono CameraStandIn.exe [--rtsp-port 8554] [--user admin] [--password admin] [--auth digest|basic]
 //                          [--clip clip.h264|x.h265] [--fps 5] [--audio tone.ulaw|tone.alaw]
-//                          [--tx-port 34100] [--size 176x144] [--events N]
+//                          [--tx-port 34100] [--size 176x144] [--events N] [--tls]
 // --tx-port serves the camera's own protocol (TxCameraServer) with the same user, clip, fps and
 // audio; --size is the clip's picture size that it reports; --events N (seconds, 0 for none) sends
-// alarms, a card read and motion blocks there every N seconds.
+// alarms, a card read and motion blocks there every N seconds; --tls speaks TLS there with the
+// NVR's own welbeza.pfx (beside this program), for a camera whose ssl setting is on.
 using System;
 using System.Collections.Generic;
 using System.IO;
+using System.Linq;
+using System.Security.Cryptography.X509Certificates;
 using System.Threading;
 
 namespace CameraStandIn
@@ -25,6 +28,8 @@ namespace CameraStandIn
                 { "clip", "clip.h264" }, { "fps", "5" }, { "audio", null },
                 { "tx-port", "34100" }, { "size", "176x144" }, { "events", "0" },
             };
+            bool tls = args.Contains("--tls");
+            args = args.Where(a => a != "--tls").ToArray();
             for (int i = 0; i + 1 < args.Length; i += 2)
             {
                 string key = args[i].TrimStart('-');
@@ -40,9 +45,10 @@ namespace CameraStandIn
             rtsp.Start();
             Console.WriteLine("RTSP on rtsp://127.0.0.1:{0}/ (user {1})", rtsp.Port, o["user"]);
             string[] size = o["size"].Split('x');
-            var tx = new TxCameraServer(int.Parse(o["tx-port"]), o["user"], o["password"], new Clip(o["clip"]), int.Parse(o["fps"]), int.Parse(size[0]), int.Parse(size[1]), o["audio"], int.Parse(o["events"]));
+            var tx = new TxCameraServer(int.Parse(o["tx-port"]), o["user"], o["password"], new Clip(o["clip"]), int.Parse(o["fps"]), int.Parse(size[0]), int.Parse(size[1]), o["audio"], int.Parse(o["events"]),
+                tls ? new X509Certificate(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "welbeza.pfx"), "<PFX_PASSWORD>") : null);
             tx.Start();
-            Console.WriteLine("Camera protocol on 127.0.0.1:{0}", tx.Port);
+            Console.WriteLine("Camera protocol on 127.0.0.1:{0}{1}", tx.Port, tls ? " (TLS)" : "");
             Thread.Sleep(Timeout.Infinite);
         }
     }

@@ -12,13 +12,17 @@
 // rectangle (the picture's middle quarter), a sensor alarm and a card read, turns both alarms off
 // N/2 seconds later, and sends the motion blocks (16x16 blocks of 40x30 on a 640x480 grid, level
 // 100 where the rectangle is while the motion alarm is on) before each key frame.
-// A wrong user name or password gets a refused login and the connection is closed.
+// A wrong user name or password gets a refused login and the connection is closed. With a
+// certificate it speaks all of this over TLS (TLS 1.2, no client certificate asked for).
 using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using System.Net;
+using System.Net.Security;
 using System.Net.Sockets;
+using System.Security.Authentication;
+using System.Security.Cryptography.X509Certificates;
 using System.Text;
 using System.Threading;
 using libAudioCodec;
@@ -41,12 +45,14 @@ namespace CameraStandIn
         private readonly Clip _clip;
         private readonly int _fps, _width, _height, _events;
         private readonly List<byte[]> _audio = new List<byte[]>();
+        private readonly X509Certificate _certificate;
         private int _streaming;
 
-        /// <summary>audioFile (raw G.711, .ulaw or .alaw) may be null; events 0 sends none.</summary>
-        public TxCameraServer(int port, string user, string password, Clip clip, int fps, int width, int height, string audioFile = null, int events = 0)
+        /// <summary>audioFile (raw G.711, .ulaw or .alaw) may be null; events 0 sends none; certificate null is plain TCP.</summary>
+        public TxCameraServer(int port, string user, string password, Clip clip, int fps, int width, int height, string audioFile = null, int events = 0, X509Certificate certificate = null)
             : base(port)
         {
+            _certificate = certificate;
             _user = user;
             _password = password;
             _clip = clip;
@@ -77,10 +83,16 @@ namespace CameraStandIn
 
         protected override void Serve(TcpClient c)
         {
-            NetworkStream s = c.GetStream();
+            Stream s = c.GetStream();
             bool loggedIn = false;
             try
             {
+                if (_certificate != null)
+                {
+                    var tls = new SslStream(s, false);
+                    tls.AuthenticateAsServer(_certificate, false, SslProtocols.Tls12, false);
+                    s = tls;
+                }
                 byte[] p = new byte[PACK_LEN];
                 while (ReadPacket(s, p))
                 {
@@ -140,6 +152,7 @@ namespace CameraStandIn
                 }
             }
             catch (IOException) { }
+            catch (AuthenticationException) { }
             catch (ObjectDisposedException) { }
             finally
             {
@@ -148,7 +161,7 @@ namespace CameraStandIn
         }
 
         /// <summary>The video header, then one picture a frame period on stream 0 until the connection drops.</summary>
-        private void Stream(NetworkStream s, TcpClient c)
+        private void Stream(Stream s, TcpClient c)
         {
             Interlocked.Increment(ref _streaming);
             try
@@ -225,7 +238,7 @@ namespace CameraStandIn
         /// The motion alarm (its rectangle, or none for off) and the sensor alarm on channel 0; when
         /// on, a card read too (user "Ann", card "0001", reader 1, in, now in UTC).
         /// </summary>
-        private void SendEvents(NetworkStream s, bool on)
+        private void SendEvents(Stream s, bool on)
         {
             Send(s, NotifyAlarm, 0, w =>
             {
@@ -251,7 +264,7 @@ namespace CameraStandIn
         }
 
         /// <summary>The NVR sends whole packets, and every request fits in one.</summary>
-        private static bool ReadPacket(NetworkStream s, byte[] p)
+        private static bool ReadPacket(Stream s, byte[] p)
         {
             for (int got = 0, r; got < PACK_LEN; got += r)
                 if ((r = s.Read(p, got, PACK_LEN - got)) <= 0)
@@ -260,7 +273,7 @@ namespace CameraStandIn
         }
 
         /// <summary>One message as packets, written in one piece so that the answers and the video do not interleave.</summary>
-        private static void Send(NetworkStream s, byte code, byte strm, Action<MemoryStream> fields)
+        private static void Send(Stream s, byte code, byte strm, Action<MemoryStream> fields)
         {
             MemoryStream m = new MemoryStream();
             m.SetLength(17);

@@ -6,6 +6,7 @@ using System.Linq;
 using System.Net;
 using System.Net.Sockets;
 using System.Reflection;
+using System.Security.Cryptography.X509Certificates;
 using System.Threading;
 using AlneNix;
 using CameraStandIn;
@@ -78,21 +79,29 @@ namespace AlneNix.Tests
         }
 
         [Fact]
-        public void RecordsACameraOfEachProtocolAndShowsARefusedLoginInItsStatus()
+        public void RecordsACameraOfEachProtocolAndOneOverTlsAndShowsARefusedLoginInItsStatus()
         {
             var clip = new Clip(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "clip.h264"));
+            // CTcpClient loads welbeza.pfx from the startup folder, which under the test host is the
+            // SDK's: the certificate beside the tests goes into its cache, and the TLS camera serves it.
+            var cert = new X509Certificate(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "welbeza.pfx"), "<PFX_PASSWORD>");
+            typeof(CTcpClient).GetField("_cert", BindingFlags.NonPublic | BindingFlags.Static).SetValue(null, cert);
             var tx = new TxCameraServer(0, "admin", "secret", clip, 5, 176, 144);
             var rtsp = new RtspServer(0, "admin", "secret", "digest", clip, 5, null);
+            var tls = new TxCameraServer(0, "admin", "secret", clip, 5, 176, 144, null, 0, cert);
             tx.Start();
             rtsp.Start();
+            tls.Start();
             try
             {
                 AddCamera(1, tx.Port, "secret", CTxUDPDefine.TypeIDs.VideoServer);
                 AddCamera(2, rtsp.Port, "secret", CTxUDPDefine.TypeIDs.RTSP);
                 AddCamera(3, tx.Port, "wrong", CTxUDPDefine.TypeIDs.VideoServer);
+                AddCamera(4, tls.Port, "secret", CTxUDPDefine.TypeIDs.VideoServer);
+                _config.WorkMacList[3].ssl = true;
                 CNVRService.Start(_config);
 
-                foreach (int recNo in new[] { 1, 2 })
+                foreach (int recNo in new[] { 1, 2, 4 })
                 {
                     Assert.True(WaitFor(() => Files(recNo).Count == 1 && FrameCount(Files(recNo)[0].FullFileName) >= 5), "nothing recorded for camera " + recNo);
                     TxStruct.DBFileInfo file = Files(recNo)[0];
@@ -100,14 +109,15 @@ namespace AlneNix.Tests
                     Assert.StartsWith(Path.Combine(_dir, "disk1"), file.FullFileName);
                 }
                 List<CNVRRecord.CameraStatusInfo> status = CNVRService.Recorder.CameraStatus;
-                Assert.Equal(new[] { true, true, false }, status.Select(s => s.Connection));
-                Assert.Equal(new[] { true, true, false }, status.Select(s => s.Record));
+                Assert.Equal(new[] { true, true, false, true }, status.Select(s => s.Connection));
+                Assert.Equal(new[] { true, true, false, true }, status.Select(s => s.Record));
                 Assert.Empty(Files(3));
             }
             finally
             {
                 tx.Stop();
                 rtsp.Stop();
+                tls.Stop();
             }
         }
 

@@ -3,6 +3,8 @@ using System.Collections.Generic;
 using System.IO;
 using System.Net;
 using System.Net.Sockets;
+using System.Reflection;
+using System.Security.Cryptography.X509Certificates;
 using System.Threading;
 using System.Windows.Forms;
 using AlneNix;
@@ -60,6 +62,10 @@ namespace TxComponent.Tests
             for (int n = 0; n < Macs.Length; n++)
                 config.WorkMacList.Add(new CConfig.WorkMacSettings { RecNo = n + 1, mac = Macs[n], ip = "127.0.0.1", Port = 9, IsWork = true, CameraName = "Cam" + (n + 1), uid = "admin", pwd = "admin",
                     Schedules = { new CConfig.ScheduleSettings { Weekly = 0x7F, StartTime = 0, EndTime = 86399 } } });
+            // CTcpClient loads welbeza.pfx from the startup folder, which under the test host is the
+            // SDK's: the certificate beside the tests goes into its cache instead.
+            typeof(CTcpClient).GetField("_cert", BindingFlags.NonPublic | BindingFlags.Static).SetValue(null,
+                new X509Certificate(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "welbeza.pfx"), "<PFX_PASSWORD>"));
             CNVRService.Start(config);
 
             for (int n = 0; n < Macs.Length; n++)

@@ -85,6 +85,20 @@ namespace TxComponent.Tests
                 AssertColourBars(tile);
         }
 
+        /// <summary>The service's TLS port, 38000, once welbeza.pem is trusted as README says.</summary>
+        [Fact]
+        public void ConnectSSLLogsInOnTheTlsPort()
+        {
+            using (var player = new TxNVRPlayer())
+            {
+                bool? login = null;
+                player.OnLogin += (s, e) => login = e.LoginOK;
+                player.ConnectSSL("127.0.0.1", 38000, NVRFixture.User, NVRFixture.Password);
+                Assert.True(NVRFixture.Pump(() => login != null));
+                Assert.True(login);
+            }
+        }
+
         [Fact]
         public void SeekShowsThePictureOfTheSoughtSecondAndPauseStopsThePictures()
         {
