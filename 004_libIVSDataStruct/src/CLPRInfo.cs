@@ -38,8 +38,8 @@ namespace libIVSDataStruct
         {
             using (var ms = new BEMemoryStream(bData))
             {
-                // Parsing decodes the plate text as UTF-8.
-                ms.Encoding = Encoding.UTF8;
+                // Parsing decodes the plate text as UTF-16.
+                ms.Encoding = Encoding.Unicode;
                 LPR_String = ms.ReadStringAndLength(typeof(byte));
                 isWhiteList = ms.ReadBoolean();
             }

@@ -54,8 +54,8 @@ namespace libIVSDataStruct.Tests
             Assert.Equal(new[] { new Point(1, 2), new Point(3, 4) }, removal.Points);
             Assert.Equal(new byte[] { 0xFF, 0xD8, 0xFF }, removal.image);
 
-            // LPR alarm: the extension is the plate record, UTF-8 "京A1" and the white-list flag.
-            CIVSAlarm lpr = new CIVSAlarm(Hex("00 05 00 00 00 00 00 00 07 05 E4 BA AC 41 31 01"), 0);
+            // LPR alarm: the extension is the plate record, UTF-16 "京A1" and the white-list flag.
+            CIVSAlarm lpr = new CIVSAlarm(Hex("00 05 00 00 00 00 00 00 08 06 AC 4E 41 00 31 00 01"), 0);
             Assert.True(lpr.isAlarm);
             Assert.Equal("京A1", lpr.LPRInfo.LPR_String);
             Assert.True(lpr.LPRInfo.isWhiteList);
