@@ -156,10 +156,14 @@ namespace libPolygon
         private void CPolygonMgr_ActivatedChanged(object sender, EventArgs e)
         {
             CPolygon item = (CPolygon)sender;
-            // Only activation needs handling here; deactivations, including the ones this loop
-            // causes, return early, which stops recursion.
+            // Deactivations, including the ones this loop causes, only report when none remains
+            // active and then return early, which stops recursion.
             if (!item.Activated)
+            {
+                if (ActivateIndex < 0 && ActivatedPolygonChanged != null)
+                    ActivatedPolygonChanged(this, new EventArgs());
                 return;
+            }
 
             foreach (CPolygon subItem in _polygons)
             {
