@@ -18,6 +18,7 @@ namespace libShmVsvc
         /// </summary>
         int _shm_size = 320 * 240 * 3 + 54 + 100 ;
         Byte[] _io_buf;
+        System.Runtime.InteropServices.GCHandle _io_buf_handle;
         int _shm_count = 3;
         string _shm_name = "TX_SHM_ENCODE_000000000000";
         CShmVsvc _vsvc_client;
@@ -49,6 +50,10 @@ namespace libShmVsvc
                     _vsvc_client.Dispose();
                 }
                 close_vsvc_host();
+                if (_io_buf_handle.IsAllocated)
+                {
+                    _io_buf_handle.Free();
+                }
                 _disposed = true;
             }
         }
@@ -70,6 +75,7 @@ namespace libShmVsvc
             // size on its command line.
             _shm_size = ( width * height * 3 + 54 + 100);
             _io_buf = new Byte[_shm_size];
+            _io_buf_handle = System.Runtime.InteropServices.GCHandle.Alloc(_io_buf, System.Runtime.InteropServices.GCHandleType.Pinned);
             _vsvc_client = new CShmVsvc(VsvcModes.Encode_Client, _shm_name, _shm_size, _shm_count);
             _is_host_open = open_vsvc_host(info);
             // The names come from the shared-memory name. This side sets "_client" after writing a
