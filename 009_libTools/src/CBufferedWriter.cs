@@ -110,6 +110,11 @@ namespace libTools
             {
                 if (_outputStream != null)
                 {
+                    if (_length > 0)
+                    {
+                        _outputStream.Write(_buffer, 0, _length);
+                        _length = 0;
+                    }
                     if (!_leaveStreamOpen)
                     {
                         _outputStream.Dispose();
