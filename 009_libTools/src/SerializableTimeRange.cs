@@ -120,7 +120,7 @@ namespace libTools {
         }
 
         public override int GetHashCode() {
-            return base.GetHashCode();
+            return this.StartSecond.GetHashCode() ^ this.EndSecond.GetHashCode();
         }
 
         public override bool Equals(object obj) {
