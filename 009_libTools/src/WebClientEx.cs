@@ -28,7 +28,8 @@ namespace libTools {
         }
 
         protected override WebRequest GetWebRequest(Uri address) {
-            HttpWebRequest request = base.GetWebRequest(address) as HttpWebRequest;
+            WebRequest baseRequest = base.GetWebRequest(address);
+            HttpWebRequest request = baseRequest as HttpWebRequest;
             // Non-HTTP requests are returned without the timeout or keep-alive applied.
             if (request != null) {
                 request.Timeout = this._timeout;
@@ -39,7 +40,7 @@ namespace libTools {
                     OnGetWebRequest.Invoke(this, new OnGetWebRequestEventArgs(request));
                 }
             }
-            return request;
+            return baseRequest;
         }
 
         public class WebClientResponse {
