@@ -202,7 +202,7 @@ namespace CAdpcm
             index = _preindex;
 
             // 压缩数据		
-            int adpcmLen = PCM.Length / 4;
+            int adpcmLen = (8 == bitPerSample) ? PCM.Length / 2 : PCM.Length / 4;
             if (ADPCM == null || !ADPCM.Length.Equals(adpcmLen))
                 ADPCM = new byte[adpcmLen];
 
@@ -212,10 +212,10 @@ namespace CAdpcm
             {
                 for (int k = 0; k < ADPCM.Length; k++)
                 {
-                    PCM1 = (UInt16)(BitConverter.ToUInt16(PCM, p) & 0xff);
-                    p += 2;
-                    PCM2 = (UInt16)(BitConverter.ToUInt16(PCM, p) >> 8 & 0xff);
-                    p += 2;
+                    PCM1 = PCM[p];
+                    p += 1;
+                    PCM2 = PCM[p];
+                    p += 1;
                     ADPCM[k] = (byte)((ADPCM_Encode(PCM1) << 4) & 0xF0 | (ADPCM_Encode(PCM2)) & 0x0F);
                 }
             }
