@@ -89,6 +89,12 @@ namespace melreVan.Tests
                 pnlMap.Invalidated += (s, e) => repainted = true;
                 ((RadioButton)map.Controls.Find("rdoBlockMode", true)[0]).Checked = true;
                 Assert.True(repainted);
+                Assert.NotEqual(0, ((Bitmap)map.MapIamge).GetPixel(2, 2).ToArgb()); // the grid
+
+                // Icons added in block mode leave the unmarked copy as it was, so icon mode shows the map without the grid.
+                map.AddMapIcons(new System.Collections.Generic.List<csMapIcon> { map.CreateMapIcon("car1", "Car", new PointF(0.2f, 0.3f), SizeF.Empty, 0, csMapIcon.enumMapIconType.CAR) });
+                ((RadioButton)map.Controls.Find("rdoIconMode", true)[0]).Checked = true;
+                Assert.Equal(0, ((Bitmap)map.MapIamge).GetPixel(2, 2).ToArgb());
             }
         }
     }

@@ -154,6 +154,7 @@ namespace melreVan
                     // Runs before the image is given to pnlMap, so the panel shows the resized
                     // bitmap.
                     CheckMapImageSize(ref _MapIamge);
+                    MapIamgeClone = IsBlockMode ? (Image)_MapIamge.Clone() : null;
 
                     pnlMap.BackgroundImage = MapIamge;
                     MapScale = _MapScaleMin;
@@ -919,7 +920,7 @@ namespace melreVan
                 // Entering block mode keeps an unmarked copy of the map, because ShowMapBlocks
                 // draws the grid straight into MapIamge. Leaving block mode puts a copy of it back
                 // as the background.
-                MapIamgeClone = (Image)MapIamge.Clone();
+                if (MapIamgeClone == null) MapIamgeClone = (Image)MapIamge.Clone();
                 ShowMapBlocks();
             }
             else
