@@ -298,7 +298,7 @@ namespace RalvoTro.Multimedia
 				{
 				get
 				{
-								int ret = *(int *)((int)Handle + 332);
+								int ret = Handle != null ? *(int *)((int)Handle + 332) : 0;
 								return (int)ret;
 						}
 				}
@@ -306,7 +306,7 @@ namespace RalvoTro.Multimedia
 				{
 						get
 						{
-								long ret = *(Int64 *)((int)Handle + 104);
+								long ret = Handle != null ? *(Int64 *)((int)Handle + 104) : 0;
 								return ret;
 						}
 				}
@@ -329,7 +329,7 @@ namespace RalvoTro.Multimedia
 				{
 						// Frees only frames this object allocated, and borrowed frames are left to
 						// their owner.
-						if (m_needFree)
+						if (m_needFree && !Cleaned)
 						{
 								NativeD3DDrawClass.av_free((void *)Handle);
 						}
@@ -579,7 +579,8 @@ namespace RalvoTro.Multimedia
 				{
 						// The order matters. The GC handle is released first, then the packet's
 						// contents, and only then the packet itself, so nothing touches memory
-						// already deleted.
+						// already deleted. A second dispose finds it cleaned and frees nothing.
+						if (Cleaned) return;
 						if(dataHandle.IsAllocated)
 							dataHandle.Free();
 
