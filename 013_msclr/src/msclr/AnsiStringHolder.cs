@@ -75,6 +75,7 @@ namespace msclr
 								if (_ip !=  IntPtr.Zero)
 								{
 										Marshal.FreeHGlobal(_ip);
+										_ip = IntPtr.Zero;
 								}
 						}
 						#endregion
