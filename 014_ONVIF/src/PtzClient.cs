@@ -6,8 +6,8 @@ namespace ONVIF
     {
         /// <summary>
         /// Native ANSI copies of the constructor arguments, allocated with
-        /// Marshal.StringToHGlobalAnsi; each must be released with Marshal.FreeHGlobal, and none is
-        /// freed here.
+        /// Marshal.StringToHGlobalAnsi; each is released with Marshal.FreeHGlobal in
+        /// ReleaseResources.
         /// </summary>
         unsafe SByte* m_pUser, m_pPassword, m_pURI, m_pProfileToken;
         public unsafe PtzClient(string user, string password,
@@ -198,14 +198,22 @@ namespace ONVIF
         #region ReleaseResources
         private void ReleaseResources()
         {
+            unsafe
+            {
+                Marshal.FreeHGlobal(new IntPtr(m_pUser));
+                m_pUser = null;
+                Marshal.FreeHGlobal(new IntPtr(m_pPassword));
+                m_pPassword = null;
+                Marshal.FreeHGlobal(new IntPtr(m_pURI));
+                m_pURI = null;
+                Marshal.FreeHGlobal(new IntPtr(m_pProfileToken));
+                m_pProfileToken = null;
+            }
         }
         #endregion
         protected virtual void Dispose(bool t)
         {
-            if (t)
-            {
-                ReleaseResources();
-            }
+            ReleaseResources();
         }
 
         public void Dispose()
@@ -213,6 +221,11 @@ namespace ONVIF
             Dispose(true);
             // Suppresses finalization once the managed dispose path has run.
             GC.SuppressFinalize(this);
+        }
+
+        ~PtzClient()
+        {
+            Dispose(false);
         }
         #endregion
     }
