@@ -98,7 +98,8 @@ private static void PintaDegradado(Color[] aColores, DataGridViewCellPaintingEve
                 
                 brilloObjRect = new Rectangle(aux2, oBorder.Y + 2, aux - aux2, oBorder.Height - 4);
                 
-                oLgu2 = new LinearGradientBrush(brilloObjRect, Color.FromArgb(0, aColores[1]), aColores[1], LinearGradientMode.Horizontal);
+                if (brilloObjRect.Width > 0)
+                    oLgu2 = new LinearGradientBrush(brilloObjRect, Color.FromArgb(0, aColores[1]), aColores[1], LinearGradientMode.Horizontal);
             }
             
             brilloRect = new Rectangle(oBorder.X + 3, oBorder.Y + 3, oBorder.Width - 6, oBorder.Height - 6);
