@@ -354,6 +354,7 @@ namespace TxComponent
                 }
             }
             _PlayAndExport = false;
+            _exportPrivacy = false;
         }
 
         Thread _TheardAviWrite;
@@ -433,10 +434,13 @@ namespace TxComponent
                         {
                             //切割為另外一個檔案寫入
                             _AviExport.AviExportAllowSpace -= 524288000L;
+                            var allowSpace = _AviExport.AviExportAllowSpace;
                             _AviExport.Close();
                             _AviExport.Dispose();
                             string fileName = _AviExportFile.ToUpper().Replace(".AVI", _AviExportFileList.Count.ToString() + ".AVI");
                             _AviExport = new CAviExport(fileName);
+                            _AviExport.AviExportAllowSpace = allowSpace;
+                            _AviExport.isPrivacy = _exportPrivacy;
                             _AviExportFileList.Add(fileName);
                         }
 
@@ -576,10 +580,12 @@ namespace TxComponent
             }
 
             // Offset 14 is the BITMAPINFOHEADER and offset 54 is the pixel data of a file-format
-            // BMP. These addresses are only valid while the array stays put.
+            // BMP. The array is pinned so these addresses stay valid during the call.
+            GCHandle hSrcBmp = GCHandle.Alloc(SrcBmp, GCHandleType.Pinned);
             IntPtr pBiHead = Marshal.UnsafeAddrOfPinnedArrayElement(SrcBmp, 14);
             IntPtr pBmpData = Marshal.UnsafeAddrOfPinnedArrayElement(SrcBmp, 54);
             PicProcessCompare(mSmtID, pBiHead, pBmpData, SrcBmp.Length - 54, 1);
+            hSrcBmp.Free();
         }
 
         /// <summary>
@@ -620,6 +626,7 @@ namespace TxComponent
         {
             bool isFind = false;
             CDisplayInfo di = null;
+            bool drawn = false;
 
             lock (LockCompare)
             {
@@ -674,12 +681,22 @@ namespace TxComponent
                         di.cardText = frame.cardText;
                     }
 
-                    IntPtr pBiHead = Marshal.UnsafeAddrOfPinnedArrayElement(SrcBmp, 14);
-                    IntPtr pBmpData = Marshal.UnsafeAddrOfPinnedArrayElement(SrcBmp, 54);
+                    GCHandle hSrcBmp = GCHandle.Alloc(SrcBmp, GCHandleType.Pinned);
+                    short cmpResult;
+                    try
+                    {
+                        IntPtr pBiHead = Marshal.UnsafeAddrOfPinnedArrayElement(SrcBmp, 14);
+                        IntPtr pBmpData = Marshal.UnsafeAddrOfPinnedArrayElement(SrcBmp, 54);
+                        cmpResult = PicProcessCompare(mSmtID, pBiHead, pBmpData, SrcBmp.Length - 54, 1);
+                    }
+                    finally
+                    {
+                        hSrcBmp.Free();
+                    }
                     // A non-zero result from the native compare is taken as a match. The
                     // "SearchIng" placeholder image is cleared so the matched frame can replace
                     // it.
-                    if (PicProcessCompare(mSmtID, pBiHead, pBmpData, SrcBmp.Length - 54, 1) != 0)
+                    if (cmpResult != 0)
                     {
                         if ((string)picDisplay.Tag == "SearchIng")
                             picDisplay.Image = null;
@@ -696,7 +713,10 @@ namespace TxComponent
                 {
                     if (frame.Time >= PlayStTime && frame.Time <= 
                         PlayEndTime)
+                    {
                         DrawToPictureBox(di, true);
+                        drawn = true;
+                    }
 
                     if (OnCompareOK != null)
                         OnCompareOK(this, _ShowNo, _CmpMode);
@@ -707,7 +727,10 @@ namespace TxComponent
             if (_CmpMode == CompareMode.StaticObj)
             {
                 if(isFind) if ( frame.Time >= PlayStTime && frame.Time <= PlayEndTime)
+                    {
                         DrawToPictureBox(di, true);
+                        drawn = true;
+                    }
 
                 if (!CompareNext(frame, isFind))
                 {
@@ -717,6 +740,8 @@ namespace TxComponent
                     StopCompare();
                 }
             }
+            if (!drawn && di != null)
+                _DisplayInfoBuffer.Enqueue(di);
         }
 
         double CmpStTime = 0;
@@ -1989,9 +2014,9 @@ namespace TxComponent
 
         #region void DrawToPictureBox_IPP(CDisplayInfo di)
         /// <summary>
-        /// Draws overlays onto a picture that was already stretched and shows it. A key frame
-        /// becomes the last rendered frame used for captures. The buffer is always returned to the
-        /// pool afterwards, even if it is still referenced as the last render.
+        /// Draws overlays onto a picture that was already stretched and shows it. A copy of a key
+        /// frame becomes the last rendered frame used for captures. The buffer is always returned
+        /// to the pool afterwards.
         /// </summary>
         public void DrawToPictureBox_IPP(CDisplayInfo di, bool BackgroundImage)
         {
@@ -2077,7 +2102,18 @@ namespace TxComponent
                             }
                             if (di.Tail.IsKeyFrame == 1)
                             {
-                                _diLastRender = di;
+                                CDisplayInfo last = new CDisplayInfo();
+                                last.bmp = (Bitmap)di.bmp.Clone();
+                                last.rc = di.rc;
+                                last.Tail = di.Tail;
+                                last.Time = di.Time;
+                                last.FrameIndex = di.FrameIndex;
+                                last.Action = di.Action;
+                                last.SecTick = di.SecTick;
+                                last.Flag = di.Flag;
+                                last.ActionSN = di.ActionSN;
+                                last.IsKeyFrame = di.IsKeyFrame;
+                                _diLastRender = last;
                             }
                             if (OnRenderCompleted != null)
                             {
@@ -2201,7 +2237,7 @@ namespace TxComponent
             {
                 _DecodeFrameQueue.Clear();
             }
-            lock (_DisplayListLock)
+            lock (_DisplayList)
             {
                 _DisplayList.Clear();
 
