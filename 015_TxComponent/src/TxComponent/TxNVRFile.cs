@@ -151,6 +151,7 @@ namespace TxComponent
                 // before AudioOn.
                 if (_AudioOn)
                 {
+                    WaveStop();
                     if (_WaveFmt == enumWaveFmt._8K16bit)
                     {
                         WavePlay_8K16bit();
@@ -324,6 +325,7 @@ namespace TxComponent
 
         public void Play(int SeekTime, TxEnum.PlaybackWay Way)
         {
+            _Way = Way;
 
             SetButtenEnable(true, false, true, true, true, true);
         }
@@ -1686,6 +1688,7 @@ namespace TxComponent
                         else if (_AviExport.UseSpace >= 524288000L)//500MByte
                         {
                             _AviExport.AviExportAllowSpace -= 524288000L;
+                            var allowSpace = _AviExport.AviExportAllowSpace;
                             _AviExport.Close();
                             _AviExport.Dispose();
 
@@ -1695,6 +1698,7 @@ namespace TxComponent
                             string fileName = _AviExportFile.ToUpper().Replace(".AVI", _AviSplitIndex.ToString() + ".AVI");
 
                             _AviExport = new CAviExport(fileName);
+                            _AviExport.AviExportAllowSpace = allowSpace;
                         }
                     }
                 }
