@@ -434,11 +434,12 @@ namespace AlneNix
                     {
                         case TxEnum.PlaySeekMode.Farward:
                             {
-                                Index = 0; continue;
+                                startNo = Index; continue;
                             }
                         case TxEnum.PlaySeekMode.Backward:
+                        default:
                             {
-                                Index = LastFrame; continue;
+                                EndNo = Index; continue;
                             }
                     }
                 }
@@ -498,9 +499,9 @@ namespace AlneNix
                 {
                     case TxEnum.PlaySeekMode.Farward:
                         {
-                            if (GetFrame(LastFrame, ref tailInfo, ref FrameBuffer) != -1)
+                            if (GetFrame(LastFrame - 1, ref tailInfo, ref FrameBuffer) != -1)
                             {
-                                FrameIndex = LastFrame;
+                                FrameIndex = LastFrame - 1;
                                 TimeIndex = tailInfo.UTCTime;
                                 ret = ReadStatus.NextFile;
                             }
