@@ -150,8 +150,8 @@ namespace AlneNix
             pSourceInfo.dwSampleSize = 0;
             pSourceInfo.rcFrame.top = 0;
             pSourceInfo.rcFrame.left = 0;
-            pSourceInfo.rcFrame.bottom = frameWidth;
-            pSourceInfo.rcFrame.right = frameHeight;
+            pSourceInfo.rcFrame.bottom = frameHeight;
+            pSourceInfo.rcFrame.right = frameWidth;
             pSourceInfo.dwEditCount = 0;
             pSourceInfo.dwFormatChangeCount = 0;
             pSourceInfo.szName = new UInt16[64];
