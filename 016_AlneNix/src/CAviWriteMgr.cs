@@ -131,8 +131,8 @@ namespace AlneNix
             {
                 while (_WriteTheardFlag)
                 {
-                    // The count is read outside the lock; this works only because this thread is
-                    // the sole remover, so a nonzero count cannot drop to zero before Peek.
+                    // The count is read outside the lock and DropData may clear the queue at any
+                    // time, so the head is checked again under the lock before Peek and Dequeue.
                     while (_WriteQueue.Count > 0)
                     {
                         DataPackage dp = null;
@@ -141,7 +141,7 @@ namespace AlneNix
                             // Peek rather than Dequeue: the package stays at the head until
                             // WriteToFile has handled it, so a NoFile result leaves it queued and
                             // it is retried on the next pass.
-                            dp = _WriteQueue.Peek();
+                            dp = _WriteQueue.Count > 0 ? _WriteQueue.Peek() : null;
                         }
                         if (dp != null)
                         {
@@ -153,27 +153,27 @@ namespace AlneNix
                                     case WriteErrCode.OK:
                                         lock (_WriteQueueLock)
                                         {
-                                            _WriteQueue.Dequeue();
+                                            if (_WriteQueue.Count > 0 && _WriteQueue.Peek() == dp) _WriteQueue.Dequeue();
                                         }
                                         break;
                                     case WriteErrCode.WriteException:
                                         CLog.WriteLine(CLog.LogType.Error, "[AviWrite] Write To File Error RecNo[{0}]", dp.RecNo);
                                         lock (_WriteQueueLock)
                                         {
-                                            _WriteQueue.Dequeue();
+                                            if (_WriteQueue.Count > 0 && _WriteQueue.Peek() == dp) _WriteQueue.Dequeue();
                                         }
                                         break;
                                     case WriteErrCode.OpenException:
                                         CLog.WriteLine(CLog.LogType.Error, "[AviWrite] Open Exception , Drop Frame Queue RecNo[{0}]", dp.RecNo);
                                         lock (_WriteQueueLock)
                                         {
-                                            _WriteQueue.Dequeue();
+                                            if (_WriteQueue.Count > 0 && _WriteQueue.Peek() == dp) _WriteQueue.Dequeue();
                                         }
                                         break;
                                     case WriteErrCode.FAULT:
                                         lock (_WriteQueueLock)
                                         {
-                                            _WriteQueue.Dequeue();
+                                            if (_WriteQueue.Count > 0 && _WriteQueue.Peek() == dp) _WriteQueue.Dequeue();
                                         }
                                         break;
                                     // NoFile is the only result that does not dequeue, so if the
@@ -187,7 +187,7 @@ namespace AlneNix
                                         CLog.WriteLine(CLog.LogType.Error, "[AviWrite] HDD Exception , Drop Frame Queue RecNo[{0}]", dp.RecNo);
                                         lock (_WriteQueueLock)
                                         {
-                                            _WriteQueue.Dequeue();
+                                            if (_WriteQueue.Count > 0 && _WriteQueue.Peek() == dp) _WriteQueue.Dequeue();
                                         }
                                         break;
                                 }
@@ -196,7 +196,7 @@ namespace AlneNix
                             {
                                 lock (_WriteQueueLock)
                                 {
-                                    _WriteQueue.Dequeue();
+                                    if (_WriteQueue.Count > 0 && _WriteQueue.Peek() == dp) _WriteQueue.Dequeue();
                                 }
                             }
                         }
@@ -204,7 +204,7 @@ namespace AlneNix
                         {//说明元素为空
                             lock (_WriteQueueLock)
                             {
-                                _WriteQueue.Dequeue();
+                                if (_WriteQueue.Count > 0 && _WriteQueue.Peek() == dp) _WriteQueue.Dequeue();
                             }
                         }
                         if (CGlobal.Config.Basic.AviWriteSleep > 0)
@@ -402,11 +402,11 @@ namespace AlneNix
                                             len++;//必须保证不是单数
                                         }
                                         fi.UseSpace = (fi.UseSpace + len);
-                                        if (CGlobal.ConfigMachine.CLOSE_AVI_BY_MIN > 0)
+                                        if (CGlobal.ConfigMachine.CLOSE_AVI_BY_MIN > 0 && wrkHdd != null)
                                         {
-                                            // wrkHdd stays null when no online disk matched
-                                            // fi.Driver, which makes this line throw and the catch
-                                            // mark the file bad.
+                                            // Without a time limit the whole file was taken off
+                                            // FreeSpace when it was made; wrkHdd stays null when
+                                            // no online disk matched fi.Driver.
                                             wrkHdd.FreeSpace -= len;
                                         }
                                         // The first frame written sets StartTime and creates the
@@ -525,7 +525,14 @@ namespace AlneNix
                 }
                 if (fi.Driver.Length == 1)
                 {
-                    MarkBadFile(fi);
+                    try
+                    {
+                        MarkBadFile(fi);
+                    }
+                    catch (Exception e)
+                    {
+                        CLog.WriteLine(CLog.LogType.Error, "[AviWrite] MarkBadFile Error msg = {0}", e.Message);
+                    }
                     _AviWriteErrorCount++;
                 }
                 return WriteErrCode.FAULT;
