@@ -59,6 +59,7 @@ namespace AlneNix
                 if (_Duration > 0 && tsDiff.TotalSeconds > _Duration)
                 {
                     _BuzzerThreadFlag = false;
+                    _IsBuzzer = false;
                     break;
                 }
             }
