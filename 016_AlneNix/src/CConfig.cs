@@ -92,10 +92,11 @@ namespace AlneNix
             string strDOMFile = DOM_PATH + "config.xml";
             string strLocalFile = AppDomain.CurrentDomain.BaseDirectory + "config.xml";
             // Sources are tried in order: program folder, backup folder, then the last good copy.
-            // A local success returns here, so Save and CheckLoadedConfig run only after a
+            // A local success is checked and returns here, so Save runs only after a
             // fallback.
             if (LoadFromFile(strLocalFile, ref config))
             {
+                CheckLoadedConfig(config);
                 return;
             }
 

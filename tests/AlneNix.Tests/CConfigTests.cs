@@ -17,6 +17,7 @@ namespace AlneNix.Tests
             var config = new CConfig();
             CConfig.Load(ref config);
             config.Basic.DeviceName = "NVR-" + Guid.NewGuid().ToString("N");
+            config.WorkMacList[0].NetStatus = TxEnum.NetConnectStatus.Connected;
             config.Save();
 
             var loaded = new CConfig();
@@ -24,6 +25,7 @@ namespace AlneNix.Tests
             Assert.Equal(config.Basic.DeviceName, loaded.Basic.DeviceName);
             Assert.Equal("0A0000000001", loaded.WorkMacList[0].mac);
             Assert.True(loaded.WorkMacList[0].IsWork);
+            Assert.Equal(TxEnum.NetConnectStatus.Disconnected, loaded.WorkMacList[0].NetStatus); // no camera is connected at start
 
             // The backup copy is read, with its recording disk, the damaged file kept aside, and the local file rewritten.
             File.WriteAllText(local, "<CConfig><Basic>");
