@@ -633,7 +633,7 @@ namespace AlneNix
 
 
 
-            } while (!search);
+            } while (!search && rc != -1 && _IsFileOpen);
 
 
 
@@ -897,23 +897,26 @@ namespace AlneNix
                                                 }
                                             }
 
-                                            _SecondSendBufferList.Add(l);
-                                            // Double buffering: the finished second moves into the
-                                            // first list only when that list has been drained.
-                                            // Otherwise it waits in the second list and reading
-                                            // stops. The break skips the index increment at the
-                                            // loop end, so the next call reads the same frame
-                                            // again.
-                                            if (_FirstSendBufferList.Count == 0)
+                                            lock (_SendQueueLock)
                                             {
-                                                List<List<Package>> tl = _SecondSendBufferList;
-                                                _SecondSendBufferList = _FirstSendBufferList;
-                                                _FirstSendBufferList = tl;
-                                            }
-                                            else
-                                            {
-                                                search_again = false;
-                                                break;//有瑕疵.下次继续
+                                                _SecondSendBufferList.Add(l);
+                                                // Double buffering: the finished second moves into the
+                                                // first list only when that list has been drained.
+                                                // Otherwise it waits in the second list and reading
+                                                // stops. The break skips the index increment at the
+                                                // loop end, so the next call reads the same frame
+                                                // again.
+                                                if (_FirstSendBufferList.Count == 0)
+                                                {
+                                                    List<List<Package>> tl = _SecondSendBufferList;
+                                                    _SecondSendBufferList = _FirstSendBufferList;
+                                                    _FirstSendBufferList = tl;
+                                                }
+                                                else
+                                                {
+                                                    search_again = false;
+                                                    break;//有瑕疵.下次继续
+                                                }
                                             }
 
                                             l = new List<Package>();
@@ -966,17 +969,20 @@ namespace AlneNix
                                                 }
                                             }
                                         }
-                                        _SecondSendBufferList.Add(l);
-                                        if (_FirstSendBufferList.Count == 0)
+                                        lock (_SendQueueLock)
                                         {
-                                            List<List<Package>> tl = _SecondSendBufferList;
-                                            _SecondSendBufferList = _FirstSendBufferList;
-                                            _FirstSendBufferList = tl;
-                                        }
-                                        else
-                                        {
-                                            search_again = false;
-                                            break;//有瑕疵.下次继续
+                                            _SecondSendBufferList.Add(l);
+                                            if (_FirstSendBufferList.Count == 0)
+                                            {
+                                                List<List<Package>> tl = _SecondSendBufferList;
+                                                _SecondSendBufferList = _FirstSendBufferList;
+                                                _FirstSendBufferList = tl;
+                                            }
+                                            else
+                                            {
+                                                search_again = false;
+                                                break;//有瑕疵.下次继续
+                                            }
                                         }
 
                                         l = new List<Package>();
@@ -1212,21 +1218,24 @@ namespace AlneNix
                                                 }
                                             }
 
-                                            _SecondSendBufferList.Add(l);
-                                            // This is the same hand-off as in forward play. If the
-                                            // first list still holds data, the group stays in the
-                                            // second list. The break leaves _FrameIndex.Curr on
-                                            // the current frame, so the next call reads it again.
-                                            if (_FirstSendBufferList.Count == 0)
+                                            lock (_SendQueueLock)
                                             {
-                                                List<List<Package>> tl = _SecondSendBufferList;
-                                                _SecondSendBufferList = _FirstSendBufferList;
-                                                _FirstSendBufferList = tl;
-                                            }
-                                            else
-                                            {
-                                                search_again = false;
-                                                break;//有瑕疵.下次继续
+                                                _SecondSendBufferList.Add(l);
+                                                // This is the same hand-off as in forward play. If the
+                                                // first list still holds data, the group stays in the
+                                                // second list. The break leaves _FrameIndex.Curr on
+                                                // the current frame, so the next call reads it again.
+                                                if (_FirstSendBufferList.Count == 0)
+                                                {
+                                                    List<List<Package>> tl = _SecondSendBufferList;
+                                                    _SecondSendBufferList = _FirstSendBufferList;
+                                                    _FirstSendBufferList = tl;
+                                                }
+                                                else
+                                                {
+                                                    search_again = false;
+                                                    break;//有瑕疵.下次继续
+                                                }
                                             }
 
                                             l = new List<Package>();
@@ -1345,8 +1354,11 @@ namespace AlneNix
                 _SecondSendBufferList.Clear();
             }
             this._IsFileOpen = false;
-            if (_AviRead != null)
-                _AviRead.Close();
+            lock (_AviReadLock)
+            {
+                if (_AviRead != null)
+                    _AviRead.Close();
+            }
             SendPlayResponse(PlayResponseCode.ClearBuffer);
         }
 

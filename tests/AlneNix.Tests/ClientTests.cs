@@ -298,6 +298,13 @@ namespace AlneNix.Tests
             Assert.True(WaitFor(() => responses.Contains(TxEnum.PlayResponseCode.OutOfRange)), "no end of range");
             play(CTxTcp.PlayActionCode.Play_Sync_Close, 0, 0, T);
             Assert.True(WaitFor(() => responses.Contains(TxEnum.PlayResponseCode.ClearBuffer)));
+
+            // A frame seek where nothing is recorded answers NoData, and the client is still served.
+            play(CTxTcp.PlayActionCode.Play_Sync_Open, 0, 0, T);
+            play(CTxTcp.PlayActionCode.Play_Sync_SeekFrame, 100, TxEnum.PlaySeekMode.Farward, 0);
+            Assert.True(WaitFor(() => responses.Contains(TxEnum.PlayResponseCode.NoData)));
+            play(CTxTcp.PlayActionCode.Play_Sync_Close, 0, 0, T);
+            Assert.True(WaitFor(() => responses.Contains(TxEnum.PlayResponseCode.ClearBuffer)));
         }
 
         [Fact]
