@@ -420,6 +420,7 @@ namespace AlneNix
                 MemoryStream ms = new MemoryStream();
                 img.Save(ms, ImageFormat.Bmp);
                 byte[] imgbuf = ms.ToArray();
+                GCHandle imgGch = GCHandle.Alloc(imgbuf, GCHandleType.Pinned);
 
                 // Offset 14 is where the 40-byte BITMAPINFOHEADER starts, after the 14-byte file
                 // header, and offset 54 is where the pixel rows start. For 320x240 at 24 bits that
@@ -436,6 +437,7 @@ namespace AlneNix
                 this._videoHeight = Marshal.ReadInt32(pAllocWidth, 8);
                 img.Dispose();
                 ch.Close();
+                imgGch.Free();
                 gch.Free();
             }
         }
