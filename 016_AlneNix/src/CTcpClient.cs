@@ -320,8 +320,7 @@ namespace AlneNix
         /// <param name="ReceiveTimeOut"></param>
         public void ConnectSSL(string IP, int Port, int ConnectTimeOut = 0, int SendTimeOut = 0, int ReceiveTimeOut = 0)
         {
-            // Makes the asynchronous connect path run a client TLS handshake that presents the
-            // shared certificate.
+            // Makes the connect run a client TLS handshake that presents the shared certificate.
             _ssl = true;
             Connect(IP, Port, ConnectTimeOut, SendTimeOut, ReceiveTimeOut);
         }
@@ -354,22 +353,41 @@ namespace AlneNix
                 _client.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.SendTimeout, _SendTimeOut);
                 _client.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReceiveTimeout, _ReceiveTimeOut);
 
-            _TheardConnectTimeout = new Thread(ConnectTimeoutProc);
-            _TheardConnectTimeout.Start();
-
             IPEndPoint ep = new IPEndPoint(IPAddress.Parse(_RemoteIP), _RemotePort);
                 // A zero timeout connects synchronously on the caller's thread; any other value
                 // connects asynchronously and finishes in ConnectCallback.
                 if (ConnectTimeOut == 0)
                 {
+                    try
+                    {
+                        _client.Connect(ep);
+                        if (_ssl)
+                        {
+                            _sslStream = new System.Net.Security.SslStream(
+                                new NetworkStream(_client), false
+                                , new System.Net.Security.RemoteCertificateValidationCallback(
+                                    (sender, certificate, chain, sslPolicyErr) => sslPolicyErr == System.Net.Security.SslPolicyErrors.None));
+                            System.Security.Cryptography.X509Certificates.X509CertificateCollection col = new System.Security.Cryptography.X509Certificates.X509CertificateCollection();
+                            col.Add(sslCert);
+                            _sslStream.AuthenticateAsClient("Welbeza", col, System.Security.Authentication.SslProtocols.Tls | System.Security.Authentication.SslProtocols.Tls11 | System.Security.Authentication.SslProtocols.Tls12, true);
+                        }
+                    }
+                    catch
+                    {
+                        CloseSocket();
+                        throw;
+                    }
                     _IsConnected = true;
-                    _client.Connect(ep);
                     _TheardRecvFlag = true;
                     _TheardRecv = new Thread(ProcRecv);
                     _TheardRecv.Start();
+                    _TheardConnectTimeout = new Thread(ConnectTimeoutProc);
+                    _TheardConnectTimeout.Start();
                 }
                 else
                 {
+                    _TheardConnectTimeout = new Thread(ConnectTimeoutProc);
+                    _TheardConnectTimeout.Start();
                     _client.BeginConnect(ep, new AsyncCallback(ConnectCallback), _client);
                 }
             }
