@@ -104,7 +104,7 @@ namespace AlneNix
             {
                 // Once Stop has cleared _Server, the callback for the pending accept neither
                 // raises OnAccept nor accepts again.
-                if (_Server != null)
+                if (_Server != null && ar.AsyncState == _Server)
                 {
                     // The socket that began this accept comes from the state object, not from
                     // _Server, which Stop may have cleared meanwhile.
