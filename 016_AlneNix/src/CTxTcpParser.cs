@@ -212,7 +212,7 @@ namespace AlneNix
                         else
                         {
                             CLog.WriteLine(CLog.LogType.Error, "The tcp data is too large! TotalPackets = {0} , TotalSize={1}", this._Package.TotalPackets, num);
-                            this._Package.msData.Dispose();
+                            this._Package.msData.SetLength(0L);
                         }
                     }
                     else
@@ -1074,6 +1074,11 @@ namespace AlneNix
 				buf[start + 1],
 				buf[start]
 			}, 0);
+            start += 2;
+            if (num2 > buf.Length - start)
+            {
+                return;
+            }
             byte[] dst = new byte[num2];
             Array.Copy(buf, start, dst, 0, dst.Length);
             if (this._onAudioOutFrame != null)
