@@ -243,6 +243,17 @@ namespace AlneNix
                         MS.WriteByte(arg.Lock);
                     }
                     break;
+                case UDPCMDs.ResponseNumberOfDevicesConnected:
+                    {
+                        QueryNumberOfDevicesConnectedCMD arg = (QueryNumberOfDevicesConnectedCMD)args;
+
+                        //..MAC
+                        MS.Write(arg.mac, 0, arg.mac.Length);
+
+                        MS.WriteByte(arg.NumConnected);
+                        MS.WriteByte(arg.NumConnectedAndSendImage);
+                    }
+                    break;
                 case UDPCMDs.ResponseNameMappingNoFwVer:
                     {
                         QueryNameMappingNoFwVerCMD arg = (QueryNameMappingNoFwVerCMD)args;
