@@ -102,7 +102,7 @@ namespace AlneNix
                     case UDPResponses.QueryDevice:
                     case UDPResponses.DeviceResponse:
                         #region -------- 解析EMU網路模組回應封包 --------
-                        if (Bytes.Length < 19)
+                        if (Bytes.Length < 20)
                             break;
                         TypeID = (CTxUDPDefine.TypeIDs)Bytes[7];
                         ip = Bytes[11].ToString() + "." + Bytes[10].ToString() + "." + Bytes[9].ToString() + "." + Bytes[8].ToString();
@@ -395,13 +395,15 @@ namespace AlneNix
 				// member added here before it can reach a handler.
 				if( System.Enum.GetName(typeof(UDPResponses), cmd) != null )
 				{
-					if(buf.Length > 2)
+					if(len > 2)
 					{
 						// The byte just before the trailing 0x40 holds the checksum. A mismatch
 						// drops the frame silently.
-						if( CTxUDPDefine.CheckSum(buf, 0, buf.Length) == buf[buf.Length - 2] )
+						if( CTxUDPDefine.CheckSum(buf, 0, len) == buf[len - 2] )
 						{
-							ResponseInfo ri = new ResponseInfo((UDPResponses)cmd, buf);
+							byte[] frame = new byte[len];
+							Array.Copy(buf, frame, len);
+							ResponseInfo ri = new ResponseInfo((UDPResponses)cmd, frame);
 							// Subscribers only see replies whose layout was decoded in full.
 							// Commands with no case in the constructor keep IsCMD_OK false and are
 							// never raised.
