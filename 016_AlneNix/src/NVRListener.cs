@@ -146,6 +146,10 @@ namespace AlneNix
 				{
 					if (!newClient.AcceptSSL(sck))
 					{
+						lock (_ClientListLock)
+						{
+							_ClientList.Remove(client);
+						}
 						RemoveClientHandlers(client);
 						client.Dispose();
 						newClient.Dispose();
@@ -163,6 +167,7 @@ namespace AlneNix
 			else
 			{
 				CLog.WriteLine(CLog.LogType.Warring, "Exceed upper limmit of TCP Connected");
+				sck.Close();
 			}
 		 
 		}
@@ -650,6 +655,7 @@ namespace AlneNix
 
 		public void Broadcast_CameraName(string name)
 		{
+			lock (_ClientListLock)
 			for (int i = 0; i < _ClientList.Count; i++)
 			{
                 _ClientList[i].CmdResponseCameraName(name);
@@ -657,6 +663,7 @@ namespace AlneNix
 		}
 		public void Broadcast_DeviceHandshaking()
 		{
+			lock (_ClientListLock)
 			for (int i = 0; i < _ClientList.Count; i++)
 			{
 				_ClientList[i].CmdDeviceHandshaking();
@@ -664,6 +671,7 @@ namespace AlneNix
 		}
 		public void Broadcast_HD_Cam_Status(List<ResponseHDStatusInfo> HDList, List<CNVRRecord.CameraStatusInfo> CameraList, bool IsCycleing, Byte SpaceUnit, int WarningHD, Byte nvr_connect_num, Byte nvr_player_num)
 		{
+			lock (_ClientListLock)
 			for (int i = 0; i < _ClientList.Count; i++)
 			{
 				_ClientList[i].CmdResponse_HDD_Cam_Status(HDList,CameraList,IsCycleing, SpaceUnit, WarningHD, nvr_connect_num, nvr_player_num);
@@ -671,6 +679,7 @@ namespace AlneNix
 		}
 		public void Broadcast_NVR_Alarm_Status(TxEnum.NVRAlarmTypes typeid, List<Byte> Status)
 		{
+			lock (_ClientListLock)
 			for (int i = 0; i < _ClientList.Count; i++)
 			{
 				_ClientList[i].CmdResponse_Alarm_Status(typeid, Status);
@@ -678,6 +687,7 @@ namespace AlneNix
 		}
 		public void Broadcast_CMSSettings(int value)
 		{
+			lock (_ClientListLock)
 			for (int i = 0; i < _ClientList.Count; i++)
 			{
 				_ClientList[i].CmdResponseCMSSettings(value);
@@ -685,6 +695,7 @@ namespace AlneNix
 		}
 		public void Broadcast_AlarmFullSpeed(bool bFullSpeed, bool bWhole)
 		{
+			lock (_ClientListLock)
 			for (int i = 0; i < _ClientList.Count; i++)
 			{
 				_ClientList[i].CmdResponseAlarmFullSpeed(bFullSpeed, bWhole);
@@ -692,6 +703,7 @@ namespace AlneNix
 		}
 		public void Broadcast_PlayResponse(TxEnum.PlayResponseCode code)
 		{
+			lock (_ClientListLock)
 			for (int i = 0; i < _ClientList.Count; i++)
 			{
 				_ClientList[i].CmdPlayResponse(code);
@@ -699,6 +711,7 @@ namespace AlneNix
 		}
 		public void Broadcast_WorkMacList(List<RecordInfo> WorkMacList)
 		{
+			lock (_ClientListLock)
 			for (int i = 0; i < _ClientList.Count; i++)
 			{
 				_ClientList[i].CmdResponseWorkMacList(WorkMacList);
@@ -706,6 +719,7 @@ namespace AlneNix
 		}
 		public void Broadcast_ScheduleList(List<ScheduleInfo> SchList)
 		{
+			lock (_ClientListLock)
 			for (int i = 0; i < _ClientList.Count; i++)
 			{
 				_ClientList[i].CmdResponseScheduleList(SchList);
@@ -713,6 +727,7 @@ namespace AlneNix
 		}
 		public void Broadcast_AlarmList(List<AlarmSetting> AlarmList)
 		{
+			lock (_ClientListLock)
 			for (int i = 0; i < _ClientList.Count; i++)
 			{
 				_ClientList[i].CmdResponseAlarmList(AlarmList);
@@ -720,6 +735,7 @@ namespace AlneNix
 		}
 		public void Broadcast_SysTime()
 		{
+			lock (_ClientListLock)
 			for (int i = 0; i < _ClientList.Count; i++)
 			{
 				_ClientList[i].CmdSysTimeResponse();
@@ -728,6 +744,7 @@ namespace AlneNix
 		}
 		public void Broadcast_ResponseRaid5Control(TxEnum.Raid5Response result)
 		{
+			lock (_ClientListLock)
 			for (int i = 0; i < _ClientList.Count; i++)
 			{
 				_ClientList[i].CmdResponseRaid5Control(result);
@@ -735,6 +752,7 @@ namespace AlneNix
 		}
 		public void Broadcast_ResponseRaid5Status(HighPointInfo info)
 		{
+			lock (_ClientListLock)
 			for (int i = 0; i < _ClientList.Count; i++)
 			{
 				_ClientList[i].CmdResponseRaid5Status(info);
@@ -742,6 +760,7 @@ namespace AlneNix
 		}
 		public void Broadcast_ResponseCurrentRecordingFile()
 		{
+			lock (_ClientListLock)
 			for (int i = 0; i < _ClientList.Count; i++)
 			{
 				_ClientList[i].CmdResponseCurrentRecordingFile(CGlobal.MaxFileNo);
@@ -749,6 +768,7 @@ namespace AlneNix
 		}
 		public void Broadcast_ResponseRedundantRecovery(CRecoveryFileEventArgs args)
 		{
+			lock (_ClientListLock)
 			for (int i = 0; i < _ClientList.Count; i++)
 			{
 				_ClientList[i].CmdResponseRedundantRecovery(args);
