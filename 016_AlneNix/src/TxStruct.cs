@@ -188,8 +188,8 @@ namespace AlneNix
 			}
 
 			/// <summary>
-			/// Layout: MAC, model byte, ONVIF flag, then a length-prefixed device-info block. When
-			/// onvifInfo is set, a length-prefixed ONVIF block follows. Nested blocks carry their
+			/// Layout: MAC, model byte, ONVIF flag, then a length-prefixed device-info block. A
+			/// length-prefixed ONVIF block follows, with a zero length when onvifInfo is null. Nested blocks carry their
 			/// own lengths, so a reader can skip or bounds-check each one. ParseFromDescriptor must
 			/// read the fields in this same order.
 			/// </summary>
@@ -208,6 +208,10 @@ namespace AlneNix
 						var d2 = this.onvifInfo.toDescriptor();
 						ms.WriteInt32(d2.Length);
 						ms.Write(d2, 0, d2.Length);
+					}
+					else
+					{
+						ms.WriteInt32(0);
 					}
 					return ms.ToArray();
 				}
@@ -602,7 +606,7 @@ namespace AlneNix
 				if (frame.RectList.Count <= 0) { return; }
 
 				writer.Write((byte)Tags.MotionRect);	//tag
-				writer.Write((byte)64);				//length
+				writer.Write((int)64);				//length
 				for (int i = 0; i < frame.RectList.Count; i++)
 				{
 					var rt = frame.RectList[i];
