@@ -124,7 +124,7 @@ namespace AlneNix
         private void ReceiveDataParser()
         {
             int idx = 0, len = _bufEndIndex, total = _bufEndIndex;
-            while (len >= 192)
+            while (len >= CTxTcp.PACK_LEN)
             {
                 idx = Array.IndexOf(_buf, CTxTcp.TX_START[0], idx, len);
 
@@ -134,7 +134,7 @@ namespace AlneNix
                     return;
                 }
                 len = total - idx;
-                if (len < 192)
+                if (len < CTxTcp.PACK_LEN)
                     break;
 
                 if (_buf[idx + 1] != CTxTcp.TX_START[1] || _buf[idx + 2] != CTxTcp.TX_START[2] || _buf[idx + 3] != CTxTcp.TX_START[3])
@@ -145,8 +145,8 @@ namespace AlneNix
                 else
                 {
                     _parser.ParseResponse(_client, _buf, idx);
-                    idx += 192;
-                    len -= 192;
+                    idx += CTxTcp.PACK_LEN;
+                    len -= CTxTcp.PACK_LEN;
                 }
             }
 

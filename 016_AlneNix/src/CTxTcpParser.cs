@@ -207,7 +207,7 @@ namespace AlneNix
                         }, 0);
                         if (num < CGlobal.MAX_BITRATE_SIZE)
                         {
-                            this._Package.msData.Write(buf, start, 192);
+                            this._Package.msData.Write(buf, start, CTxTcp.PACK_LEN);
                         }
                         else
                         {
@@ -217,7 +217,7 @@ namespace AlneNix
                     }
                     else
                     {
-                        this._Package.msData.Write(buf, start, 192);
+                        this._Package.msData.Write(buf, start, CTxTcp.PACK_LEN);
                     }
                 }
                 else if (this._Package.msData.Length > 0L)
