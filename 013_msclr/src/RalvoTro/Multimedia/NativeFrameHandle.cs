@@ -59,8 +59,7 @@ namespace RalvoTro.Multimedia
 				{
 						get
 						{ 
-								AVFrame * ret = handle;
-								return ret;
+								return handle;
 								
 						}
 				}
@@ -219,8 +218,7 @@ namespace RalvoTro.Multimedia
 								// on the next read, so a caller holding it sees later values. With
 								// a null handle the previous contents come back unchanged, which
 								// are zeros at first.
-								int[] ret = m_linesize;
-								return ret;
+								return m_linesize;
 						}
 						
 				}
@@ -248,8 +246,7 @@ namespace RalvoTro.Multimedia
 						
 								  // Cached and reused like linesize, so copy the array to keep a
 								  // snapshot.
-								  IntPtr[] ret = m_data;
-								  return ret;
+								  return m_data;
 						}			
 				}
 				
@@ -271,7 +268,7 @@ namespace RalvoTro.Multimedia
 						    {
 								  ret = 0;
 						   }
-								    return (int)ret;
+								    return ret;
 								}
 				}
 				public unsafe int format
@@ -287,7 +284,7 @@ namespace RalvoTro.Multimedia
 						    {
 								  ret = 0;
 						   }
-								    return (int)ret;
+								    return ret;
 								}
 				}
 				/// <summary>
@@ -298,16 +295,14 @@ namespace RalvoTro.Multimedia
 				{
 				get
 				{
-								int ret = Handle != null ? *(int *)((int)Handle + 332) : 0;
-								return (int)ret;
+								return Handle != null ? *(int *)((int)Handle + 332) : 0;
 						}
 				}
 				public unsafe long PresentationTimeStamp
 				{
 						get
 						{
-								long ret = Handle != null ? *(Int64 *)((int)Handle + 104) : 0;
-								return ret;
+								return Handle != null ? *(Int64 *)((int)Handle + 104) : 0;
 						}
 				}
 
@@ -319,8 +314,7 @@ namespace RalvoTro.Multimedia
 				[SpecialName]
 				public unsafe AVPicture * op_Explicit()
 				{
-						AVPicture * ret = (AVPicture *) this.Handle;
-						return ret;
+						return (AVPicture *) this.Handle;
 				}
 				/// <summary>
 				/// 重载Cleanup。
@@ -385,8 +379,7 @@ namespace RalvoTro.Multimedia
 				{
 						get
 						{ 
-								AVPacket * ret = handle;
-								return ret;
+								return handle;
 								
 						}
 				}
@@ -499,8 +492,7 @@ namespace RalvoTro.Multimedia
 				{
 						get
 						{
-								int ret = *(int *)((int)Handle + 24);
-								return ret;
+								return *(int *)((int)Handle + 24);
 						}
 						set
 						{
@@ -521,8 +513,7 @@ namespace RalvoTro.Multimedia
 						{
 								// Reads the same field as Destruct and is true when that pointer
 								// is non-null.
-								bool ret = *(int *)((int)Handle + 44) != 0;
-								return ret;
+								return *(int *)((int)Handle + 44) != 0;
 						}
 				}
 				/// <summary>
@@ -533,8 +524,7 @@ namespace RalvoTro.Multimedia
 				{
 						get
 						{
-								IntPtr ret = new System.IntPtr(*((int *)((int) Handle + 44)));
-								return ret;
+								return new System.IntPtr(*((int *)((int) Handle + 44)));
 						}
 				}
 				/// <summary>
@@ -547,8 +537,7 @@ namespace RalvoTro.Multimedia
 						{
 								// Forces the one-time copy of the packet data if it has not
 								// happened yet.
-								int ret = this.Data.Length;
-								return ret;
+								return this.Data.Length;
 						}
 				}
 				/// <summary>
@@ -560,8 +549,7 @@ namespace RalvoTro.Multimedia
 						get
 						{
 								// Reads and writes the first 64-bit field of the packet in place.
-								long ret = *(long *)(Handle);
-								return ret;
+								return *(long *)(Handle);
 						}
 						set
 						{
@@ -604,8 +592,7 @@ namespace RalvoTro.Multimedia
 						{
 								// GCHandle.ToIntPtr throws InvalidOperationException when the
 								// handle is not allocated.
-								IntPtr ret = System.Runtime.InteropServices.GCHandle.ToIntPtr(dataHandle);
-								return ret;
+								return System.Runtime.InteropServices.GCHandle.ToIntPtr(dataHandle);
 						}
 				}
 		}

@@ -49,14 +49,12 @@ namespace RalvoTro.Multimedia.Drawing
 				{
 						// Plane 2 is passed before plane 1, and the strides follow the same order,
 						// so each plane stays paired with its own stride.
-						int ret = this.Draw(avFrame.Width, avFrame.Height, avFrame.data[0], avFrame.data[2], avFrame.data[1], avFrame.linesize[0], avFrame.linesize[2], avFrame.linesize[1],dts,rects,rectSrc,rectDest);
-						return ret;
+						return this.Draw(avFrame.Width, avFrame.Height, avFrame.data[0], avFrame.data[2], avFrame.data[1], avFrame.linesize[0], avFrame.linesize[2], avFrame.linesize[1],dts,rects,rectSrc,rectDest);
 				}		
 				
 				public  int Draw(AvFrame avFrame, List<DrawTextInfo> dts, List<Rectangle> rects)
 				{
-						int ret = this.Draw(avFrame.Width, avFrame.Height, avFrame.data[0], avFrame.data[2], avFrame.data[1], avFrame.linesize[0], avFrame.linesize[2], avFrame.linesize[1],dts,rects);
-						return ret;
+						return this.Draw(avFrame.Width, avFrame.Height, avFrame.data[0], avFrame.data[2], avFrame.data[1], avFrame.linesize[0], avFrame.linesize[2], avFrame.linesize[1],dts,rects);
 
 				}
 				
@@ -74,8 +72,7 @@ namespace RalvoTro.Multimedia.Drawing
 						{
 								return ret;
 						}
-						ret = NativeD3DDrawClass.asz(m_pD3dDraw);
-						return ret;
+						return NativeD3DDrawClass.asz(m_pD3dDraw);
 				}
 
 
