@@ -363,13 +363,7 @@ namespace AlneNix
                         _client.Connect(ep);
                         if (_ssl)
                         {
-                            _sslStream = new System.Net.Security.SslStream(
-                                new NetworkStream(_client), false
-                                , new System.Net.Security.RemoteCertificateValidationCallback(
-                                    (sender, certificate, chain, sslPolicyErr) => sslPolicyErr == System.Net.Security.SslPolicyErrors.None));
-                            System.Security.Cryptography.X509Certificates.X509CertificateCollection col = new System.Security.Cryptography.X509Certificates.X509CertificateCollection();
-                            col.Add(sslCert);
-                            _sslStream.AuthenticateAsClient("Welbeza", col, System.Security.Authentication.SslProtocols.Tls | System.Security.Authentication.SslProtocols.Tls11 | System.Security.Authentication.SslProtocols.Tls12, true);
+                            AuthenticateAsClient(_client);
                         }
                     }
                     catch
@@ -435,6 +429,23 @@ namespace AlneNix
         }
 
 
+        /// <summary>
+        /// Runs the client TLS handshake on a connected socket, presenting the shared certificate.
+        /// The server certificate is accepted only when SslPolicyErrors is None, so a name
+        /// mismatch with "Welbeza", an untrusted chain or a missing certificate all fail the
+        /// handshake.
+        /// </summary>
+        private void AuthenticateAsClient(Socket sck)
+        {
+            _sslStream = new System.Net.Security.SslStream(
+                new NetworkStream(sck), false
+                , new System.Net.Security.RemoteCertificateValidationCallback(
+                    (sender, certificate, chain, sslPolicyErr) => sslPolicyErr == System.Net.Security.SslPolicyErrors.None));
+            System.Security.Cryptography.X509Certificates.X509CertificateCollection col = new System.Security.Cryptography.X509Certificates.X509CertificateCollection();
+            col.Add(sslCert);
+            _sslStream.AuthenticateAsClient("Welbeza", col, System.Security.Authentication.SslProtocols.Tls | System.Security.Authentication.SslProtocols.Tls11 | System.Security.Authentication.SslProtocols.Tls12, true);
+        }
+
         private Thread _TheardConnectTimeout = null;
         /// <summary>
         /// Handel Connection
@@ -458,20 +469,10 @@ namespace AlneNix
                             // SSL
                             try
                             {
-                                // The server certificate is accepted only when SslPolicyErrors is
-                                // None, so a name mismatch with "Welbeza", an untrusted chain or a
-                                // missing certificate all fail the handshake and close the
-                                // connection.
-                                _sslStream = new System.Net.Security.SslStream(
-                                    new NetworkStream(o), false
-                                    , new System.Net.Security.RemoteCertificateValidationCallback(
-                                        (sender, certificate, chain, sslPolicyErr) => sslPolicyErr == System.Net.Security.SslPolicyErrors.None));
-                                System.Security.Cryptography.X509Certificates.X509CertificateCollection col = new System.Security.Cryptography.X509Certificates.X509CertificateCollection();
-                                col.Add(sslCert);
                                 // The handshake runs inside the callback before _IsConnected is
                                 // set, so its duration counts against the connect timeout watched
                                 // by ConnectTimeoutProc.
-                                _sslStream.AuthenticateAsClient("Welbeza", col, System.Security.Authentication.SslProtocols.Tls | System.Security.Authentication.SslProtocols.Tls11 | System.Security.Authentication.SslProtocols.Tls12, true);
+                                AuthenticateAsClient(o);
                             }
                             catch (Exception )
                             {
