@@ -125,6 +125,17 @@ namespace AlneNix
             catch { }
         }
 
+        /// <summary>
+        /// Takes dp off the head of the queue, unless DropData has cleared the queue meanwhile.
+        /// </summary>
+        private static void DequeueWritten(DataPackage dp)
+        {
+            lock (_WriteQueueLock)
+            {
+                if (_WriteQueue.Count > 0 && _WriteQueue.Peek() == dp) _WriteQueue.Dequeue();
+            }
+        }
+
         private static void WriteProc()
         {
             try
@@ -151,30 +162,18 @@ namespace AlneNix
                                 switch (write_error)
                                 {
                                     case WriteErrCode.OK:
-                                        lock (_WriteQueueLock)
-                                        {
-                                            if (_WriteQueue.Count > 0 && _WriteQueue.Peek() == dp) _WriteQueue.Dequeue();
-                                        }
+                                        DequeueWritten(dp);
                                         break;
                                     case WriteErrCode.WriteException:
                                         CLog.WriteLine(CLog.LogType.Error, "[AviWrite] Write To File Error RecNo[{0}]", dp.RecNo);
-                                        lock (_WriteQueueLock)
-                                        {
-                                            if (_WriteQueue.Count > 0 && _WriteQueue.Peek() == dp) _WriteQueue.Dequeue();
-                                        }
+                                        DequeueWritten(dp);
                                         break;
                                     case WriteErrCode.OpenException:
                                         CLog.WriteLine(CLog.LogType.Error, "[AviWrite] Open Exception , Drop Frame Queue RecNo[{0}]", dp.RecNo);
-                                        lock (_WriteQueueLock)
-                                        {
-                                            if (_WriteQueue.Count > 0 && _WriteQueue.Peek() == dp) _WriteQueue.Dequeue();
-                                        }
+                                        DequeueWritten(dp);
                                         break;
                                     case WriteErrCode.FAULT:
-                                        lock (_WriteQueueLock)
-                                        {
-                                            if (_WriteQueue.Count > 0 && _WriteQueue.Peek() == dp) _WriteQueue.Dequeue();
-                                        }
+                                        DequeueWritten(dp);
                                         break;
                                     // NoFile is the only result that does not dequeue, so if the
                                     // database keeps returning no file, this package blocks every
@@ -185,27 +184,18 @@ namespace AlneNix
                                         break;
                                     case WriteErrCode.HDDException:
                                         CLog.WriteLine(CLog.LogType.Error, "[AviWrite] HDD Exception , Drop Frame Queue RecNo[{0}]", dp.RecNo);
-                                        lock (_WriteQueueLock)
-                                        {
-                                            if (_WriteQueue.Count > 0 && _WriteQueue.Peek() == dp) _WriteQueue.Dequeue();
-                                        }
+                                        DequeueWritten(dp);
                                         break;
                                 }
                             }
                             else
                             {
-                                lock (_WriteQueueLock)
-                                {
-                                    if (_WriteQueue.Count > 0 && _WriteQueue.Peek() == dp) _WriteQueue.Dequeue();
-                                }
+                                DequeueWritten(dp);
                             }
                         }
                         else
                         {//说明元素为空
-                            lock (_WriteQueueLock)
-                            {
-                                if (_WriteQueue.Count > 0 && _WriteQueue.Peek() == dp) _WriteQueue.Dequeue();
-                            }
+                            DequeueWritten(dp);
                         }
                         if (CGlobal.Config.Basic.AviWriteSleep > 0)
                         {
