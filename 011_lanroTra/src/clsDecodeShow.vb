@@ -140,6 +140,7 @@ Partial Public Class clsDecodeShow
             Dim ms As New IO.MemoryStream
             Dim bmp As New Bitmap(w, h, System.Drawing.Imaging.PixelFormat.Format24bppRgb)
             bmp.Save(ms, System.Drawing.Imaging.ImageFormat.Bmp)
+            bmp.Dispose()
             ' This lock keeps the buffer and its pointers from being swapped during a decode.
             ' DecodeShowPic calls this method while already holding the lock, which works because
             ' Monitor locks are reentrant.
