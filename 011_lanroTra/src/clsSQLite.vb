@@ -174,6 +174,7 @@ Implements IDisposable
 						Lst.Add(AddInfo)
 					Loop
 				End If
+				Dr.Close()
 				Cmd.Dispose()
 			End SyncLock
 		End If
@@ -244,6 +245,7 @@ Implements IDisposable
 						Exit Do
 					Loop
 				End If
+				dr.Close()
 				Cmd.Dispose()
 
 				If tblCCnt = 0 Then
@@ -298,16 +300,18 @@ Implements IDisposable
 		Dim r As New stAlmLog
 		If IsNothing(_Conn) = False Then
 			SyncLock _syncObj
-				Dim Cmd As SQLiteCommand = _Conn.CreateCommand
-				Cmd.CommandText = "SELECT StartTime,RecFile FROM AlarmLog LIMIT 1;"
-				Dim dr As SQLiteDataReader = Cmd.ExecuteReader
-				If dr.HasRows Then
-					Do While dr.Read()
-						If dr.IsDBNull(0) = False Then r.RecTime = CDate(dr.GetValue(0))
-						If dr.IsDBNull(1) = False Then r.RecFile = CStr(dr.GetValue(1))
-						Exit Do
-					Loop
-				End If
+				Using Cmd As SQLiteCommand = _Conn.CreateCommand
+					Cmd.CommandText = "SELECT StartTime,RecFile FROM AlarmLog ORDER BY StartTime LIMIT 1;"
+					Using dr As SQLiteDataReader = Cmd.ExecuteReader
+						If dr.HasRows Then
+							Do While dr.Read()
+								If dr.IsDBNull(0) = False Then r.RecTime = CDate(dr.GetValue(0))
+								If dr.IsDBNull(1) = False Then r.RecFile = CStr(dr.GetValue(1))
+								Exit Do
+							Loop
+						End If
+					End Using
+				End Using
 			End SyncLock
 		End If
 		Return r
@@ -320,16 +324,18 @@ Implements IDisposable
 	Public Function QryAlmLogMinDate() As DateTime
 		If IsNothing(_Conn) = False Then
 			SyncLock _syncObj
-				Dim Cmd As SQLiteCommand = _Conn.CreateCommand
-				Cmd.CommandText = "SELECT MIN(StartTime) FROM AlarmLog;"
-				Dim dr As SQLiteDataReader = Cmd.ExecuteReader
-				If dr.HasRows Then
-					Do While dr.Read()
-						If dr.IsDBNull(0) = False Then
-							Return CDate(dr.GetValue(0))
+				Using Cmd As SQLiteCommand = _Conn.CreateCommand
+					Cmd.CommandText = "SELECT MIN(StartTime) FROM AlarmLog;"
+					Using dr As SQLiteDataReader = Cmd.ExecuteReader
+						If dr.HasRows Then
+							Do While dr.Read()
+								If dr.IsDBNull(0) = False Then
+									Return CDate(dr.GetValue(0))
+								End If
+							Loop
 						End If
-					Loop
-				End If
+					End Using
+				End Using
 			End SyncLock
 		End If
 	End Function
@@ -341,16 +347,18 @@ Implements IDisposable
 	Public Function QryAlmLogMaxDate() As DateTime
 		If IsNothing(_Conn) = False Then
 			SyncLock _syncObj
-				Dim Cmd As SQLiteCommand = _Conn.CreateCommand
-				Cmd.CommandText = "SELECT MAX(StartTime) FROM AlarmLog;"
-				Dim dr As SQLiteDataReader = Cmd.ExecuteReader
-				If dr.HasRows Then
-					Do While dr.Read()
-						If dr.IsDBNull(0) = False Then
-							Return CDate(dr.GetValue(0))
+				Using Cmd As SQLiteCommand = _Conn.CreateCommand
+					Cmd.CommandText = "SELECT MAX(StartTime) FROM AlarmLog;"
+					Using dr As SQLiteDataReader = Cmd.ExecuteReader
+						If dr.HasRows Then
+							Do While dr.Read()
+								If dr.IsDBNull(0) = False Then
+									Return CDate(dr.GetValue(0))
+								End If
+							Loop
 						End If
-					Loop
-				End If
+					End Using
+				End Using
 			End SyncLock
 		End If
 	End Function
@@ -363,25 +371,27 @@ Implements IDisposable
 		Dim r() As DateTime = Nothing
 		If IsNothing(_Conn) = False Then
 			SyncLock _syncObj
-				Dim Cmd As SQLiteCommand = _Conn.CreateCommand
-				Cmd.CommandText = "SELECT StartTime FROM AlarmLog WHERE date(StartTime) >= @v1 AND date(StartTime) <= @v2;"
-				Cmd.Parameters.AddWithValue("@v1", StartTime.ToString("yyyy-MM-dd"))
-				Cmd.Parameters.AddWithValue("@v2", EndTime.ToString("yyyy-MM-dd"))
-				Dim dr As SQLiteDataReader = Cmd.ExecuteReader
-				If dr.HasRows Then
-					Dim Lst As New List(Of DateTime)
-					Do While dr.Read()
-						Dim d As DateTime = CDate(dr.GetValue(0))
-						' The time of day is dropped, so 08:00 and 17:30 on one day add a single
-						' entry. Order follows the reader.
-						Dim dd As DateTime = New DateTime(d.Year, d.Month, d.Day)
-						If Lst.Contains(dd) = False Then Lst.Add(dd)
-					Loop
-					If Lst.Count > 0 Then
-						ReDim r(Lst.Count - 1)
-						Lst.CopyTo(r)
-					End If
-				End If
+				Using Cmd As SQLiteCommand = _Conn.CreateCommand
+					Cmd.CommandText = "SELECT StartTime FROM AlarmLog WHERE date(StartTime) >= @v1 AND date(StartTime) <= @v2;"
+					Cmd.Parameters.AddWithValue("@v1", StartTime.ToString("yyyy-MM-dd"))
+					Cmd.Parameters.AddWithValue("@v2", EndTime.ToString("yyyy-MM-dd"))
+					Using dr As SQLiteDataReader = Cmd.ExecuteReader
+						If dr.HasRows Then
+							Dim Lst As New List(Of DateTime)
+							Do While dr.Read()
+								Dim d As DateTime = CDate(dr.GetValue(0))
+								' The time of day is dropped, so 08:00 and 17:30 on one day add a single
+								' entry. Order follows the reader.
+								Dim dd As DateTime = New DateTime(d.Year, d.Month, d.Day)
+								If Lst.Contains(dd) = False Then Lst.Add(dd)
+							Loop
+							If Lst.Count > 0 Then
+								ReDim r(Lst.Count - 1)
+								Lst.CopyTo(r)
+							End If
+						End If
+					End Using
+				End Using
 			End SyncLock
 		End If
 		Return r
@@ -432,6 +442,7 @@ Implements IDisposable
 						tDr = Nothing
 					Loop
 				End If
+				dr.Close()
 			End SyncLock
 		End If
 	End Sub

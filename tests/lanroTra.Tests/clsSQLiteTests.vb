@@ -53,6 +53,7 @@ Public Class clsSQLiteTests
                                       New DateTime(2024, 3, 1, 8, 0, 0), New DateTime(2024, 3, 9, 23, 59, 0))
             Assert.Equal(New DateTime(2024, 3, 1, 8, 0, 0), db.QryAlmLogMinDate)
             Assert.Equal(New DateTime(2024, 3, 9, 23, 59, 0), db.QryAlmLogMaxDate)
+            Assert.Equal("rec2.avi", db.QryAlmLogMinDateFile.RecFile)
             ' Whole days at both ends, each day once.
             Dim days() As DateTime = db.QryAlmLogsOfRange(New DateTime(2024, 3, 1, 12, 0, 0), New DateTime(2024, 3, 9, 0, 0, 0))
             Assert.Equal({New DateTime(2024, 3, 1), New DateTime(2024, 3, 5), New DateTime(2024, 3, 9)}, days.OrderBy(Function(d) d))
