@@ -153,6 +153,7 @@ namespace VsvcHostDecode
 
                         Bitmap bmp = new Bitmap(width, height, System.Drawing.Imaging.PixelFormat.Format24bppRgb);
                         bmp.Save(ms_bmp, ImageFormat.Bmp);
+                        bmp.Dispose();
                         _BmpBuff = ms_bmp.ToArray();
                         ms_bmp.Dispose();
 
