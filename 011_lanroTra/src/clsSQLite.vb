@@ -407,7 +407,7 @@ Implements IDisposable
 			SyncLock _syncObj
 				If IsNothing(_Conn) = False Then
 					Cmd.Connection = _Conn
-					Result = CBool(Cmd.ExecuteNonQuery > 0)
+					Result = Cmd.ExecuteNonQuery > 0
 				End If
 			End SyncLock
 		Catch ex As Exception
@@ -424,13 +424,11 @@ Implements IDisposable
 			SyncLock _syncObj
 				Dim Idx As Integer
 				Dim cIdx As Integer
-				Dim tDr As SQLiteDataReader
 				Dgv.Rows.Clear()
 				Cmd.Connection = _Conn
 				Dim dr As SQLiteDataReader = Cmd.ExecuteReader
 				If dr.HasRows Then
 					Do While dr.Read
-						tDr = dr
 						Idx = Dgv.Rows.Add
 						For cIdx = 0 To Dgv.Rows(Idx).Cells.Count - 1
 							If dr.IsDBNull(cIdx) Then
@@ -439,7 +437,6 @@ Implements IDisposable
 								Dgv.Rows(Idx).Cells(cIdx).Value = dr.GetValue(cIdx)
 							End If
 						Next
-						tDr = Nothing
 					Loop
 				End If
 				dr.Close()
