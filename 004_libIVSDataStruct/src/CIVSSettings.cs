@@ -82,7 +82,8 @@ namespace libIVSDataStruct
         public object Clone()
         {
             Dictionary<IVSTypes, CIVSDefinations> temp_definations = new Dictionary<IVSTypes, CIVSDefinations>();
-            temp_definations.Add(this.ivsType, this.defination);
+            if (this.defination != null)
+                temp_definations.Add(this.ivsType, this.defination);
             byte[] data = this.ToDescriptorData();
             return new CIVSSettings(temp_definations, data, 0, data.Length);
         }
@@ -113,7 +114,7 @@ namespace libIVSDataStruct
         public IVSTypes ivsType;
         public CIVSDefinations defination = null;
         public bool enabled = true;
-        public List<CIVSRegion> Regions = null; //regions
+        public List<CIVSRegion> Regions = new List<CIVSRegion>(); //regions
 
         public int block_width;
         public int block_height;
@@ -366,10 +367,8 @@ namespace libIVSDataStruct
         {
             ms_roi_para.WriteByte(region.sensitivity);
             ms_roi_para.WriteBoolean(region.enabled);
-            // Filter is written only with the algorithm bytes, while parsing reads filter on its
-            // own; a block with filter but no algorithm bytes is not reproduced.
-            if (!region.hasAlgorithmParameters) return;
             ms_roi_para.WriteByte(region.filter);
+            if (!region.hasAlgorithmParameters) return;
             ms_roi_para.WriteByte(region.complex);
             ms_roi_para.WriteByte(region.car_front);
             ms_roi_para.WriteByte(region.licenseplate);
@@ -388,7 +387,7 @@ namespace libIVSDataStruct
         {
             channel = ms.ReadByte();    /*1:Channel*/
             ivsType = (IVSTypes)(byte)ms.ReadByte();/*1:ivsType*/
-            // Unknown types leave isValid false and stop parsing, so Regions stays null for them.
+            // Unknown types leave isValid false and stop parsing, so Regions stays empty for them.
             isValid = definations.ContainsKey(ivsType);
             if (!isValid) return;
 

@@ -20,6 +20,8 @@ namespace libIVSDataStruct.Tests
         [InlineData("01 00 01 01 00 01 00 00 00 10 00 00 00 20 01 01 00 00 00 10 00 00 00 08")]
         // Occupied: threshold, enabled, filter, five algorithm values, name "P1", occupied count.
         [InlineData("00 0F 01 01 00 00 0C 46 01 02 10 20 30 40 50 02 50 31 03")]
+        // Occupied: threshold, enabled and filter only.
+        [InlineData("00 0F 01 01 00 00 03 46 01 02")]
         // LPR: four corners, enabled and name "A", then the calibration flag and edges.
         [InlineData("00 05 01 01 00 04 00 00 00 01 00 00 00 02 00 00 00 03 00 00 00 02 00 00 00 03 00 00 00 04 00 00 00 01 00 00 00 04 03 01 01 41 01 00 0A 00 14 00 6E 00 46")]
         public void SettingsParseAndWriteBackTheSameBytes(string message)
@@ -42,7 +44,9 @@ namespace libIVSDataStruct.Tests
 
             byte[] lpr = Hex("00 05 01 01 00 00 01 01 01 00 0A 00 14 00 6E 00 46");
             Assert.Equal(new Rectangle(10, 20, 100, 50), new CIVSSettings(Definations, lpr, 0, lpr.Length).calibrate_rect);
-            Assert.False(new CIVSSettings(Definations, Hex("00 01 01 00"), 0, 4).isValid);
+            CIVSSettings unknown = new CIVSSettings(Definations, Hex("00 01 01 00"), 0, 4);
+            Assert.False(unknown.isValid);
+            Assert.Equal(Hex("00 01 01 00"), ((CIVSSettings)unknown.Clone()).ToDescriptorData());
         }
 
         [Fact]
