@@ -137,7 +137,7 @@ namespace AlneNix
             }
         }
         /// <summary>
-        /// A zero-length read ends the loop, since no new receive is posted. Any exception closes
+        /// A zero-length datagram is skipped and the next receive is posted. Any exception closes
         /// the socket and notifies the owner.
         /// </summary>
         private void ReceiveCallback(IAsyncResult ar)
@@ -154,11 +154,11 @@ namespace AlneNix
                         // Parsing runs on the socket callback thread, so handlers further down are
                         // also raised on that thread.
                         Parser.Parse(breceive, breceive.Length);
-                        if (_client != null)
-                        {
-                            _client.BeginReceive(_ReceiveBuffer, 0, _ReceiveBuffer.Length,
-                                SocketFlags.None, new AsyncCallback(ReceiveCallback), _ReceiveBuffer);
-                        }
+                    }
+                    if (_client != null)
+                    {
+                        _client.BeginReceive(_ReceiveBuffer, 0, _ReceiveBuffer.Length,
+                            SocketFlags.None, new AsyncCallback(ReceiveCallback), _ReceiveBuffer);
                     }
                 }
             }

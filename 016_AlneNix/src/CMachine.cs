@@ -397,8 +397,8 @@ namespace AlneNix
 
             Thread newThread = new Thread(new ParameterizedThreadStart(WaitReportIP));
             newThread.Name = "SwitchToDHCP Wait Theard";
-            newThread.Start(name);
             _WaitReportIPEvent.Reset();
+            newThread.Start(name);
             // The wait returns after 300000 ms even if no address appeared. The caller gets no
             // result and cannot tell success from timeout.
             _WaitReportIPEvent.WaitOne(5 * 60 * 1000); //300s內做不完就表示設定失敗了
@@ -524,8 +524,8 @@ namespace AlneNix
             IP.ToString();
             Thread newThread = new Thread(new ParameterizedThreadStart(WaitReportIP));
             newThread.Name = "SwitchToStatic Wait Theard";
-            newThread.Start(name);
             _WaitReportIPEvent.Reset();
+            newThread.Start(name);
             _WaitReportIPEvent.WaitOne(5 * 60 * 1000); //300s內做不完就表示設定失敗了
         }
 

@@ -747,6 +747,8 @@ namespace AlneNix
                             {
                                 CNVRClientRead[] newCNVRClientRead = new CNVRClientRead[_dicSyncPlayMgr.Values.Count];
                                 _dicSyncPlayMgr.Values.CopyTo(newCNVRClientRead,0);
+                                foreach (int nOldKey in dicReplaceKey.Keys)
+                                    _dicSyncPlayMgr.Remove(nOldKey);
                                 //改變List中的Key
                                 foreach (CNVRClientRead r in newCNVRClientRead)
                                 {
@@ -882,7 +884,7 @@ namespace AlneNix
             long ticker,volcovter;
             CAdvanceTimer timer = new CAdvanceTimer();
             timer.Start();
-            while (_PBTheardFlag && _SyncPlayInfo.Action == CTxTcp.PlayActionCode.Play_Sync_Forward || _SyncPlayInfo.Action == CTxTcp.PlayActionCode.Play_Sync_Export)
+            while (_PBTheardFlag && (_SyncPlayInfo.Action == CTxTcp.PlayActionCode.Play_Sync_Forward || _SyncPlayInfo.Action == CTxTcp.PlayActionCode.Play_Sync_Export))
             {
                 if (_FirstBuffer.Count > 0)
                 {
@@ -891,7 +893,7 @@ namespace AlneNix
                     _FirstBuffer.RemoveAt(0);
                     for (int i = 0; i < lst.Count; i++)
                     {
-                        while (_PBTheardFlag && _SyncPlayInfo.Action == CTxTcp.PlayActionCode.Play_Sync_Forward || _SyncPlayInfo.Action == CTxTcp.PlayActionCode.Play_Sync_Export)
+                        while (_PBTheardFlag && (_SyncPlayInfo.Action == CTxTcp.PlayActionCode.Play_Sync_Forward || _SyncPlayInfo.Action == CTxTcp.PlayActionCode.Play_Sync_Export))
                         {
                             ticker = timer.GetElapsedTime(1000) * volcovter;
                             if (lst[i].SecTicker <= ticker)
@@ -955,7 +957,7 @@ namespace AlneNix
             int utc;
             List<List<CNVRClientRead.Package>> buf;
             CNVRClientRead.Package p;
-            while (_MergeDataThreadFlag && _SyncPlayInfo.Action == CTxTcp.PlayActionCode.Play_Sync_Forward || _SyncPlayInfo.Action == CTxTcp.PlayActionCode.Play_Sync_Export)
+            while (_MergeDataThreadFlag && (_SyncPlayInfo.Action == CTxTcp.PlayActionCode.Play_Sync_Forward || _SyncPlayInfo.Action == CTxTcp.PlayActionCode.Play_Sync_Export))
             {
                 Data = new List<CNVRClientRead.Package>();
                 

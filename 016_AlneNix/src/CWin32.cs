@@ -150,12 +150,12 @@ namespace AlneNix
         /// { 
         /// DWORD dwLength; // sizeof(_MEMORYSTATUS)
         /// DWORD dwMemoryLoad; // percent of memory in use 
-        /// DWORD dwTotalPhys; // bytes of physical memory 
-        /// DWORD dwAvailPhys; // free physical memory bytes 
-        /// DWORD dwTotalPageFile; // bytes of paging file 
-        /// DWORD dwAvailPageFile; // free bytes of paging file 
-        /// DWORD dwTotalVirtual; // user bytes of address space 
-        /// DWORD dwAvailVirtual; // free user bytes 
+        /// SIZE_T dwTotalPhys; // bytes of physical memory 
+        /// SIZE_T dwAvailPhys; // free physical memory bytes 
+        /// SIZE_T dwTotalPageFile; // bytes of paging file 
+        /// SIZE_T dwAvailPageFile; // free bytes of paging file 
+        /// SIZE_T dwTotalVirtual; // user bytes of address space 
+        /// SIZE_T dwAvailVirtual; // free user bytes 
         /// };
         /// </param>
         [StructLayout(LayoutKind.Sequential)]
@@ -165,22 +165,22 @@ namespace AlneNix
 
             public UInt32 dwMemoryLoad;
 
-            public UInt32 dwTotalPhys;
+            public UIntPtr dwTotalPhys;
 
-            public UInt32 dwAvailPhys;
+            public UIntPtr dwAvailPhys;
 
-            public UInt32 dwTotalPageFile;
+            public UIntPtr dwTotalPageFile;
 
-            public UInt32 dwAvailPageFile;
+            public UIntPtr dwAvailPageFile;
 
-            public UInt32 dwTotalVirtual;
+            public UIntPtr dwTotalVirtual;
 
-            public UInt32 dwAvailVirtual;
+            public UIntPtr dwAvailVirtual;
         }
 
         /// <summary>
         /// The caller must set dwLength to the struct size before the call. The counters are
-        /// 32-bit, so totals above 4 GB cannot be represented exactly.
+        /// pointer-sized, so in a 32-bit process totals above 4 GB cannot be represented exactly.
         /// </summary>
         [DllImport("kernel32")]
         public static extern void GlobalMemoryStatus(ref MEMORY_INFO meminfo);

@@ -305,6 +305,33 @@ namespace AlneNix.Tests
             Assert.True(WaitFor(() => responses.Contains(TxEnum.PlayResponseCode.NoData)));
             play(CTxTcp.PlayActionCode.Play_Sync_Close, 0, 0, T);
             Assert.True(WaitFor(() => responses.Contains(TxEnum.PlayResponseCode.ClearBuffer)));
+
+            // A camera moved to display slot 2 plays there once (twelve frames and one end packet),
+            // and once slot 2 is removed it plays no more.
+            play(CTxTcp.PlayActionCode.Play_Sync_Open, 0, 0, T);
+            Action<CTxTcp.PlayActionCode> slot2 = action => client.Cmd.NVR_SetPlayActionSync(action, new TxStruct.SyncPlayInfo { ActionSN = sn,
+                PlayList = new List<TxStruct.SyncPlay> { new TxStruct.SyncPlay { ShowNo = 2, RecNo = NVRServiceFixture.RecNo, MAC = NVRServiceFixture.Mac } } });
+            slot2(CTxTcp.PlayActionCode.Play_Sync_ChangeShowNo);
+            play(CTxTcp.PlayActionCode.Play_Sync_Forward, 0, 0, T);
+            Assert.True(WaitFor(() => frames.Count >= 13));
+            Thread.Sleep(300);
+            Assert.Equal(Enumerable.Repeat(2, 13), frames.Select(f => f.ShowNo));
+            slot2(CTxTcp.PlayActionCode.Play_Sync_Remove);
+            play(CTxTcp.PlayActionCode.Play_Sync_Forward, 0, 0, T);
+            Thread.Sleep(1000);
+            Assert.Empty(frames);
+            play(CTxTcp.PlayActionCode.Play_Sync_Close, 0, 0, T);
+
+            // Close stops an export: no frame follows it.
+            play(CTxTcp.PlayActionCode.Play_Sync_Open, 0, 0, T);
+            play(CTxTcp.PlayActionCode.Play_Sync_Speed_1, 0, 0, T);
+            play(CTxTcp.PlayActionCode.Play_Sync_Export, 0, 0, T);
+            Assert.True(WaitFor(() => frames.Count > 0));
+            play(CTxTcp.PlayActionCode.Play_Sync_Close, 0, 0, T);
+            Thread.Sleep(200);
+            lock (frames) frames.Clear();
+            Thread.Sleep(1500);
+            Assert.Empty(frames);
         }
 
         [Fact]

@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using System.Threading;
+using System.Threading.Tasks;
 using AlneNix;
 using WatchdogStandIn;
 using Xunit;
@@ -91,6 +92,14 @@ namespace AlneNix.Tests
                 "net stop w32time", "w32tm /unregister",
                 "Shutdown.exe /r /f /t 0",
             }, File.ReadAllLines(log));
+
+            // An adapter that has its address already is reported at once, each time it is switched.
+            string nic = CNICInfo.GetNICInfo("")[0].ni.Name;
+            for (int i = 0; i < 2; i++)
+            {
+                Assert.True(Task.Run(() => CMachine.SwitchToStatic(nic, "127.0.0.2", "255.0.0.0", "")).Wait(5000));
+                Assert.True(Task.Run(() => CMachine.SwitchToDHCP(nic)).Wait(5000));
+            }
         }
 
         [Fact]

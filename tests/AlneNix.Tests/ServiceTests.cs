@@ -288,6 +288,7 @@ namespace AlneNix.Tests
                 client.Client.ReceiveTimeout = 5000;
                 for (int n = 1; n <= 2; n++) // each query is answered, not only the first
                 {
+                    client.Send(new byte[0], 0, new IPEndPoint(IPAddress.Loopback, 6750)); // an empty datagram changes nothing
                     client.Send(query, query.Length, new IPEndPoint(IPAddress.Loopback, 6750));
                     while (answers.Count < n)
                     {
