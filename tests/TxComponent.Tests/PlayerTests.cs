@@ -124,6 +124,13 @@ namespace TxComponent.Tests
             Assert.True(NVRFixture.Pump(() => _tiles.All(t => Shown(t) >= NVRFixture.Time(12)), 5000));
             Assert.True(DateTime.Now - start < TimeSpan.FromSeconds(5));
             Assert.Equal(TxEnum.PlaySpeed.X4, _tiles[1].Speed);
+
+            // The end of the range is told once for each camera.
+            var ended = new List<int>();
+            _player.OnOutOfRange += (s, recNo) => { lock (ended) ended.Add(recNo); };
+            Assert.True(NVRFixture.Pump(() => ended.Count >= 2));
+            NVRFixture.Pump(() => false, 500);
+            lock (ended) Assert.Equal(new[] { 1, 2 }, ended.OrderBy(n => n));
         }
 
         [Fact]

@@ -1734,6 +1734,7 @@ namespace TxComponent {
 								OnOutOfRange(this, fp.RecNo);
 							}
 						}
+                        _FrameQueue.RemoveAt(0);
                     }
                     else
                     {
