@@ -3037,8 +3037,8 @@ namespace TxComponent
         #region void Cleanup()
 
         /// <summary>
-        /// Runs once, after Load. The threads are signalled before the buffers they use are
-        /// disposed. ClearFrame also wakes the decode thread so it can leave its loop.
+        /// Runs once, after Load. The threads are signalled, and the decode thread has left its
+        /// loop, before the buffers and the decoder it uses are cleared and disposed.
         /// </summary>
         void Cleanup()
         {
@@ -3050,7 +3050,12 @@ namespace TxComponent
            
             _ThreadDecodeFlag = false;
             _DecodeEvent.Set();
+            // A frame being decoded may wait on this thread through Reset's Invoke, so messages
+            // are pumped while waiting.
+            while (!_ThreadDecode.Join(10))
+                Application.DoEvents();
             ClearFrame();
+            WaveStop();
 
             if (_diDecode != null)
                 _diDecode.Dispose();
